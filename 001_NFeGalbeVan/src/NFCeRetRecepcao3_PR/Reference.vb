@@ -1,0 +1,17 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+
+Namespace NFCeRetRecepcao3_PR
+    
+    ''' <summary>
+    ''' The operation is nfeRetAutorizacao without Lote, the same name as in NFeRetRecepcao_PR.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")>  _
+    Public Delegate Sub nfeRetAutorizacaoCompletedEventHandler(ByVal sender As Object, ByVal e As nfeRetAutorizacaoCompletedEventArgs)
+    
+End Namespace

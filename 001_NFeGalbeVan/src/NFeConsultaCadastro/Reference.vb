@@ -1,0 +1,18 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+
+Namespace NFeConsultaCadastro
+    
+    ''' <summary>
+    ''' Shares its name with the delegate in NFeConsultaCadastro3G, but they are distinct types and
+    ''' cannot be swapped.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")>  _
+    Public Delegate Sub consultaCadastro2CompletedEventHandler(ByVal sender As Object, ByVal e As consultaCadastro2CompletedEventArgs)
+    
+End Namespace

@@ -1,0 +1,18 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+
+Namespace NfeInutilizacao_2
+    
+    ''' <summary>
+    ''' The namespace differs from NfeInutilizacao2 only by an underscore, yet this is a distinct
+    ''' type.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")>  _
+    Public Delegate Sub nfeInutilizacaoNF2CompletedEventHandler(ByVal sender As Object, ByVal e As nfeInutilizacaoNF2CompletedEventArgs)
+    
+End Namespace

@@ -1,0 +1,128 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+Imports System.ComponentModel
+Imports System.Diagnostics
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+
+Namespace n_DownloadNFe
+    
+    ''' <summary>
+    ''' SOAP client for the NfeDownloadNF service. No SoapVersion is set, so it uses the SOAP 1.1
+    ''' default.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="NfeDownloadNFSoap", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeDownloadNF"),  _
+     System.Runtime.InteropServices.ComVisible(False)>  _
+    Public Class NfeDownloadNF
+        Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
+        
+        ''' <summary>
+        ''' This header is attached to every call. Its direction is In only, so the response header
+        ''' is never read back into it.
+        ''' </summary>
+        Private nfeCabecMsgValueField As nfeCabecMsg
+        
+        Private nfeDownloadNFOperationCompleted As System.Threading.SendOrPostCallback
+        
+        '''<remarks/>
+        Public Sub New()
+            MyBase.New
+            ' This is the default endpoint. Assign Url to target another one.
+            Me.Url = "https://hom.sefazvirtual.fazenda.gov.br/NfeDownloadNF/NfeDownloadNF.asmx"
+        End Sub
+        
+        '''<remarks/>
+        Public Property nfeCabecMsgValue() As nfeCabecMsg
+            Get
+                Return Me.nfeCabecMsgValueField
+            End Get
+            Set
+                Me.nfeCabecMsgValueField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Event nfeDownloadNFCompleted As nfeDownloadNFCompletedEventHandler
+        
+        '''<remarks/>
+        <System.Web.Services.Protocols.SoapHeaderAttribute("nfeCabecMsgValue"),  _
+         System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/nfe/wsdl/NfeDownloadNF/nfeDownloadNF", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Bare)>  _
+        Public Function nfeDownloadNF(<System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeDownloadNF")> ByVal nfeDadosMsg As System.Xml.XmlNode) As <System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeDownloadNF")> System.Xml.XmlNode
+            ' With the Bare style, nfeDadosMsg is the body element itself. The reply element is
+            ' the first result.
+            Dim results() As Object = Me.Invoke("nfeDownloadNF", New Object() {nfeDadosMsg})
+            Return CType(results(0),System.Xml.XmlNode)
+        End Function
+        
+        '''<remarks/>
+        Public Function BeginnfeDownloadNF(ByVal nfeDadosMsg As System.Xml.XmlNode, ByVal callback As System.AsyncCallback, ByVal asyncState As Object) As System.IAsyncResult
+            Return Me.BeginInvoke("nfeDownloadNF", New Object() {nfeDadosMsg}, callback, asyncState)
+        End Function
+        
+        '''<remarks/>
+        Public Function EndnfeDownloadNF(ByVal asyncResult As System.IAsyncResult) As System.Xml.XmlNode
+            Dim results() As Object = Me.EndInvoke(asyncResult)
+            Return CType(results(0),System.Xml.XmlNode)
+        End Function
+        
+        '''<remarks/>
+        Public Overloads Sub nfeDownloadNFAsync(ByVal nfeDadosMsg As System.Xml.XmlNode)
+            Me.nfeDownloadNFAsync(nfeDadosMsg, Nothing)
+        End Sub
+        
+        '''<remarks/>
+        Public Overloads Sub nfeDownloadNFAsync(ByVal nfeDadosMsg As System.Xml.XmlNode, ByVal userState As Object)
+            ' The completion callback is created once and then reused for every async call.
+            If (Me.nfeDownloadNFOperationCompleted Is Nothing) Then
+                Me.nfeDownloadNFOperationCompleted = AddressOf Me.OnnfeDownloadNFOperationCompleted
+            End If
+            Me.InvokeAsync("nfeDownloadNF", New Object() {nfeDadosMsg}, Me.nfeDownloadNFOperationCompleted, userState)
+        End Sub
+        
+        Private Sub OnnfeDownloadNFOperationCompleted(ByVal arg As Object)
+            ' The event is raised only when a handler is attached; otherwise the result is
+            ' dropped.
+            If (Not (Me.nfeDownloadNFCompletedEvent) Is Nothing) Then
+                Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
+                RaiseEvent nfeDownloadNFCompleted(Me, New nfeDownloadNFCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+            End If
+        End Sub
+        
+        '''<remarks/>
+        Public Shadows Sub CancelAsync(ByVal userState As Object)
+            ' userState must be the same object passed to nfeDownloadNFAsync for that call to be
+            ' cancelled.
+            MyBase.CancelAsync(userState)
+        End Sub
+    End Class
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code")>  _
+    Public Class nfeDownloadNFCompletedEventArgs
+        Inherits System.ComponentModel.AsyncCompletedEventArgs
+        
+        Private results() As Object
+        
+        Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+            MyBase.New(exception, cancelled, userState)
+            Me.results = results
+        End Sub
+        
+        '''<remarks/>
+        Public ReadOnly Property Result() As System.Xml.XmlNode
+            Get
+                ' Rethrows the call's error, or reports cancellation, before the result is read.
+                Me.RaiseExceptionIfNecessary
+                Return CType(Me.results(0),System.Xml.XmlNode)
+            End Get
+        End Property
+    End Class
+End Namespace
