@@ -1,3 +1,4 @@
+Namespace CartaCorrecaoCTe
 ''' <summary>
 ''' Wraps a VB Collection of Campos_CTeX. Positions are 1-based.
 ''' </summary>
@@ -114,3 +115,4 @@ Public Class Campos_CTeX
 
 
 End Class
+End Namespace

@@ -155,7 +155,7 @@ Namespace DownloadNFe
             Dim xmlRetorno As New System.Xml.XmlDocument
             Dim xmlDados As New System.Xml.XmlDocument
             Dim strRetorno As String = ""
-            Dim nfeDownload As New NFeDistribuicaoDFe
+            Dim nfeDownload As New n_NFeDistribuicaoDFe.NFeDistribuicaoDFe
             Try
                 '-----IMPORTANTE----
                 'CASO O CÓDIGO Do CNPJ NÃO SEJA INFORMADO NO PARAMÊTRO IdLiberacao, ESTE CNPJ Não PODERÁ SER UTILIZADO
