@@ -1,9 +1,10 @@
 Public Class ProtocoloWeb
 
     ''' <summary>
-    ''' This sets the protocol for the whole process, so call it before connecting to each UF.
+    ''' This sets the protocol for the whole process, so call it before connecting to each UF. It
+    ''' returns the protocol set.
     ''' </summary>
-    Public Shared Sub GetTipoProtocolo(UF As MyEnum.C_UF)
+    Public Shared Function GetTipoProtocolo(UF As MyEnum.C_UF) As Net.SecurityProtocolType
 
         If UF = MyEnum.C_UF.PE Then
             ' PE also accepts TLS 1.0 and 1.1.
@@ -11,7 +12,7 @@ Public Class ProtocoloWeb
         Else
             Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
         End If
-
-    End Sub
+        Return Net.ServicePointManager.SecurityProtocol
+    End Function
 
 End Class

@@ -247,8 +247,8 @@ Imports System.IO
 
                 ' The warning is a modal box, so the call waits until the user closes it. It
                 ' appears only when 15 days or fewer remain.
-                If DateDiff(DateInterval.Day, Now, Cert.GetExpirationDateString) <= 15 Then
-                    MsgBox("Atenção a Validade do seu Certificado Digital irá Expirar em " & vbCrLf & Cert.GetExpirationDateString & " > Restam " & DateDiff(DateInterval.Day, Now, Cert.GetExpirationDateString) & " Dia(s)" & vbCrLf & vbCrLf & "Impossibilitando-o de Realizar as Operações com a NF-e" & vbCrLf & vbCrLf & "Entrar em Contato com a Certificadora:" & vbCrLf & NomeCertificadora & vbCrLf & "e Solicitar a Renovação", _
+                If DateDiff(DateInterval.Day, Now, (CDate(Cert.GetExpirationDateString))) <= 15 Then
+                    MsgBox("Atenção a Validade do seu Certificado Digital irá Expirar em " & vbCrLf & Cert.GetExpirationDateString & " > Restam " & DateDiff(DateInterval.Day, Now, (CDate(Cert.GetExpirationDateString))) & " Dia(s)" & vbCrLf & vbCrLf & "Impossibilitando-o de Realizar as Operações com a NF-e" & vbCrLf & vbCrLf & "Entrar em Contato com a Certificadora:" & vbCrLf & NomeCertificadora & vbCrLf & "e Solicitar a Renovação", _
                            MsgBoxStyle.Exclamation, "Atenção")
                 End If
             End If

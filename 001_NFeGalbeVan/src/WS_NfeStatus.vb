@@ -154,8 +154,8 @@ Imports System.Security.Cryptography.X509Certificates
                 ' DateDiff counts day boundaries crossed. A certificate ending 10 days from now
                 ' shows "Restam 10". A certificate ending today gives 0 and still warns, because
                 ' only an already-passed date returns above.
-                If DateDiff(DateInterval.Day, Date.Now, Certificado.GetExpirationDateString) <= 15 Then
-                    MsgBox("Atenção a Validade do seu Certificado Digital irá Expirar em " & vbCrLf & Certificado.GetExpirationDateString & " > Restam " & DateDiff(DateInterval.Day, Date.Now, Certificado.GetExpirationDateString) & " Dia(s)" & vbCrLf & vbCrLf & "Impossibilitando-o de Realizar as Operações com a NF-e" & vbCrLf & vbCrLf & "Entrar em Contato com a Certificadora:" & vbCrLf & strIssuer & vbCrLf & "e Solicitar a Renovação", vbExclamation, "Atenção")
+                If DateDiff(DateInterval.Day, Date.Now, (CDate(Certificado.GetExpirationDateString))) <= 15 Then
+                    MsgBox("Atenção a Validade do seu Certificado Digital irá Expirar em " & vbCrLf & Certificado.GetExpirationDateString & " > Restam " & DateDiff(DateInterval.Day, Date.Now, (CDate(Certificado.GetExpirationDateString))) & " Dia(s)" & vbCrLf & vbCrLf & "Impossibilitando-o de Realizar as Operações com a NF-e" & vbCrLf & vbCrLf & "Entrar em Contato com a Certificadora:" & vbCrLf & strIssuer & vbCrLf & "e Solicitar a Renovação", vbExclamation, "Atenção")
                 End If
             End If
 

@@ -1,0 +1,37 @@
+Imports System.Diagnostics
+
+''' <summary>
+''' Shared fixture: a folder of its own and the A1 test certificate, made with openssl in the
+''' PKCS#12 form that Mono reads, valid for years.
+''' </summary>
+Public Class Ambiente
+    Public Const SenhaA1 As String = "1234"
+    Public ReadOnly Pasta As String
+    Public ReadOnly CertificadoA1 As String
+
+    Public Sub New()
+        Pasta = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "nfe-testes-" & Guid.NewGuid().ToString("N"))).FullName
+        CertificadoA1 = Path.Combine(Pasta, "a1.pfx")
+        Openssl("req -x509 -newkey rsa:2048 -nodes -keyout a1.key -out a1.crt -days 3650 -subj ""/CN=EMPRESA TESTE:11222333000181"" -addext keyUsage=digitalSignature")
+        Openssl("pkcs12 -export -in a1.crt -inkey a1.key -out a1.pfx -passout pass:" & SenhaA1 & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+    End Sub
+
+    Public Sub Openssl(ByVal Argumentos As String)
+        Dim info As New ProcessStartInfo("openssl", Argumentos) With {.WorkingDirectory = Pasta, .UseShellExecute = False, .RedirectStandardError = True}
+        Using p As Process = Process.Start(info)
+            Dim erro As String = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New InvalidOperationException("openssl " & Argumentos & ": " & erro)
+        End Using
+    End Sub
+
+    ''' <summary>A new empty folder for one test.</summary>
+    Public Function NovaPasta() As String
+        Return Directory.CreateDirectory(Path.Combine(Pasta, Guid.NewGuid().ToString("N"))).FullName
+    End Function
+End Class
+
+<CollectionDefinition("Ambiente")>
+Public Class AmbienteColecao
+    Implements ICollectionFixture(Of Ambiente)
+End Class
