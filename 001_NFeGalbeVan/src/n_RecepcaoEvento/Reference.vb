@@ -128,6 +128,53 @@ Namespace n_RecepcaoEvento
             End Get
         End Property
     End Class
+    <System.SerializableAttribute(),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/RecepcaoEvento"),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/RecepcaoEvento", IsNullable:=false)>  _
+    Public Class nfeCabecMsg
+        Inherits System.Web.Services.Protocols.SoapHeader
+        
+        Private cUFField As String
+        
+        Private versaoDadosField As String
+        
+        Private anyAttrField() As System.Xml.XmlAttribute
+        
+        Public Sub New()
+            MyBase.New
+        End Sub
+        
+        Public Property cUF() As String
+            Get
+                Return Me.cUFField
+            End Get
+            Set
+                Me.cUFField = value
+            End Set
+        End Property
+        
+        Public Property versaoDados() As String
+            Get
+                Return Me.versaoDadosField
+            End Get
+            Set
+                Me.versaoDadosField = value
+            End Set
+        End Property
+        
+        <System.Xml.Serialization.XmlAnyAttributeAttribute()>  _
+        Public Property AnyAttr() As System.Xml.XmlAttribute()
+            Get
+                Return Me.anyAttrField
+            End Get
+            Set
+                Me.anyAttrField = value
+            End Set
+        End Property
+    End Class
 End Namespace
 
 
@@ -237,5 +284,30 @@ Public Class sceRecepcaoDPECCompletedEventArgs
             Me.RaiseExceptionIfNecessary
             Return CType(Me.results(0),System.Xml.XmlNode)
         End Get
+    End Property
+End Class
+
+<System.SerializableAttribute(),  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/SCERecepcaoRFB"),  _
+ System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+ System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.ComponentModel.DesignerCategoryAttribute("code"),  _
+ System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/SCERecepcaoRFB", IsNullable:=false)>  _
+Public Class sceCabecMsg
+    Inherits System.Web.Services.Protocols.SoapHeader
+    
+    Private versaoDadosField As String
+    
+    Public Sub New()
+        MyBase.New
+    End Sub
+    
+    Public Property versaoDados() As String
+        Get
+            Return Me.versaoDadosField
+        End Get
+        Set
+            Me.versaoDadosField = value
+        End Set
     End Property
 End Class
