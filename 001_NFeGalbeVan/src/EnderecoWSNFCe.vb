@@ -69,10 +69,10 @@ Public Class EnderecoWSNFCe
     ''' with no entry, or an environment that is neither Homologacao nor Producao, gives "".
     ''' </summary>
     Private Shared Function GetUrlBaseNFCe4G(ByVal UF As MyEnum.C_UF, ByVal Ambiente As MyEnum.TP_Ambiente) As String
-        ' Shared base that some states in this table point to. Its last segment is already
-        ' "NfeAutorizacao/", and each service path is appended after it.
-        Dim url_rs_h As String = "https://nfce-homologacao.svrs.rs.gov.br/ws/NfeAutorizacao/"
-        Dim url_rs_p As String = "https://nfce.svrs.rs.gov.br/ws/NfeAutorizacao/"
+        ' Shared SVRS base that some states in this table point to. Each service path, which
+        ' starts with its own folder, is appended after it.
+        Dim url_rs_h As String = "https://nfce-homologacao.svrs.rs.gov.br/ws/"
+        Dim url_rs_p As String = "https://nfce.svrs.rs.gov.br/ws/"
         Dim url_ma_h As String = ""
         Dim Resultado As String = ""
         Select Case UF
@@ -83,8 +83,8 @@ Public Class EnderecoWSNFCe
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
                     Resultado = "https://nfce.sefaz.am.gov.br/nfce-services/services/"
                 End If
-            ' BA is listed apart from the _SVRS group here, so its production base differs from
-            ' theirs. In the path functions, however, it shares their paths.
+            ' BA is listed apart from the _SVRS group here. In the path functions it shares their
+            ' paths.
             Case MyEnum.C_UF.BA
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
                     Resultado = url_rs_h
@@ -170,7 +170,6 @@ Public Class EnderecoWSNFCe
                     Resultado = ""
                 End If
 
-            ' For this group the production base is "". Only homologation yields a full address.
             Case MyEnum.C_UF.RO_SVRS, MyEnum.C_UF.AC_SVRS, MyEnum.C_UF.RR_SVRS, MyEnum.C_UF.AP_SVRS, MyEnum.C_UF.TO_SVRS,
                  MyEnum.C_UF.PI_SRVS, MyEnum.C_UF.RN_SVRS, MyEnum.C_UF.PB_SVRS, MyEnum.C_UF.AL_SVRS, MyEnum.C_UF.SE_SVRS,
                  MyEnum.C_UF.ES, MyEnum.C_UF.RJ_SVRS, MyEnum.C_UF.SC_SVRS, MyEnum.C_UF.DF_SVRS
@@ -178,7 +177,7 @@ Public Class EnderecoWSNFCe
                     Resultado = url_rs_h
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    Resultado = ""
+                    Resultado = url_rs_p
                 End If
             Case Else : Resultado = ""
         End Select

@@ -237,8 +237,8 @@ Public Class NF_Eletronica
             Linha = 69
             Linha = 70
             Linha = 71
-            ' The reference must point to exactly one element. The message is set when the tag
-            ' occurs zero times or more than once.
+            ' The reference must point to exactly one element. When the tag occurs zero times or
+            ' more than once, the message is set and nothing is signed.
             Dim Tag As Integer = xmlDoc.GetElementsByTagName(StrTipoAss).Count
             Linha = 72
             Linha = 73
@@ -246,6 +246,7 @@ Public Class NF_Eletronica
                 Linha = 74
                 Linha = 75
                 MsgErro = "A tag de assinatura " & StrTipoAss.Trim & " inexiste"
+                Return False
                 Linha = 76
                 Linha = 77
                 Linha = 78
@@ -257,6 +258,7 @@ Public Class NF_Eletronica
                     Linha = 81
                     Linha = 82
                     MsgErro = "A tag de assinatura " & StrTipoAss.Trim & " não é unica"
+                    Return False
 
                     Linha = 83
                     Linha = 84

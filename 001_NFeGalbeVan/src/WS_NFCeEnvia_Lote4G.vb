@@ -280,7 +280,7 @@ Public Class Ws_NFCeEnvia_Lote4G
 
                     ' Opção 1. Carrega certificado válido publicado pelo Windows
                     Dim collection As X509Certificate2Collection = CType(x509Store.Certificates, X509Certificate2Collection)
-                    collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                    collection = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                     Dim collection2 As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                     ' An empty name opens the Windows selection dialog and needs an interactive

@@ -119,7 +119,7 @@ Public Class WS_NfeCancelamento
                 Dim oSt As New System.Security.Cryptography.X509Certificates.X509Store("MY", System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
                 oSt.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
                 Dim col1 As Security.Cryptography.X509Certificates.X509Certificate2Collection = oSt.Certificates
-                col1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, False)
+                col1 = col1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, False)
 
                 ' Only certificates whose key usage includes digital signature are offered or
                 ' matched.

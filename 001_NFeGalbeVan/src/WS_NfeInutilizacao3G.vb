@@ -168,7 +168,7 @@ Public Class WS_NfeInutilizacao3G
                 Dim store As New Security.Cryptography.X509Certificates.X509Store("MY", Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
                 store.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
                 Dim encontrados As Security.Cryptography.X509Certificates.X509Certificate2Collection = store.Certificates()
-                encontrados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, False)
+                encontrados = encontrados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, False)
                 Dim col As Security.Cryptography.X509Certificates.X509Certificate2Collection = encontrados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 ' With no name given, the Windows selection dialog is shown, so this path needs an
                 ' interactive session. Cancelling gives an empty collection.
@@ -370,8 +370,8 @@ Public Class WS_NfeInutilizacao3G
             End If
 
             ' This block runs after the normal mapping and overrides it. Series 900 and up go to
-            ' SCAN. Otherwise Sefaz_Contigencia decides. Results other than "AN" or "RS" keep the
-            ' URL set above.
+            ' SCAN. Otherwise Sefaz_Contigencia decides, and "RS" takes the SVRS address kept in
+            ' Url above. Results other than "AN" or "RS" keep the URL set above.
             If Ambiente = MyEnum.TP_Ambiente.Homologacao And Contigencia Then
                 ' Serie is already unpadded here, so "001" reads as 1.
                 If CInt(Serie) >= 900 Then
@@ -380,7 +380,7 @@ Public Class WS_NfeInutilizacao3G
                     If Sefaz_Contigencia(UF) = "AN" Then
                         MyXml.Url = "https://hom.svc.fazenda.gov.br/NfeInutilizacao2/NfeInutilizacao2.asmx"
                     ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                        MyXml.Url = ""
+                        MyXml.Url = Url
                     End If
                 End If
             End If
@@ -392,7 +392,7 @@ Public Class WS_NfeInutilizacao3G
                     If Sefaz_Contigencia(UF) = "AN" Then
                         MyXml.Url = "https://www.svc.fazenda.gov.br/NfeInutilizacao2/NfeInutilizacao2.asmx"
                     ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                        MyXml.Url = ""
+                        MyXml.Url = Url
                     End If
                 End If
             End If

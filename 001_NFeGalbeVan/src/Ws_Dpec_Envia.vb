@@ -141,7 +141,7 @@ Imports System.Security.Cryptography.X509Certificates
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim smartCardCollection As X509Certificate2Collection = store.Certificates
-                smartCardCollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                smartCardCollection = smartCardCollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                 Dim signingCertificates As X509Certificate2Collection = smartCardCollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
                     Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(signingCertificates, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema Exemplo" & vbCrLf & "                                                                                Empresa Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)

@@ -61,7 +61,7 @@ Retorno = mvarExtra
              
 End Get
 Set(ByVal Value As String)
-
+mvarExtra = Value
 End Set
     End Property
 
@@ -577,7 +577,7 @@ End Property
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim collection As X509Certificate2Collection = CType(store.Certificates, X509Certificate2Collection)
-                collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                collection = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
                 ' Only certificates whose key usage includes digital signature are offered or
                 ' matched.
@@ -808,10 +808,9 @@ End Property
             doc.Load(docNFe)
             docNFe.Close()
 
-            ' Replace matches this exact spelling only. Any other attribute order or spacing
-            ' leaves the text unchanged.
-            XmlDados = doc.InnerXml.Replace("<envEvento xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">", "")
-            XmlDados = XmlDados.Replace("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>", "")
+            ' Only the signed evento is kept from the envEvento batch, without its declaration,
+            ' idLote or envEvento wrapper.
+            XmlDados = doc.GetElementsByTagName("evento")(0).OuterXml
 
             XmlRetorno = "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>"
             XmlRetorno = XmlRetorno & "<procEventoNFe xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">"

@@ -44,7 +44,7 @@ Public Class Ws_NFCeCancelamento4G
         End Get
 
         Set(ByVal value As String)
-
+            mvarExtra = value
         End Set
     End Property
 
@@ -400,7 +400,7 @@ Public Class Ws_NFCeCancelamento4G
 
                 Dim collection As Security.Cryptography.X509Certificates.X509Certificate2Collection = store.Certificates
                 Dim collection1 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
-                Dim collection2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim collection2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
                     Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(collection2, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & "                                                                                Exemplo Sistemas (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
                     If scollection.Count = 0 Then
@@ -515,10 +515,9 @@ Public Class Ws_NFCeCancelamento4G
             objDomDoc1.Close()
 
 
-            ' These replacements match exact text only. A start tag or declaration serialized any
-            ' differently stays in the output.
-            Dim strEnvEvento As String = docLoadPpl1.InnerXml.Replace("<envEvento xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""1.00"">", "")
-            strEnvEvento = strEnvEvento.Replace("<?xml version=""1.0"" encoding=""UTF-8"" ?>", "")
+            ' Only the signed evento is kept from the envEvento batch, without its declaration,
+            ' idLote or envEvento wrapper.
+            Dim strEnvEvento As String = docLoadPpl1.GetElementsByTagName("evento")(0).OuterXml
 
 
             Dim strArquivo As String

@@ -486,10 +486,9 @@ Public Class Ws_Cancelamento_Evento
             XmlParcial.Load(rdXml)
             rdXml.Close()
 
-            ' The Replace matches only the exact opening tag text written by
-            ' Enviar_XML_Cancelamento. Any other spelling is left in place.
-            StrXML = XmlParcial.InnerXml.Replace("<envEvento xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">", "")
-            StrXML = StrXML.Replace("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>", "")
+            ' Only the signed evento is kept from the envEvento file that Enviar_XML_Cancelamento
+            ' wrote, without its declaration, idLote or envEvento wrapper.
+            StrXML = XmlParcial.GetElementsByTagName("evento")(0).OuterXml
             StrXML2 = "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>"
             StrXML2 = StrXML2 & "<procEventoNFe xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">"
             StrXML2 = StrXML2 & StrXML
@@ -548,6 +547,7 @@ Public Class Ws_Cancelamento_Evento
             Extra = mvarExtra
         End Get
         Set(value As String)
+            mvarExtra = value
         End Set
     End Property
 
