@@ -11,5 +11,125 @@ Namespace c_RecepcaoEvento
 ''' </summary>
 <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")>  _
 Public Delegate Sub cteRecepcaoEventoCompletedEventHandler(ByVal sender As Object, ByVal e As cteRecepcaoEventoCompletedEventArgs)
+    
+    ''' <summary>
+    ''' SOAP client for the CteRecepcaoEvento service, bound as SOAP 1.2, Bare, with the cteCabecMsg header.
+    ''' No default endpoint is set: the caller assigns Url, and an empty Url means no endpoint.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="CteRecepcaoEventoSoap12", [Namespace]:="http://www.portalfiscal.inf.br/cte/wsdl/CteRecepcaoEvento"),  _
+     System.Runtime.InteropServices.ComVisible(False)>  _
+    Public Class CteRecepcaoEvento
+        Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
+        
+        ''' <summary>
+        ''' The header is declared InOut, so it is sent with the call and then overwritten by the
+        ''' header in the response.
+        ''' </summary>
+        Private cteCabecMsgValueField As cteCabecMsg
+        
+        '''<remarks/>
+        Public Sub New()
+            MyBase.New
+            Me.SoapVersion = System.Web.Services.Protocols.SoapProtocolVersion.Soap12
+        End Sub
+        
+        '''<remarks/>
+        Public Property cteCabecMsgValue() As cteCabecMsg
+            Get
+                Return Me.cteCabecMsgValueField
+            End Get
+            Set
+                Me.cteCabecMsgValueField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Web.Services.Protocols.SoapHeaderAttribute("cteCabecMsgValue", Direction:=System.Web.Services.Protocols.SoapHeaderDirection.InOut),  _
+         System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/cte/wsdl/CteRecepcaoEvento/cteRecepcaoEvento", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Bare)>  _
+        Public Function cteRecepcaoEvento(<System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/cte/wsdl/CteRecepcaoEvento")> ByVal cteDadosMsg As System.Xml.XmlNode) As <System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/cte/wsdl/CteRecepcaoEvento")> System.Xml.XmlNode
+            ' With the Bare style, cteDadosMsg is the body element itself. The reply element is
+            ' the first result.
+            Dim results() As Object = Me.Invoke("cteRecepcaoEvento", New Object() {cteDadosMsg})
+            Return CType(results(0),System.Xml.XmlNode)
+        End Function
+    End Class
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code")>  _
+    Public Class cteRecepcaoEventoCompletedEventArgs
+        Inherits System.ComponentModel.AsyncCompletedEventArgs
+        
+        Private results() As Object
+        
+        Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+            MyBase.New(exception, cancelled, userState)
+            Me.results = results
+        End Sub
+        
+        '''<remarks/>
+        Public ReadOnly Property Result() As System.Xml.XmlNode
+            Get
+                ' Rethrows the call's error, or reports cancellation, before the result is read.
+                Me.RaiseExceptionIfNecessary
+                Return CType(Me.results(0),System.Xml.XmlNode)
+            End Get
+        End Property
+    End Class
+    
+    ''' <summary>
+    ''' SOAP header with cUF and versaoDados, in the service namespace. Members are serialized in
+    ''' declaration order. AnyAttr keeps attributes not declared here.
+    ''' </summary>
+    <System.SerializableAttribute(),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.portalfiscal.inf.br/cte/wsdl/CteRecepcaoEvento"),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://www.portalfiscal.inf.br/cte/wsdl/CteRecepcaoEvento", IsNullable:=false)>  _
+    Public Class cteCabecMsg
+        Inherits System.Web.Services.Protocols.SoapHeader
+        
+        Private cUFField As String
+        
+        Private versaoDadosField As String
+        
+        Private anyAttrField() As System.Xml.XmlAttribute
+        
+        '''<remarks/>
+        Public Property cUF() As String
+            Get
+                Return Me.cUFField
+            End Get
+            Set
+                Me.cUFField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Property versaoDados() As String
+            Get
+                Return Me.versaoDadosField
+            End Get
+            Set
+                Me.versaoDadosField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAnyAttributeAttribute()>  _
+        Public Property AnyAttr() As System.Xml.XmlAttribute()
+            Get
+                Return Me.anyAttrField
+            End Get
+            Set
+                Me.anyAttrField = value
+            End Set
+        End Property
+    End Class
 
 End Namespace

@@ -125,4 +125,55 @@ Namespace n_DownloadNFe
             End Get
         End Property
     End Class
+    
+    ''' <summary>
+    ''' SOAP header with cUF and versaoDados, in the service namespace. Members are serialized in
+    ''' declaration order. AnyAttr keeps attributes not declared here.
+    ''' </summary>
+    <System.SerializableAttribute(),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeDownloadNF"),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeDownloadNF", IsNullable:=false)>  _
+    Public Class nfeCabecMsg
+        Inherits System.Web.Services.Protocols.SoapHeader
+        
+        Private cUFField As String
+        
+        Private versaoDadosField As String
+        
+        Private anyAttrField() As System.Xml.XmlAttribute
+        
+        '''<remarks/>
+        Public Property cUF() As String
+            Get
+                Return Me.cUFField
+            End Get
+            Set
+                Me.cUFField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Property versaoDados() As String
+            Get
+                Return Me.versaoDadosField
+            End Get
+            Set
+                Me.versaoDadosField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAnyAttributeAttribute()>  _
+        Public Property AnyAttr() As System.Xml.XmlAttribute()
+            Get
+                Return Me.anyAttrField
+            End Get
+            Set
+                Me.anyAttrField = value
+            End Set
+        End Property
+    End Class
 End Namespace
