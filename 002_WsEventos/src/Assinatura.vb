@@ -19,7 +19,7 @@ Imports System.Security.Cryptography.Xml
 #Region "Métodos Públicos da Classe Assinatura"
     ''' <summary>
     ''' Returns False when the A1 file is missing, when no certificate is chosen, when the A3 name
-    ''' matches nothing, or when any exception occurs.
+    ''' matches nothing, when infEvento is missing or not unique, or when any exception occurs.
     ''' </summary>
     Public Function Assinar(ByVal ArquivoXml As String, _
                             ByVal TUri As Ws_Eventos.TipoUri, _
@@ -55,9 +55,9 @@ Imports System.Security.Cryptography.Xml
                     Dim CertsParaAssinar As X509Certificate2Collection = x509Store.Certificates
 
                     Dim CertsDisponiveis As X509Certificate2Collection = CertsParaAssinar.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                    ' Both the dialog and the name search use this list, which is filtered only by
+                    ' Both the dialog and the name search use this list: the time-valid ones with
                     ' DigitalSignature key usage, with validOnly False so no chain check is done.
-                    Dim CertsValidos As X509Certificate2Collection = CertsParaAssinar.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    Dim CertsValidos As X509Certificate2Collection = CertsDisponiveis.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                     ' An empty name opens the selection dialog. Otherwise the certificate is
                     ' looked up by subject distinguished name.
@@ -214,7 +214,7 @@ Imports System.Security.Cryptography.Xml
 
                 End If
 
-            Return (True)
+            Return (NJ = 0)
 
         Catch ex As Exception
             Assinar = False

@@ -358,7 +358,7 @@ Public Class Ws_CartaCorrecao
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim scollection As X509Certificate2Collection = store.Certificates
                 Dim collection1 As X509Certificate2Collection = scollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                Dim collection2 As X509Certificate2Collection = scollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim collection2 As X509Certificate2Collection = collection1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
                     Dim collection4 As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection2, "Certificado(s) Digital(is) disponível(is)", "Selecione o " _
                     & "Certificado Digital para uso no Vallerel" & vbCrLf & "                                                                                Empresa Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
@@ -629,6 +629,7 @@ Public Class Ws_CartaCorrecao
             xmlEnv = xmlEnv.Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", "")
             xmlEnv = xmlEnv.Replace("<envEvento>", "")
             xmlEnv = xmlEnv.Replace("</envEvento>", "")
+            xmlEnv = RegularExpressions.Regex.Replace(xmlEnv, "<idLote>.*?</idLote>", "")
 
 
             Dim msg As String

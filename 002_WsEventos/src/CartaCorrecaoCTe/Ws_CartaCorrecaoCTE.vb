@@ -372,7 +372,7 @@ Namespace CartaCorrecaoCTe
                     Dim certificados As X509Certificate2Collection = st.Certificates
                     Dim seleccionados As X509Certificate2Collection = certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
-                    Dim filtrados As X509Certificate2Collection = certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    Dim filtrados As X509Certificate2Collection = seleccionados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                     Dim encontrados As X509Certificate2Collection
 
 
@@ -458,7 +458,7 @@ Namespace CartaCorrecaoCTe
                 End If
 
                 If myEnv.Url = "" Then
-                    Err.Raise(999, "DLL", "Atenção UF " & UF & " Não Suportada entre em Contato com o Desenvolvedor ", "", "")
+                    Err.Raise(999, "DLL", "Atenção UF " & UF & " Não Suportada entre em Contato com o Desenvolvedor ")
                 End If
 
                 cabec = New c_RecepcaoEvento.cteCabecMsg()

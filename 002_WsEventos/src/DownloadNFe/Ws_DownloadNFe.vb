@@ -152,7 +152,7 @@ Namespace DownloadNFe
         Public Function DownloadDFe(ByVal UFDestinatario As C_UF_CCe, ByVal ChaveNFe As String, ByVal CNPJ As String, ByVal Ambiente As TP_Ambiente_CCe, _
                                     ByVal TpCertificado As TipoCertificado_CCe, ByVal ArquivoCertificado_A1 As String, ByVal SenhaCertificado_A1 As String, _
                                     ByVal NomeCertificado_A3 As String, ByVal IdLiberacao As String) As Boolean Implements IDownloadNFe.DownloadDFe
-            Dim xmlRetorno As New System.Xml.XmlDocument
+            Dim xmlRetorno As System.Xml.XmlNode
             Dim xmlDados As New System.Xml.XmlDocument
             Dim strRetorno As String = ""
             Dim nfeDownload As New n_NFeDistribuicaoDFe.NFeDistribuicaoDFe
@@ -186,7 +186,7 @@ Namespace DownloadNFe
                     Store.Open(OpenFlags.OpenExistingOnly)
                     CertCollection = Store.Certificates
                     CerCollectionSel = CertCollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                    CerCollectionFiltrada = CertCollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    CerCollectionFiltrada = CerCollectionSel.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                     If NomeCertificado_A3 = "" Then
                         'Apresenta a Lista de Certificados Válidos
                         Dim collection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CerCollectionFiltrada, _
@@ -312,6 +312,8 @@ Namespace DownloadNFe
 
                 End Try
 
+                NFeZip = Nothing
+                Schema = Nothing
                 Try
                     nList = XmlRet.GetElementsByTagName("docZip")
                     NFeZip = nList.Item(0).InnerText
@@ -394,7 +396,7 @@ Namespace DownloadNFe
                     Store.Open(OpenFlags.OpenExistingOnly)
                     CertCollection = Store.Certificates
                     CerCollectionSel = CertCollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                    CerCollectionFiltrada = CertCollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    CerCollectionFiltrada = CerCollectionSel.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                     If NomeCertificado_A3 = "" Then
                         'Apresenta a Lista de Certificados Válidos
                         Dim collection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CerCollectionFiltrada, _

@@ -149,9 +149,9 @@ Public Class WS_NFeConsultaDest
                 Dim certs As X509Certificate2Collection = SCertifA3.Certificates
                 Dim Col1 As X509Certificate2Collection = certs.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
-                ' Only store certificates whose key usage includes DigitalSignature are offered in
+                ' Only time-valid store certificates whose key usage includes DigitalSignature are offered in
                 ' the dialog or matched by name.
-                Dim Col2 As X509Certificate2Collection = certs.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim Col2 As X509Certificate2Collection = Col1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens a single-selection dialog. Cancelling it leaves the
                 ' collection empty and the query fails.
@@ -211,8 +211,8 @@ Public Class WS_NFeConsultaDest
                 Indicador_Emitente = "0"
             End If
 
-            If UltimoNSU = "" Then
-                UltimoNSU = "0"
+            If NSU = "" Then
+                NSU = "0"
             End If
 
             Dim Texto As String = ""
@@ -294,7 +294,7 @@ Public Class WS_NFeConsultaDest
                     For x = 1 To UBound(Array)
                         If InStr(Array(x), "<xCorrecao>") <= 0 Then
                             Dim Nota As NotasX
-                            Nota = mvarNotas.Add
+                            Nota = Notas.Add
                             Texto = Array(x)
                             Texto = Replace(Texto, "</ret>", "")
                             Texto = Replace(Texto, "</retConsNFeDest>", "")

@@ -72,8 +72,7 @@ Public Class Ws_NFeDistribuicaoDFe
     End Property
 
     ''' <summary>
-    ''' Set from ultNSU in the last response. Before the request is built it is defaulted to "0"
-    ''' when empty.
+    ''' Set from ultNSU in the last response.
     ''' </summary>
     Private Property UltimoNSU() As String Implements iNFeDistribuicaoDFe.UltimoNSU
         Get
@@ -171,9 +170,12 @@ Public Class Ws_NFeDistribuicaoDFe
         Dim strEvento As String
         Dim XmlRetorno As New XmlDocument
         strEvento = ""
-        ' Pads to the 15-digit ultNSU form, e.g. "42" becomes "000000000000042". This runs before
-        ' the Try, so an empty or non-numeric NSU throws to the caller instead of returning False.
-        ' Double holds 15-digit integers exactly.
+        ' Pads to the 15-digit ultNSU form, e.g. "42" becomes "000000000000042", and an empty NSU
+        ' is sent as 0. This runs before the Try, so a non-numeric NSU throws to the caller
+        ' instead of returning False. Double holds 15-digit integers exactly.
+        If NSU = "" Then
+            NSU = "0"
+        End If
         NSU = Format(CDbl(NSU), "000000000000000")
         Dim ListaDocZip As XmlNodeList
         Dim strXml As String
@@ -210,13 +212,13 @@ Public Class Ws_NFeDistribuicaoDFe
                 Certificado = New X509Certificate2(ArquivoCertificado_A1, SenhaCertificado_A1)
             ElseIf TpCertificado = TipoCertificado_CCe.A3 Then
                 Certificado = New X509Certificate2
-                ' A3 uses the current user's personal store. Only certificates whose key usage
+                ' A3 uses the current user's personal store. Only time-valid certificates whose key usage
                 ' allows digital signature are offered.
                 Store = New X509Store("MY", StoreLocation.CurrentUser)
                 Store.Open(OpenFlags.OpenExistingOnly)
                 Colecao = Store.Certificates
                 ColecaoValidos = Colecao.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                ColecaoAssinatura = Colecao.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                ColecaoAssinatura = ColecaoValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
                     ' An empty name opens the Windows picker, so this path needs an interactive
                     ' session. Choosing nothing returns False.
@@ -251,10 +253,6 @@ Public Class Ws_NFeDistribuicaoDFe
 
             ' Formatted CNPJs are reduced to digits before going into the request.
             CNPJ_Destinatario = mdlGeral.RemoveNaoNumericos(CNPJ_Destinatario)
-
-            If UltimoNSU = "" Then
-                UltimoNSU = "0"
-            End If
 
             strXml = "<?xml version=""1.0"" encoding=""UTF-8"" ?>"
             strXml &= "<distDFeInt xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""1.00"">"
@@ -319,7 +317,7 @@ Public Class Ws_NFeDistribuicaoDFe
                 If Cstat = "138" Then
                     ListaDocZip = XmlRetorno.GetElementsByTagName("docZip")
                     For i = 0 To ListaDocZip.Count - 1
-                        Dim Nota As NotasX = mvarNotas.Add()
+                        Dim Nota As NotasX = Notas.Add()
                         ' Attributes are read by position: the first must be the NSU and the
                         ' second the schema name.
                         Nota.NSU = ListaDocZip.Item(i).Attributes.Item(0).Value
@@ -416,7 +414,7 @@ Public Class Ws_NFeDistribuicaoDFe
     End Function
 
     ''' <summary>
-    ''' Consultar adds to mvarNotas directly, so it must exist before the first call.
+    ''' Consultar adds through the Notas getter, which makes a new list if Notas was set to Nothing.
     ''' </summary>
     Public Sub New()
         mvarNotas = New Notas

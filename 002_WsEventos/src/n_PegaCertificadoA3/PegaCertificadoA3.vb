@@ -17,7 +17,7 @@ Public Class PegaCertificadoA3
 
         Certificados = store.Certificates
         CertificadosAux = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now(), False)
-        CertificadosAux1 = Certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+        CertificadosAux1 = CertificadosAux.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
         CertificadosAux2 = X509Certificate2UI.SelectFromCollection(CertificadosAux1, "Certificado(s) Digital(is) disponível(is)", _
                                     "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                                     "                                                                                Fornecedor Exemplo (00) 5555-0100", X509SelectionFlag.SingleSelection)
