@@ -35,19 +35,22 @@ Public Class EventosTests
     End Function
 
     ''' <summary>
-    ''' A small schema of procEvento[NFe|CTe]: the evento as it is, then ret/infEvento with the
-    ''' given fields in order (xEvento optional).
+    ''' Writes, beside the xml, a small schema named as ValidacaoXml names it: the root holds the
+    ''' evento as it is, then ret/infEvento with the result fields in order (xEvento optional).
+    ''' Returns that folder.
     ''' </summary>
-    Private Shared Function EsquemaProc(ByVal ns As String, ByVal raiz As String, ByVal evento As String, ByVal ret As String, ByVal campos() As String) As String
+    Private Shared Function EsquemaProc(ByVal xml As String, ByVal xsd As String, ByVal ns As String, ByVal raiz As String, ByVal evento As String, ByVal ret As String, ByVal tagChave As String) As String
         Dim s As String = "<xs:schema xmlns:xs='http://www.w3.org/2001/XMLSchema' targetNamespace='" & ns & "' elementFormDefault='qualified'>" &
             "<xs:element name='" & raiz & "'><xs:complexType><xs:sequence>" &
             "<xs:element name='" & evento & "'><xs:complexType><xs:sequence><xs:any processContents='skip' maxOccurs='unbounded'/></xs:sequence><xs:anyAttribute processContents='skip'/></xs:complexType></xs:element>" &
             "<xs:element name='" & ret & "'><xs:complexType><xs:sequence><xs:element name='infEvento'><xs:complexType><xs:sequence>"
-        For Each c As String In campos
+        For Each c As String In {"tpAmb", "verAplic", "cOrgao", "cStat", "xMotivo", tagChave, "tpEvento", "xEvento", "nSeqEvento", "dhRegEvento", "nProt"}
             s &= "<xs:element name='" & c & "' type='xs:string'" & If(c = "xEvento", " minOccurs='0'", "") & "/>"
         Next
-        Return s & "</xs:sequence></xs:complexType></xs:element></xs:sequence><xs:attribute name='versao' use='required'/></xs:complexType></xs:element>" &
-            "</xs:sequence><xs:attribute name='versao' use='required'/></xs:complexType></xs:element></xs:schema>"
+        Dim pasta As String = Path.GetDirectoryName(xml)
+        File.WriteAllText(Path.Combine(pasta, xsd), s & "</xs:sequence></xs:complexType></xs:element></xs:sequence><xs:attribute name='versao' use='required'/></xs:complexType></xs:element>" &
+            "</xs:sequence><xs:attribute name='versao' use='required'/></xs:complexType></xs:element></xs:schema>")
+        Return pasta
     End Function
 
     <Fact>
@@ -104,9 +107,7 @@ Public Class EventosTests
     Public Sub Exportar_CCe_NFe_MontaProcEventoDoLoteEnviado()
         Dim xml As String = Arquivo(Chave & "_CCe.xml", "<?xml version=""1.0"" encoding=""UTF-8"" ?><envEvento xmlns=""" & NsNFe &
                                     """ versao=""1.00""><idLote>00000000000042</idLote>" & Evento("ID110110" & Chave & "01") & "</envEvento>")
-        Dim pasta As String = Path.GetDirectoryName(xml)
-        File.WriteAllText(Path.Combine(pasta, "procCCeNFe_v1.00.xsd"), EsquemaProc(NsNFe, "procEventoNFe", "evento", "retEvento",
-            {"tpAmb", "verAplic", "cOrgao", "cStat", "xMotivo", "chNFe", "tpEvento", "xEvento", "nSeqEvento", "dhRegEvento", "nProt"}))
+        Dim pasta As String = EsquemaProc(xml, "procCCeNFe_v1.00.xsd", NsNFe, "procEventoNFe", "evento", "retEvento", "chNFe")
         Dim log As String = Path.Combine(pasta, "log.txt")
         Dim cce As New CartaCorrecao.Ws_CartaCorrecao With {.tpAmb = "2", .verAplic = "SP_EVENTOS_1.0", .cOrgao = "35", .Cstat = "135",
             .xMotivo = "Evento registrado", .chNFe = Chave, .tpEvento = "110110", .xEvento = "Carta de Correcao", .nSeqEvento = "1",
@@ -128,9 +129,7 @@ Public Class EventosTests
         Dim chCTe As String = "35240111222333000181570010000001231000001234"
         Dim xml As String = Arquivo(chCTe & "_CCe.xml", "<?xml version=""1.0"" encoding=""UTF-8"" ?><eventoCTe xmlns=""" & NsCTe &
                                     """ versao=""2.00""><infEvento Id=""ID110110" & chCTe & "01""><chCTe>" & chCTe & "</chCTe></infEvento></eventoCTe>")
-        Dim pasta As String = Path.GetDirectoryName(xml)
-        File.WriteAllText(Path.Combine(pasta, "procEventoCTe_v2.00.xsd"), EsquemaProc(NsCTe, "procEventoCTe", "eventoCTe", "retEventoCTe",
-            {"tpAmb", "verAplic", "cOrgao", "cStat", "xMotivo", "chCTe", "tpEvento", "xEvento", "nSeqEvento", "dhRegEvento", "nProt"}))
+        Dim pasta As String = EsquemaProc(xml, "procEventoCTe_v2.00.xsd", NsCTe, "procEventoCTe", "eventoCTe", "retEventoCTe", "chCTe")
         Dim log As String = Path.Combine(pasta, "log.txt")
         Dim cce As New CartaCorrecaoCTe.Ws_CartaCorrecaoCTE With {.tpAmb = "2", .verAplic = "RS & CTe", .cOrgao = "35", .Cstat = "135",
             .xMotivo = "Evento registrado", .chCTe = chCTe, .tpEvento = "110110", .nSeqEvento = "01",
