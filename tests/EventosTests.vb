@@ -68,6 +68,8 @@ Public Class EventosTests
         Dim signed As New SignedXml(doc)
         signed.LoadXml(sig)
         Assert.Equal("#" & id, CType(signed.SignedInfo.References(0), Reference).Uri)
+        Assert.Equal(SignedXml.XmlDsigRSASHA1Url, signed.SignedInfo.SignatureMethod)
+        Assert.Equal(SignedXml.XmlDsigSHA1Url, CType(signed.SignedInfo.References(0), Reference).DigestMethod)
         Dim certificado As X509Certificate2 = CType(signed.KeyInfo.OfType(Of KeyInfoX509Data)().First().Certificates(0), X509Certificate2)
         Assert.Equal(New X509Certificate2(amb.CertificadoA1, Ambiente.SenhaA1).Thumbprint, certificado.Thumbprint)
         Assert.True(signed.CheckSignature(certificado, True))

@@ -147,6 +147,8 @@ Imports System.Security.Cryptography.Xml
 
                     'Adiciona a Chave a ser utilizada para assinar no documento
                     SignedXml.SigningKey = Cert.PrivateKey
+                    ' RSA-SHA1 and SHA-1, as the services require; net48's defaults are SHA-256.
+                    SignedXml.SignedInfo.SignatureMethod = SignedXml.XmlDsigRSASHA1Url
 
                     'Id do objeto a ser assinado
                     Dim reference As Reference
@@ -178,6 +180,7 @@ Imports System.Security.Cryptography.Xml
                     reference.AddTransform(xmlDSigC14NTransform)
 
                     'Adiciona a referencia a ser assinada
+                    reference.DigestMethod = SignedXml.XmlDsigSHA1Url
                     SignedXml.AddReference(reference)
 
                     'Cria a informação do Certificado a ser assinado
