@@ -1,19 +1,28 @@
 Imports System.Diagnostics
+Imports System.Net
 
 ''' <summary>
-''' Shared fixture: a folder of its own and the A1 test certificate, made with openssl in the
-''' PKCS#12 form that Mono reads, valid for years.
+''' Shared fixture: a folder of its own, the A1 test certificate, made with openssl in the
+''' PKCS#12 form that Mono reads, valid for years, and the tax-authority stand-in
+''' (stubs/SefazStandIn) that the jobs reach through the proxy setting.
 ''' </summary>
 Public Class Ambiente
+    Implements IDisposable
+
     Public Const SenhaA1 As String = "1234"
     Public ReadOnly Pasta As String
     Public ReadOnly CertificadoA1 As String
+    Private ReadOnly StandIn As New SefazStandIn.Servidor
 
     Public Sub New()
         Pasta = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "nfe-testes-" & Guid.NewGuid().ToString("N"))).FullName
         CertificadoA1 = Path.Combine(Pasta, "a1.pfx")
         Openssl("req -x509 -newkey rsa:2048 -nodes -keyout a1.key -out a1.crt -days 3650 -subj ""/CN=EMPRESA TESTE:11222333000181"" -addext keyUsage=digitalSignature")
         Openssl("pkcs12 -export -in a1.crt -inkey a1.key -out a1.pfx -passout pass:" & SenhaA1 & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+        ' The fixture, not the libraries, sends every request to the stand-in and accepts its
+        ' self-signed certificate.
+        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & StandIn.Start(0))
+        ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) True
     End Sub
 
     Public Sub Openssl(ByVal Argumentos As String)
@@ -29,6 +38,12 @@ Public Class Ambiente
     Public Function NovaPasta() As String
         Return Directory.CreateDirectory(Path.Combine(Pasta, Guid.NewGuid().ToString("N"))).FullName
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StandIn.Stop()
+        WebRequest.DefaultWebProxy = Nothing
+        ServicePointManager.ServerCertificateValidationCallback = Nothing
+    End Sub
 End Class
 
 <CollectionDefinition("Ambiente")>

@@ -107,7 +107,7 @@ Public Class WS_NFCeConsultaCSC
                 XStoreMy.Open(OpenFlags.OpenExistingOnly)
                 Dim xcollection As X509Certificate2Collection = XStoreMy.Certificates
 
-                xcollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                xcollection = xcollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
                 Dim collection1 As X509Certificate2Collection = xcollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
