@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports System.Net
 
 ''' <summary>
@@ -26,12 +25,7 @@ Public Class Ambiente
     End Sub
 
     Public Sub Openssl(ByVal Argumentos As String)
-        Dim info As New ProcessStartInfo("openssl", Argumentos) With {.WorkingDirectory = Pasta, .UseShellExecute = False, .RedirectStandardError = True}
-        Using p As Process = Process.Start(info)
-            Dim erro As String = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            If p.ExitCode <> 0 Then Throw New InvalidOperationException("openssl " & Argumentos & ": " & erro)
-        End Using
+        SefazStandIn.Servidor.Openssl(Pasta, Argumentos)
     End Sub
 
     ''' <summary>A new empty folder for one test.</summary>

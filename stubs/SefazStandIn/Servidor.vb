@@ -67,7 +67,8 @@ Public Class Servidor
         End Try
     End Function
 
-    Private Shared Sub Openssl(ByVal Pasta As String, ByVal Argumentos As String)
+    ''' <summary>Runs openssl in Pasta; throws with its error text when it fails. The test fixture uses it too.</summary>
+    Public Shared Sub Openssl(ByVal Pasta As String, ByVal Argumentos As String)
         Dim info As New ProcessStartInfo("openssl", Argumentos) With {.WorkingDirectory = Pasta, .UseShellExecute = False, .RedirectStandardError = True}
         Using p As Process = Process.Start(info)
             Dim erro As String = p.StandardError.ReadToEnd()
