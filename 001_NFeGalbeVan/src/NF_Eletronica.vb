@@ -331,6 +331,9 @@ Public Class NF_Eletronica
                     Linha = 114
                     Linha = 115
                     Linha = 116
+                    ' RSA-SHA1 and SHA-1, as the services require; net48's defaults are SHA-256.
+                    xmlReference.DigestMethod = System.Security.Cryptography.Xml.SignedXml.XmlDsigSHA1Url
+                    signedXml.SignedInfo.SignatureMethod = System.Security.Cryptography.Xml.SignedXml.XmlDsigRSASHA1Url
                     signedXml.AddReference(xmlReference)
 
                     'adiciona as informações da chave publica do certificado digital
@@ -353,8 +356,6 @@ Public Class NF_Eletronica
                     'efetua assinatura
                     Linha = 127
                     Linha = 128
-                    ' The digest and signature algorithms are the SignedXml defaults, since none
-                    ' is set here.
                     signedXml.ComputeSignature()
 
                     'recebe o elemento de assinatura
