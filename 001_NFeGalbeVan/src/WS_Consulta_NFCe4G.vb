@@ -187,7 +187,7 @@ Public Class WS_Consulta_NFCe4G
                 Dim collection1 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
                 ' Only certificates with the DigitalSignature key usage are offered in the dialog
                 ' or matched by name.
-                Dim collection2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim collection2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 ' This opens a Windows selection dialog, so the empty-name path needs an
                 ' interactive desktop session.
                 If NomeCertificado_A3 = "" Then

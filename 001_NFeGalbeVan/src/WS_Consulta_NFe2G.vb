@@ -204,7 +204,7 @@ Imports System.Text
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim smartCardCollection As X509Certificate2Collection = store.Certificates
-                smartCardCollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                smartCardCollection = smartCardCollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                 ' Only certificates whose key usage includes digital signature are offered in the
                 ' dialog or matched by name.
                 Dim signingCertificates As X509Certificate2Collection = smartCardCollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)

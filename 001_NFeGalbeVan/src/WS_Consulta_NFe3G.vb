@@ -229,7 +229,7 @@ Public Class WS_Consulta_NFe3G
                 ' personal store when it does not exist.
                 X509Store.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
                 Dim X509Certs As Security.Cryptography.X509Certificates.X509Certificate2Collection = X509Store.Certificates
-                X509Certs.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
+                X509Certs = X509Certs.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
                 ' Only certificates whose key usage includes DigitalSignature are offered or
                 ' matched below.
                 Dim collection As Security.Cryptography.X509Certificates.X509Certificate2Collection = X509Certs.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)

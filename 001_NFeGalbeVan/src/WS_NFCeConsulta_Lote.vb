@@ -121,9 +121,9 @@ Public Class WS_NFCeConsulta_Lote
                 osstore.Open(OpenFlags.OpenExistingOnly)
 
                 Dim Certificados As X509Certificate2Collection = osstore.Certificates
-                Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                ' The list offered or searched below holds the store certificates that have
-                ' digital signature key usage.
+                Certificados = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                ' The list offered or searched below holds the store certificates valid now that
+                ' have digital signature key usage.
                 Dim osCertCollectionSEF As X509Certificate2Collection = Certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens the selection dialog, which allows one certificate.

@@ -90,7 +90,7 @@ Public Class WS_NFCeConsulta_Lote4G
 
                     ' Opção 1. Carrega certificado válido publicado pelo Windows
                     Dim collection As X509Certificate2Collection = CType(x509Store.Certificates, X509Certificate2Collection)
-                    collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                    collection = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                     ' Only certificates whose key usage includes digital signature are offered or
                     ' matched.
                     Dim collection2 As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
