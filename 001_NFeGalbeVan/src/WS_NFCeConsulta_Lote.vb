@@ -428,9 +428,9 @@ Public Class WS_NFCeConsulta_Lote
             sRetornoWS = sRetornoWS.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
             ' The children lose their own namespace declarations and are wrapped in one root that
             ' declares the namespace once. For example, "<tpAmb>2</tpAmb><cStat>…</cStat>" becomes
-            ' "<retConsReciNFe versao="2.00"
+            ' "<retConsReciNFe versao="3.10"
             ' xmlns="…"><tpAmb>2</tpAmb><cStat>…</cStat></retConsReciNFe>".
-            sRetornoWS = "<retConsReciNFe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & sRetornoWS
+            sRetornoWS = "<retConsReciNFe versao=""3.10"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & sRetornoWS
 
             sRetornoWS = sRetornoWS & "</retConsReciNFe>"
 
