@@ -1,0 +1,246 @@
+Imports NFe_GalbeVan
+Imports NFe_GalbeVan.MyEnum
+
+''' <summary>
+''' The query jobs of part 001 through the stand-in: by access key, by receipt and in the taxpayer
+''' registry. Keys end in their modulo-11 check digit; the stand-in refuses a wrong one.
+''' </summary>
+<Collection("Ambiente")>
+Public Class ConsultasTests
+    Private ReadOnly Amb As Ambiente
+    Private Const ChaveRS As String = "43240511222333000181550010000001231000001234"
+    Private Const Homolog As TP_Ambiente = TP_Ambiente.Homologacao
+
+    Public Sub New(ByVal Amb As Ambiente)
+        Me.Amb = Amb
+    End Sub
+
+    Private Function Chama(ByVal ws As Object, ByVal UF As C_UF, ByVal ChaveOuRecibo As String) As Boolean
+        Return ws.Consulta(UF, ChaveOuRecibo, Homolog, TipoCertificado.A1, Amb.CertificadoA1, Ambiente.SenhaA1, "", False)
+    End Function
+
+    ''' <summary>A key query that found the NF-e authorised: the result properties and the wrapped reply.</summary>
+    Private Sub Autorizada(ByVal ws As Object, ByVal Versao As String, ByVal Chave As String)
+        Assert.Equal("100", ws.Cstat)
+        Assert.Equal("2", ws.strAmbiente)
+        Assert.Equal("Autorizado o uso da NF-e", ws.Motivo)
+        Assert.StartsWith("<retConsSitNFe versao=""" & Versao & """ xmlns=""http://www.portalfiscal.inf.br/nfe""><tpAmb>2</tpAmb>", ws.MsgRetorno)
+        Assert.Matches("<protNFe versao=""" & Versao & """><infProt Id=""ID\d{15}""><tpAmb>2</tpAmb>.*<chNFe>" & Chave & "</chNFe>", ws.MsgRetorno)
+        Assert.Equal("", ws.Evento_Retorno)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaNFe1G_DevolveARespostaDaChave()
+        Dim ws As New WS_Consulta_NFE
+        Assert.True(Chama(ws, C_UF.RS, ChaveRS), ws.MsgErro)
+        Assert.Equal("100", ws.Cstat)
+        Assert.Equal("2", ws.strAmbiente)
+        Assert.StartsWith("<retConsSitNFe versao=""1.07"" xmlns=""http://www.portalfiscal.inf.br/nfe""><tpAmb>2</tpAmb>", ws.MsgRetorno)
+        Assert.Contains("<chNFe>" & ChaveRS & "</chNFe><protNFe versao=""1.07"">", ws.MsgRetorno)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaNFe2G_DevolveANotaAutorizada()
+        Dim ws As New WS_Consulta_NFe2G
+        Dim chave As String = "35240511222333000181550010000001231000001232"
+        Assert.True(Chama(ws, C_UF.SP, chave), ws.MsgErro)
+        Autorizada(ws, "2.01", chave)
+        Assert.Equal("<consSitNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""2.01""><tpAmb>2</tpAmb><xServ>CONSULTAR</xServ><chNFe>" & chave & "</chNFe></consSitNFe>",
+                     ws.XML_Envio.Substring(ws.XML_Envio.IndexOf("<consSitNFe")))
+    End Sub
+
+    ''' <summary>BA has its own SOAP 1.1 service, PR its NfeConsulta3, the others NfeConsulta2.</summary>
+    <Fact>
+    Public Sub ConsultaNFe3G_UsaOServicoDaUF()
+        For Each caso In {(C_UF.BA, "29240511222333000181550010000001231000001235"),
+                          (C_UF.PR, "41240511222333000181550010000001231000001230"),
+                          (C_UF.MG, "31240511222333000181550010000001231000001233")}
+            Dim ws As New WS_Consulta_NFe3G
+            Assert.True(Chama(ws, caso.Item1, caso.Item2), caso.Item1.ToString() & ": " & ws.MsgErro)
+            Autorizada(ws, "3.10", caso.Item2)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaNFe4G_DevolveANotaAutorizada()
+        Dim ws As New WS_Consulta_NFe4G
+        Dim chave As String = "31240511222333000181550010000001231000001233"
+        Assert.True(Chama(ws, C_UF.MG, chave), ws.MsgErro)
+        Autorizada(ws, "4.00", chave)
+    End Sub
+
+    ''' <summary>
+    ''' A wrong check digit is refused by the service (236, no protocol); a key too short to hold
+    ''' the series is refused by the job before it sends anything.
+    ''' </summary>
+    <Fact>
+    Public Sub ConsultaChave_Invalida()
+        Dim ws As New WS_Consulta_NFe4G
+        Assert.True(Chama(ws, C_UF.SC_SVRS, "42240511222333000181550010000001231000001231"), ws.MsgErro)
+        Assert.Equal("236", ws.Cstat)
+        Assert.Contains("digito verificador", ws.Motivo)
+        Assert.DoesNotContain("<protNFe", ws.MsgRetorno)
+
+        Dim ws3 As New WS_Consulta_NFe3G
+        Assert.False(Chama(ws3, C_UF.RS, "4324051122"))
+        Assert.NotEmpty(ws3.MsgErro)
+        Assert.Null(ws3.MsgRetorno)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaNFCe_DevolveANotaAutorizada()
+        Dim ws As New WS_Consulta_NFCe
+        Dim chave As String = "43240511222333000181650010000001231000001237"
+        Assert.True(Chama(ws, C_UF.RS, chave), ws.MsgErro)
+        Autorizada(ws, "3.10", chave)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaNFCe4G_DevolveANotaAutorizada()
+        Dim ws As New WS_Consulta_NFCe4G
+        Dim chave As String = "41240511222333000181650010000001231000001232"
+        Assert.True(Chama(ws, C_UF.PR, chave), ws.MsgErro)
+        Autorizada(ws, "4.00", chave)
+    End Sub
+
+    ''' <summary>A receipt query that found the batch processed (104) with the protocol of its NF-e.</summary>
+    Private Sub LoteProcessado(ByVal ws As Object, ByVal Versao As String, ByVal Recibo As String)
+        Assert.Equal("104", ws.Cstat)
+        Assert.Equal("2", ws.strAmbiente)
+        Assert.StartsWith("<retConsReciNFe versao=""" & Versao & """ xmlns=""http://www.portalfiscal.inf.br/nfe""><tpAmb>2</tpAmb>", ws.MsgRetorno)
+        Assert.Contains("<nRec>" & Recibo & "</nRec>", ws.MsgRetorno)
+        Assert.Matches("<protNFe versao=""" & Versao & """><infProt Id=""ID\d{15}""><tpAmb>2</tpAmb>.*<chNFe>" & Recibo.Substring(0, 2) & "\d{42}</chNFe>.*<cStat>100</cStat>", ws.MsgRetorno)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaLote2G_DevolveOLoteProcessado()
+        Dim ws As New WS_NfeConsulta_Lote2G
+        Assert.True(Chama(ws, C_UF.RS, "431000000012345"), ws.MsgErro)
+        LoteProcessado(ws, "2.00", "431000000012345")
+    End Sub
+
+    ''' <summary>PR has its NfeRetAutorizacao3 (nfeRetAutorizacao), MT and the others NfeRetAutorizacao.</summary>
+    <Fact>
+    Public Sub ConsultaLote3G_UsaOServicoDaUF()
+        For Each caso In {(C_UF.PR, "411000000012345"), (C_UF.MT, "511000000012345"), (C_UF.SC_SVRS, "421000000012345")}
+            Dim ws As New WS_NFeConsulta_Lote3G
+            Assert.True(Chama(ws, caso.Item1, caso.Item2), caso.Item1.ToString() & ": " & ws.MsgErro)
+            LoteProcessado(ws, "3.10", caso.Item2)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaLote4G_DevolveOLoteProcessado()
+        Dim ws As New WS_NFeConsulta_Lote4G
+        Assert.True(Chama(ws, C_UF.MS, "501000000012345"), ws.MsgErro)
+        LoteProcessado(ws, "4.00", "501000000012345")
+    End Sub
+
+    ''' <summary>PR has its NfeRetAutorizacao3; the others reach NfeRetAutorizacao through NfeRetRecepcao2.</summary>
+    <Fact>
+    Public Sub ConsultaLoteNFCe_UsaOServicoDaUF()
+        For Each caso In {(C_UF.PR, "411000000054321"), (C_UF.RS, "431000000054321")}
+            Dim ws As New WS_NFCeConsulta_Lote
+            Assert.True(Chama(ws, caso.Item1, caso.Item2), caso.Item1.ToString() & ": " & ws.MsgErro)
+            LoteProcessado(ws, "3.10", caso.Item2)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaLoteNFCe4G_DevolveOLoteProcessado()
+        Dim ws As New WS_NFCeConsulta_Lote4G
+        Assert.True(Chama(ws, C_UF.SP, "351000000054321"), ws.MsgErro)
+        LoteProcessado(ws, "4.00", "351000000054321")
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaLote_ReciboSem15Caracteres()
+        For Each ws As Object In {New WS_NfeConsulta_Lote2G, New WS_NFeConsulta_Lote3G, New WS_NFeConsulta_Lote4G, New WS_NFCeConsulta_Lote, New WS_NFCeConsulta_Lote4G}
+            Assert.False(Chama(ws, C_UF.RS, "43100000001234"))
+            Assert.Equal("Número do Lote é Inválido", ws.MsgErro)
+            Assert.Null(ws.MsgRetorno)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Consulta_CertificadoInexistente()
+        Dim arquivo As String = Path.Combine(Amb.NovaPasta(), "nao-existe.pfx")
+        For Each caso In {(CObj(New WS_Consulta_NFe2G), ChaveRS), (CObj(New WS_Consulta_NFe4G), ChaveRS), (CObj(New WS_NFeConsulta_Lote4G), "431000000012345")}
+            Dim ws As Object = caso.Item1
+            Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A1, arquivo, Ambiente.SenhaA1, "", False))
+            Assert.Equal("Arquivo de Certificado não Encontrado (" & arquivo & ")", ws.MsgErro)
+            Assert.Null(ws.MsgRetorno)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' An A3 certificate is looked up in the user's MY store by its subject. One out of its validity
+    ''' is not among those offered, so the job refuses it by name before any call; one in it is found
+    ''' (Mono's store keeps no private key, so that call then fails at the TLS handshake).
+    ''' </summary>
+    <Fact>
+    Public Sub ConsultaA3_SoCertificadoNoPrazo()
+        File.WriteAllText(Path.Combine(Amb.Pasta, "a3.ext"), "keyUsage=digitalSignature")
+        Amb.Openssl("req -x509 -newkey rsa:2048 -nodes -keyout a3ok.key -out a3ok.crt -days 3650 -subj ""/CN=A3 NO PRAZO"" -addext keyUsage=digitalSignature")
+        Amb.Openssl("req -new -newkey rsa:2048 -nodes -keyout a3venc.key -out a3venc.csr -subj ""/CN=A3 VENCIDO""")
+        Amb.Openssl("x509 -req -in a3venc.csr -signkey a3venc.key -out a3venc.crt -days -1 -extfile a3.ext")
+        Dim certs = {"a3ok.crt", "a3venc.crt"}.Select(Function(f) New Security.Cryptography.X509Certificates.X509Certificate2(Path.Combine(Amb.Pasta, f))).ToList()
+        Dim store As New Security.Cryptography.X509Certificates.X509Store("MY", Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
+        store.Open(Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
+        Try
+            certs.ForEach(AddressOf store.Add)
+            Dim invalido As String = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & "CN=A3 VENCIDO" & vbCrLf & "**//" & vbCrLf & "É Inválido"
+            For Each caso In {(CObj(New WS_Consulta_NFe2G), ChaveRS), (CObj(New WS_Consulta_NFe3G), ChaveRS), (CObj(New WS_Consulta_NFCe4G), ChaveRS),
+                              (CObj(New WS_NFCeConsulta_Lote), "431000000012345"), (CObj(New WS_NFCeConsulta_Lote4G), "431000000012345")}
+                Dim ws As Object = caso.Item1
+                Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", "CN=A3 VENCIDO", False))
+                Assert.Equal(invalido, ws.MsgErro)
+                Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", "CN=A3 NO PRAZO", False))
+                Assert.DoesNotContain("É Inválido", ws.MsgErro)
+            Next
+        Finally
+            certs.ForEach(AddressOf store.Remove)
+            store.Close()
+        End Try
+    End Sub
+
+    Private Function Cadastro(ByVal UF As C_UF, ByVal Tipo As T_DOC, ByVal Numero As String) As INfeConsultaCadastro2
+        Dim ws As INfeConsultaCadastro2 = New WS_NfeConsultaCadastro2
+        Assert.True(ws.ConsultaCadastro(UF, Tipo, Numero, TipoCertificado.A1, Amb.CertificadoA1, Ambiente.SenhaA1, ""), ws.MsgErro)
+        Return ws
+    End Function
+
+    ''' <summary>CE has its own proxy; the CNPJ is sent without its mask.</summary>
+    <Fact>
+    Public Sub ConsultaCadastro_PorCnpj_PreencheOContribuinte()
+        Dim ws As INfeConsultaCadastro2 = Cadastro(C_UF.CE, T_DOC.CNPJ, "44.555.666/0001-03")
+        Assert.Equal("111", ws.Cstat)
+        Assert.Equal("Consulta cadastro com uma ocorrencia", ws.xMotivo)
+        Assert.StartsWith("<?xml version=""1.0"" encoding=""ISO-8859-1"" ?><retConsCad versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe""><infCons>", ws.MsgRetorno)
+        Assert.Equal({"061234567", "44555666000103", "CE", "1", "1", "4", "DISTRIBUIDORA NORDESTE LTDA", "DISTRINOR", "NORMAL", "4639701", "2012-09-20", "2012-09-20"},
+                     {ws.IE, ws.CNPJ, ws.UF, ws.cSit, ws.indCredNFe, ws.indCredCTe, ws.xNome, ws.xFant, ws.xRegApur, ws.CNAE, ws.dIniAtiv, ws.dUltSit})
+        Assert.Equal({"AVENIDA SANTOS DUMONT", "3131", "LOJA 5", "ALDEOTA", "2304400", "FORTALEZA", "60150161"},
+                     {ws.xLgr, ws.nro, ws.xCpl, ws.xBairro, ws.cMun, ws.xMun, ws.CEP})
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaCadastro_PorIEECpf()
+        Dim ws As INfeConsultaCadastro2 = Cadastro(C_UF.BA, T_DOC.IE, "123.456.789")
+        Assert.Equal("111", ws.Cstat)
+        Assert.Equal("11222333000181", ws.CNPJ)
+        Assert.Equal("SALVADOR", ws.xMun)
+        ws = Cadastro(C_UF.MT, T_DOC.CPF, "123.456.789-09")
+        Assert.Equal("111", ws.Cstat)
+        Assert.Equal("JOAO DA SILVA PRODUTOR RURAL", ws.xNome)
+        Assert.Equal("133000111", ws.IE)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaCadastro_ContribuinteNaoEncontrado()
+        Dim ws As INfeConsultaCadastro2 = Cadastro(C_UF.SP, T_DOC.CNPJ, "11222333000181")
+        Assert.Equal("259", ws.Cstat)
+        Assert.Equal("Rejeicao: CNPJ da consulta nao cadastrado como contribuinte na UF", ws.xMotivo)
+        Assert.Equal("", ws.xNome)
+        Assert.Equal("", ws.CNPJ)
+    End Sub
+End Class
