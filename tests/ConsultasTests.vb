@@ -176,7 +176,7 @@ Public Class ConsultasTests
     ''' <summary>
     ''' An A3 certificate is looked up in the user's MY store by its subject. One out of its validity
     ''' is not among those offered, so the job refuses it by name before any call; one in it is found
-    ''' (Mono's store keeps no private key, so that call then fails at the TLS handshake).
+    ''' and the job goes on to the call (whose outcome depends on Mono's store, which keeps no key).
     ''' </summary>
     <Fact>
     Public Sub ConsultaA3_SoCertificadoNoPrazo()
@@ -193,10 +193,10 @@ Public Class ConsultasTests
             For Each caso In {(CObj(New WS_Consulta_NFe2G), ChaveRS), (CObj(New WS_Consulta_NFe3G), ChaveRS), (CObj(New WS_Consulta_NFCe4G), ChaveRS),
                               (CObj(New WS_NFCeConsulta_Lote), "431000000012345"), (CObj(New WS_NFCeConsulta_Lote4G), "431000000012345")}
                 Dim ws As Object = caso.Item1
+                ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", "CN=A3 NO PRAZO", False)
+                Assert.DoesNotContain("É Inválido", If(ws.MsgErro, ""))
                 Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", "CN=A3 VENCIDO", False))
                 Assert.Equal(invalido, ws.MsgErro)
-                Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", "CN=A3 NO PRAZO", False))
-                Assert.DoesNotContain("É Inválido", ws.MsgErro)
             Next
         Finally
             certs.ForEach(AddressOf store.Remove)
