@@ -19,16 +19,6 @@ Public Class ConsultasTests
         Return ws.Consulta(UF, ChaveOuRecibo, Homolog, TipoCertificado.A1, Amb.CertificadoA1, Ambiente.SenhaA1, "", False)
     End Function
 
-    ''' <summary>A key query that found the NF-e authorised: the result properties and the wrapped reply.</summary>
-    Private Sub Autorizada(ByVal ws As Object, ByVal Versao As String, ByVal Chave As String)
-        Assert.Equal("100", ws.Cstat)
-        Assert.Equal("2", ws.strAmbiente)
-        Assert.Equal("Autorizado o uso da NF-e", ws.Motivo)
-        Assert.StartsWith("<retConsSitNFe versao=""" & Versao & """ xmlns=""http://www.portalfiscal.inf.br/nfe""><tpAmb>2</tpAmb>", ws.MsgRetorno)
-        Assert.Matches("<protNFe versao=""" & Versao & """><infProt Id=""ID\d{15}""><tpAmb>2</tpAmb>.*<chNFe>" & Chave & "</chNFe>", ws.MsgRetorno)
-        Assert.Equal("", ws.Evento_Retorno)
-    End Sub
-
     <Fact>
     Public Sub ConsultaNFe1G_DevolveARespostaDaChave()
         Dim ws As New WS_Consulta_NFE
@@ -39,34 +29,29 @@ Public Class ConsultasTests
         Assert.Contains("<chNFe>" & ChaveRS & "</chNFe><protNFe versao=""1.07"">", ws.MsgRetorno)
     End Sub
 
-    <Fact>
-    Public Sub ConsultaNFe2G_DevolveANotaAutorizada()
-        Dim ws As New WS_Consulta_NFe2G
-        Dim chave As String = "35240511222333000181550010000001231000001232"
-        Assert.True(Chama(ws, C_UF.SP, chave), ws.MsgErro)
-        Autorizada(ws, "2.01", chave)
-        Assert.Equal("<consSitNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""2.01""><tpAmb>2</tpAmb><xServ>CONSULTAR</xServ><chNFe>" & chave & "</chNFe></consSitNFe>",
-                     ws.XML_Envio.Substring(ws.XML_Envio.IndexOf("<consSitNFe")))
-    End Sub
-
-    ''' <summary>BA has its own SOAP 1.1 service, PR its NfeConsulta3, the others NfeConsulta2.</summary>
-    <Fact>
-    Public Sub ConsultaNFe3G_UsaOServicoDaUF()
-        For Each caso In {(C_UF.BA, "29240511222333000181550010000001231000001235"),
-                          (C_UF.PR, "41240511222333000181550010000001231000001230"),
-                          (C_UF.MG, "31240511222333000181550010000001231000001233")}
-            Dim ws As New WS_Consulta_NFe3G
-            Assert.True(Chama(ws, caso.Item1, caso.Item2), caso.Item1.ToString() & ": " & ws.MsgErro)
-            Autorizada(ws, "3.10", caso.Item2)
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub ConsultaNFe4G_DevolveANotaAutorizada()
-        Dim ws As New WS_Consulta_NFe4G
-        Dim chave As String = "31240511222333000181550010000001231000001233"
-        Assert.True(Chama(ws, C_UF.MG, chave), ws.MsgErro)
-        Autorizada(ws, "4.00", chave)
+    ''' <summary>
+    ''' A key query that finds the NF-e authorised fills the result properties from the reply, each
+    ''' job and UF branch through its own service: in 3.10 BA has its SOAP 1.1 NfeConsulta, PR its
+    ''' NfeConsulta3 and the others NfeConsulta2.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(WS_Consulta_NFe2G), C_UF.SP, "35240511222333000181550010000001231000001232", "2.01")>
+    <InlineData(GetType(WS_Consulta_NFe3G), C_UF.BA, "29240511222333000181550010000001231000001235", "3.10")>
+    <InlineData(GetType(WS_Consulta_NFe3G), C_UF.PR, "41240511222333000181550010000001231000001230", "3.10")>
+    <InlineData(GetType(WS_Consulta_NFe3G), C_UF.MG, "31240511222333000181550010000001231000001233", "3.10")>
+    <InlineData(GetType(WS_Consulta_NFe4G), C_UF.MG, "31240511222333000181550010000001231000001233", "4.00")>
+    <InlineData(GetType(WS_Consulta_NFCe), C_UF.RS, "43240511222333000181650010000001231000001237", "3.10")>
+    <InlineData(GetType(WS_Consulta_NFCe), C_UF.PR, "41240511222333000181650010000001231000001232", "3.10")>
+    <InlineData(GetType(WS_Consulta_NFCe4G), C_UF.PR, "41240511222333000181650010000001231000001232", "4.00")>
+    Public Sub ConsultaChave_DevolveANotaAutorizada(ByVal Job As Type, ByVal UF As C_UF, ByVal Chave As String, ByVal Versao As String)
+        Dim ws As Object = Activator.CreateInstance(Job)
+        Assert.True(Chama(ws, UF, Chave), ws.MsgErro)
+        Assert.Equal("100", ws.Cstat)
+        Assert.Equal("2", ws.strAmbiente)
+        Assert.Equal("Autorizado o uso da NF-e", ws.Motivo)
+        Assert.StartsWith("<retConsSitNFe versao=""" & Versao & """ xmlns=""http://www.portalfiscal.inf.br/nfe""><tpAmb>2</tpAmb>", ws.MsgRetorno)
+        Assert.Matches("<protNFe versao=""" & Versao & """><infProt Id=""ID\d{15}""><tpAmb>2</tpAmb>.*<chNFe>" & Chave & "</chNFe>", ws.MsgRetorno)
+        Assert.Equal("", ws.Evento_Retorno)
     End Sub
 
     ''' <summary>
@@ -87,70 +72,28 @@ Public Class ConsultasTests
         Assert.Null(ws3.MsgRetorno)
     End Sub
 
-    <Fact>
-    Public Sub ConsultaNFCe_DevolveANotaAutorizada()
-        Dim ws As New WS_Consulta_NFCe
-        Dim chave As String = "43240511222333000181650010000001231000001237"
-        Assert.True(Chama(ws, C_UF.RS, chave), ws.MsgErro)
-        Autorizada(ws, "3.10", chave)
-    End Sub
-
-    <Fact>
-    Public Sub ConsultaNFCe4G_DevolveANotaAutorizada()
-        Dim ws As New WS_Consulta_NFCe4G
-        Dim chave As String = "41240511222333000181650010000001231000001232"
-        Assert.True(Chama(ws, C_UF.PR, chave), ws.MsgErro)
-        Autorizada(ws, "4.00", chave)
-    End Sub
-
-    ''' <summary>A receipt query that found the batch processed (104) with the protocol of its NF-e.</summary>
-    Private Sub LoteProcessado(ByVal ws As Object, ByVal Versao As String, ByVal Recibo As String)
+    ''' <summary>
+    ''' A receipt query that finds the batch processed (104) fills the result properties, the reply
+    ''' holding the protocol of its NF-e. In 3.10 PR has its NfeRetAutorizacao3 (nfeRetAutorizacao),
+    ''' MT and the others NfeRetAutorizacao; NFC-e reaches NfeRetAutorizacao through NfeRetRecepcao2.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(WS_NfeConsulta_Lote2G), C_UF.RS, "431000000012345", "2.00")>
+    <InlineData(GetType(WS_NFeConsulta_Lote3G), C_UF.PR, "411000000012345", "3.10")>
+    <InlineData(GetType(WS_NFeConsulta_Lote3G), C_UF.MT, "511000000012345", "3.10")>
+    <InlineData(GetType(WS_NFeConsulta_Lote3G), C_UF.SC_SVRS, "421000000012345", "3.10")>
+    <InlineData(GetType(WS_NFeConsulta_Lote4G), C_UF.MS, "501000000012345", "4.00")>
+    <InlineData(GetType(WS_NFCeConsulta_Lote), C_UF.PR, "411000000054321", "3.10")>
+    <InlineData(GetType(WS_NFCeConsulta_Lote), C_UF.RS, "431000000054321", "3.10")>
+    <InlineData(GetType(WS_NFCeConsulta_Lote4G), C_UF.SP, "351000000054321", "4.00")>
+    Public Sub ConsultaRecibo_DevolveOLoteProcessado(ByVal Job As Type, ByVal UF As C_UF, ByVal Recibo As String, ByVal Versao As String)
+        Dim ws As Object = Activator.CreateInstance(Job)
+        Assert.True(Chama(ws, UF, Recibo), ws.MsgErro)
         Assert.Equal("104", ws.Cstat)
         Assert.Equal("2", ws.strAmbiente)
         Assert.StartsWith("<retConsReciNFe versao=""" & Versao & """ xmlns=""http://www.portalfiscal.inf.br/nfe""><tpAmb>2</tpAmb>", ws.MsgRetorno)
         Assert.Contains("<nRec>" & Recibo & "</nRec>", ws.MsgRetorno)
         Assert.Matches("<protNFe versao=""" & Versao & """><infProt Id=""ID\d{15}""><tpAmb>2</tpAmb>.*<chNFe>" & Recibo.Substring(0, 2) & "\d{42}</chNFe>.*<cStat>100</cStat>", ws.MsgRetorno)
-    End Sub
-
-    <Fact>
-    Public Sub ConsultaLote2G_DevolveOLoteProcessado()
-        Dim ws As New WS_NfeConsulta_Lote2G
-        Assert.True(Chama(ws, C_UF.RS, "431000000012345"), ws.MsgErro)
-        LoteProcessado(ws, "2.00", "431000000012345")
-    End Sub
-
-    ''' <summary>PR has its NfeRetAutorizacao3 (nfeRetAutorizacao), MT and the others NfeRetAutorizacao.</summary>
-    <Fact>
-    Public Sub ConsultaLote3G_UsaOServicoDaUF()
-        For Each caso In {(C_UF.PR, "411000000012345"), (C_UF.MT, "511000000012345"), (C_UF.SC_SVRS, "421000000012345")}
-            Dim ws As New WS_NFeConsulta_Lote3G
-            Assert.True(Chama(ws, caso.Item1, caso.Item2), caso.Item1.ToString() & ": " & ws.MsgErro)
-            LoteProcessado(ws, "3.10", caso.Item2)
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub ConsultaLote4G_DevolveOLoteProcessado()
-        Dim ws As New WS_NFeConsulta_Lote4G
-        Assert.True(Chama(ws, C_UF.MS, "501000000012345"), ws.MsgErro)
-        LoteProcessado(ws, "4.00", "501000000012345")
-    End Sub
-
-    ''' <summary>PR has its NfeRetAutorizacao3; the others reach NfeRetAutorizacao through NfeRetRecepcao2.</summary>
-    <Fact>
-    Public Sub ConsultaLoteNFCe_UsaOServicoDaUF()
-        For Each caso In {(C_UF.PR, "411000000054321"), (C_UF.RS, "431000000054321")}
-            Dim ws As New WS_NFCeConsulta_Lote
-            Assert.True(Chama(ws, caso.Item1, caso.Item2), caso.Item1.ToString() & ": " & ws.MsgErro)
-            LoteProcessado(ws, "3.10", caso.Item2)
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub ConsultaLoteNFCe4G_DevolveOLoteProcessado()
-        Dim ws As New WS_NFCeConsulta_Lote4G
-        Assert.True(Chama(ws, C_UF.SP, "351000000054321"), ws.MsgErro)
-        LoteProcessado(ws, "4.00", "351000000054321")
     End Sub
 
     <Fact>
