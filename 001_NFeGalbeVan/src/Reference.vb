@@ -18,3 +18,50 @@ Public Delegate Sub nfeStatusServicoNFCompletedEventHandler(ByVal sender As Obje
 ''' </summary>
 <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")>  _
 Public Delegate Sub sceRecepcaoDPECCompletedEventHandler(ByVal sender As Object, ByVal e As sceRecepcaoDPECCompletedEventArgs)
+
+<System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+ System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.ComponentModel.DesignerCategoryAttribute("code"),  _
+ System.Web.Services.WebServiceBindingAttribute(Name:="NfeStatusServicoSoap", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeStatusServico")>  _
+Public Class NfeStatusServico
+    Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
+    
+    ''' <summary>
+    ''' No endpoint and no SOAP version are set here: Url is assigned by the caller, and the
+    ''' NfeStatusServicoSoap binding uses SOAP 1.1.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New
+    End Sub
+    
+    ''' <summary>
+    ''' With the wrapped style, both strings are child elements of an nfeStatusServicoNF element,
+    ''' so the XML inside them travels as escaped text.
+    ''' </summary>
+    <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/nfe/wsdl/NfeStatusServico/nfeStatusServicoNF", RequestNamespace:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeStatusServico", ResponseNamespace:="http://www.portalfiscal.inf.br/nfe/wsdl/NfeStatusServico", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+    Public Function nfeStatusServicoNF(ByVal nfeCabecMsg As String, ByVal nfeDadosMsg As String) As String
+        Dim results() As Object = Me.Invoke("nfeStatusServicoNF", New Object() {nfeCabecMsg, nfeDadosMsg})
+        Return CType(results(0),String)
+    End Function
+End Class
+
+<System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
+ System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.ComponentModel.DesignerCategoryAttribute("code")>  _
+Public Class nfeStatusServicoNFCompletedEventArgs
+    Inherits System.ComponentModel.AsyncCompletedEventArgs
+    
+    Private results() As Object
+    
+    Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+        MyBase.New(exception, cancelled, userState)
+        Me.results = results
+    End Sub
+    
+    Public ReadOnly Property Result() As String
+        Get
+            Me.RaiseExceptionIfNecessary
+            Return CType(Me.results(0),String)
+        End Get
+    End Property
+End Class

@@ -162,7 +162,7 @@ Public Class WS_NfeStatus2G
                 ' MsgErro.
                 X509Store.Open(OpenFlags.OpenExistingOnly)
                 Dim x509Certs As X509Certificate2Collection = X509Store.Certificates
-                x509Certs.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                x509Certs = x509Certs.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                 Dim x509Certsx As X509Certificate2Collection
                 x509Certsx = x509Certs.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 ' An empty name opens an interactive selection dialog, so this path needs a

@@ -158,7 +158,7 @@ Public Class WS_NfeStatus3G
                 ' OpenExistingOnly does not create the store, so a missing store throws instead.
                 cLoja.Open(OpenFlags.OpenExistingOnly)
                 Dim collection10 = DirectCast(cLoja.Certificates, X509Certificate2Collection)
-                collection10.Find(X509FindType.FindByTimeValid, DateTime.Now, False) ' Certificados com validade OK
+                collection10 = collection10.Find(X509FindType.FindByTimeValid, DateTime.Now, False) ' Certificados com validade OK
                 ' Only certificates whose key usage allows digital signatures are offered or
                 ' matched.
                 certCollection = collection10.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)   ' Apenas certificados que podem fazer assinaturas
