@@ -1,0 +1,74 @@
+Imports System.Security.Cryptography.X509Certificates
+Imports NFe_GalbeVan
+
+''' <summary>
+''' The service-status jobs through the stand-in, the certificate errors they check before any
+''' call, and the certificate check.
+''' </summary>
+<Collection("Ambiente")>
+Public Class StatusTests
+    Private ReadOnly amb As Ambiente
+    Private Const Hom As MyEnum.TP_Ambiente = MyEnum.TP_Ambiente.Homologacao
+
+    Public Sub New(ByVal amb As Ambiente)
+        Me.amb = amb
+    End Sub
+
+    ''' <summary>An A1 file (3DES PKCS#12) whose validity ended in 2021, made once.</summary>
+    Private Function CertificadoVencido() As String
+        Dim pfx As String = Path.Combine(amb.Pasta, "vencido.pfx")
+        If File.Exists(pfx) Then Return pfx
+        Dim ca As String = amb.NovaPasta()
+        File.WriteAllText(Path.Combine(ca, "index.txt"), "")
+        File.WriteAllText(Path.Combine(ca, "serial"), "01" & vbLf)
+        File.WriteAllText(Path.Combine(ca, "ca.cnf"), "[ca]" & vbLf & "default_ca = d" & vbLf & "[d]" & vbLf &
+                          "database = " & Path.Combine(ca, "index.txt") & vbLf & "new_certs_dir = " & ca & vbLf &
+                          "serial = " & Path.Combine(ca, "serial") & vbLf & "default_md = sha256" & vbLf & "policy = p" & vbLf &
+                          "[p]" & vbLf & "commonName = supplied" & vbLf)
+        amb.Openssl("req -newkey rsa:2048 -nodes -keyout vencido.key -out vencido.csr -subj ""/CN=EMPRESA VENCIDA:11222333000181""")
+        amb.Openssl("ca -batch -config """ & Path.Combine(ca, "ca.cnf") & """ -selfsign -keyfile vencido.key -in vencido.csr -out vencido.crt -startdate 20200101000000Z -enddate 20210101000000Z")
+        amb.Openssl("pkcs12 -export -in vencido.crt -inkey vencido.key -out vencido.pfx -passout pass:" & Ambiente.SenhaA1 & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+        Return pfx
+    End Function
+
+    <Fact>
+    Public Sub CertificadoRecusadoAntesDaChamada()
+        Dim inexistente As String = Path.Combine(amb.Pasta, "nao-existe.pfx")
+        Dim s2 As NFeStatus.INfeStatus2 = New NFeStatus.WS_NfeStatus2G
+        Assert.False(s2.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A1, inexistente, Ambiente.SenhaA1, "", False, True))
+        Assert.Equal("Arquivo de Certificado não Encontrado (" & inexistente & ")", s2.MsgErro)
+
+        Dim sc3 As New WS_NfceStatus3G
+        Assert.False(sc3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A1, amb.CertificadoA1, "errada", "", False, True))
+        Assert.False(String.IsNullOrEmpty(sc3.MsgErro))
+        Assert.Null(sc3.Vencimento_Certificado)
+
+        Dim s3 As New NFeStatus3G.WS_NfeStatus3G
+        Assert.False(s3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A1, CertificadoVencido(), Ambiente.SenhaA1, "", False, True))
+        Assert.StartsWith("O seu Certificado Expirou em ", s3.MsgErro)
+        Assert.Null(s3.Vencimento_Certificado)
+
+        ' Mono keeps no CurrentUser MY store until one is opened for writing.
+        Using store As New X509Store("MY", StoreLocation.CurrentUser)
+            store.Open(OpenFlags.ReadWrite)
+        End Using
+        Dim s4 As New NFeStatus4G.WS_NfeStatus4G
+        Assert.False(s4.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", "CN=NINGUEM", False, True))
+        Assert.Contains("CN=NINGUEM", s4.MsgErro)
+        Assert.EndsWith("É Inválido", s4.MsgErro)
+    End Sub
+
+    <Fact>
+    Public Sub ValidadeCertificado_DaOVencimentoERecusaVencido()
+        Dim v As New ValidadeCertificado.ValidadeCertificado
+        Assert.True(v.Verificar(TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, ""), v.MsgErro)
+        Dim esperado As Date = New X509Certificate2(amb.CertificadoA1, Ambiente.SenhaA1).NotAfter
+        Assert.Equal(esperado, CDate(v.Vencimento_Certificado))
+
+        Dim vencido As New ValidadeCertificado.ValidadeCertificado
+        Assert.False(vencido.Verificar(TipoCertificado.A1, CertificadoVencido(), Ambiente.SenhaA1, ""))
+        Assert.StartsWith("O seu Certificado Expirou em ", vencido.MsgErro)
+        Assert.Null(vencido.Vencimento_Certificado)
+    End Sub
+
+End Class
