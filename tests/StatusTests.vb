@@ -31,6 +31,56 @@ Public Class StatusTests
         Return pfx
     End Function
 
+    ''' <summary>The result properties every status job fills from the stand-in's retConsStatServ.</summary>
+    Private Sub ConfereStatus(ByVal UF As MyEnum.C_UF, ByVal Cstat As String, ByVal MsgRetorno As String, ByVal strAmbiente As String, ByVal codUF As String, ByVal tMed As String, ByVal dhRecbto As String, ByVal Vencimento As String)
+        Assert.Equal("107", Cstat)
+        Assert.Equal("Servico em Operacao", MsgRetorno)
+        Assert.Equal("2", strAmbiente)
+        Assert.Equal(CInt(UF).ToString(), codUF)
+        Assert.Equal("1", tMed)
+        Assert.Matches("^\d{2}/\d{2}/\d{4} \d{2}:\d{2}:\d{2}$", dhRecbto)
+        Assert.Equal(New X509Certificate2(amb.CertificadoA1, Ambiente.SenhaA1).GetExpirationDateString(), Vencimento)
+    End Sub
+
+    ' The 1G-3G classes read the issuer's name up to its first comma when AlertaCertificado is on;
+    ' the fixture's self-signed certificate has none, so they are called with it off.
+    <Fact>
+    Public Sub StatusServico2G_EmContingencia()
+        Dim s As NFeStatus.INfeStatus2 = New NFeStatus.WS_NfeStatus2G
+        Assert.True(s.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", True, False), s.MsgErro)
+        ConfereStatus(MyEnum.C_UF.SP, s.Cstat, s.MsgRetorno, s.strAmbiente, s.codUF, s.tMed, s.dhRecbto, s.Vencimento_Certificado)
+    End Sub
+
+    <Fact>
+    Public Sub StatusServico3G_BA()
+        Dim s As New NFeStatus3G.WS_NfeStatus3G
+        Assert.True(s.StatusServico(MyEnum.C_UF.BA, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, False), s.MsgErro)
+        ConfereStatus(MyEnum.C_UF.BA, s.Cstat, s.MsgRetorno, s.strAmbiente, s.codUF, s.tMed, s.dhRecbto, s.Vencimento_Certificado)
+    End Sub
+
+    <Fact>
+    Public Sub StatusServico4G_SVRS()
+        Dim s As New NFeStatus4G.WS_NfeStatus4G
+        Assert.True(s.StatusServico(MyEnum.C_UF.RJ_SVRS, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, True), s.MsgErro)
+        ConfereStatus(MyEnum.C_UF.RJ_SVRS, s.Cstat, s.MsgRetorno, s.strAmbiente, s.codUF, s.tMed, s.dhRecbto, s.Vencimento_Certificado)
+    End Sub
+
+    <Fact>
+    Public Sub NfceStatus3G_MT()
+        Dim s As New WS_NfceStatus3G
+        Assert.True(s.StatusServico(MyEnum.C_UF.MT, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, False), s.MsgErro)
+        ConfereStatus(MyEnum.C_UF.MT, s.Cstat, s.MsgRetorno, s.strAmbiente, s.codUF, s.tMed, s.dhRecbto, s.Vencimento_Certificado)
+        Assert.Matches("^[+-]\d{2}:\d{2}$", s.UTC)
+    End Sub
+
+    <Fact>
+    Public Sub NfceStatus4G_PR()
+        Dim s As New WS_NfceStatus4G
+        Assert.True(s.StatusServico(MyEnum.C_UF.PR, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, True), s.MsgErro)
+        ConfereStatus(MyEnum.C_UF.PR, s.Cstat, s.MsgRetorno, s.strAmbiente, s.codUF, s.tMed, s.dhRecbto, s.Vencimento_Certificado)
+        Assert.Matches("^[+-]\d{2}:\d{2}$", s.UTC)
+    End Sub
+
     <Fact>
     Public Sub CertificadoRecusadoAntesDaChamada()
         Dim inexistente As String = Path.Combine(amb.Pasta, "nao-existe.pfx")
