@@ -121,9 +121,9 @@ Public Class WS_NFCeConsulta_Lote
                 osstore.Open(OpenFlags.OpenExistingOnly)
 
                 Dim Certificados As X509Certificate2Collection = osstore.Certificates
-                Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                ' The list offered or searched below holds the store certificates that have
-                ' digital signature key usage.
+                Certificados = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                ' The list offered or searched below holds the store certificates valid now that
+                ' have digital signature key usage.
                 Dim osCertCollectionSEF As X509Certificate2Collection = Certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens the selection dialog, which allows one certificate.
@@ -428,9 +428,9 @@ Public Class WS_NFCeConsulta_Lote
             sRetornoWS = sRetornoWS.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
             ' The children lose their own namespace declarations and are wrapped in one root that
             ' declares the namespace once. For example, "<tpAmb>2</tpAmb><cStat>…</cStat>" becomes
-            ' "<retConsReciNFe versao="2.00"
+            ' "<retConsReciNFe versao="3.10"
             ' xmlns="…"><tpAmb>2</tpAmb><cStat>…</cStat></retConsReciNFe>".
-            sRetornoWS = "<retConsReciNFe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & sRetornoWS
+            sRetornoWS = "<retConsReciNFe versao=""3.10"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & sRetornoWS
 
             sRetornoWS = sRetornoWS & "</retConsReciNFe>"
 
