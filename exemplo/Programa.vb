@@ -3,13 +3,14 @@ Imports System.Net
 ''' <summary>
 ''' A calling program's part: asks each library for one job with the A1 certificate given on the
 ''' command line and prints the result properties. Run it against the stand-in (README).
-''' Uso: Exemplo.exe UF ArquivoA1.pfx Senha   (UF as a name, e.g. SP, or its code, e.g. 35)
+''' Uso: Exemplo.exe UF ArquivoA1.pfx Senha [ArquivoEvento.xml CodigoLiberacao]
+''' (UF as a name, e.g. SP, or its code, e.g. 35)
 ''' </summary>
 Module Programa
 
     Function Main(ByVal args() As String) As Integer
         If args.Length < 3 Then
-            Console.WriteLine("Uso: Exemplo.exe UF ArquivoA1.pfx Senha")
+            Console.WriteLine("Uso: Exemplo.exe UF ArquivoA1.pfx Senha [ArquivoEvento.xml CodigoLiberacao]")
             Return 2
         End If
         Dim UF As MyEnum.C_UF = CType([Enum].Parse(GetType(MyEnum.C_UF), args(0), True), MyEnum.C_UF)
@@ -18,6 +19,7 @@ Module Programa
         ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) True
 
         Dim ok As Boolean = StatusNFe(UF, args(1), args(2))
+        If args.Length >= 5 Then ok = AssinaEvento(args(3), args(1), args(2), args(4)) And ok
         Return If(ok, 0, 1)
     End Function
 
@@ -30,6 +32,17 @@ Module Programa
             Return True
         End If
         Console.WriteLine("Status NF-e: erro - " & Status.MsgErro)
+        Return False
+    End Function
+
+    ''' <summary>Part 002: signs the infEvento of an event file in place.</summary>
+    Function AssinaEvento(ByVal ArquivoEvento As String, ByVal ArquivoA1 As String, ByVal Senha As String, ByVal CodigoLiberacao As String) As Boolean
+        Dim Assinatura As New Ws_Eventos.Assinatura
+        If Assinatura.Assinar(ArquivoEvento, Ws_Eventos.TipoUri.Carta_Correcao, Ws_Eventos.TipoCertificado_CCe.A1, ArquivoA1, Senha, "", CodigoLiberacao) Then
+            Console.WriteLine("Evento assinado: " & ArquivoEvento)
+            Return True
+        End If
+        Console.WriteLine("Evento: erro - " & Assinatura.MsgErro)
         Return False
     End Function
 

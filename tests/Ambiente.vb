@@ -16,7 +16,7 @@ Public Class Ambiente
     Public Sub New()
         Pasta = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "nfe-testes-" & Guid.NewGuid().ToString("N"))).FullName
         CertificadoA1 = Path.Combine(Pasta, "a1.pfx")
-        Openssl("req -x509 -newkey rsa:2048 -nodes -keyout a1.key -out a1.crt -days 3650 -subj ""/CN=EMPRESA TESTE:11222333000181"" -addext keyUsage=digitalSignature")
+        Openssl("req -x509 -newkey rsa:2048 -nodes -keyout a1.key -out a1.crt -days 3650 -subj ""/C=BR/O=ICP-Brasil/CN=EMPRESA TESTE:11222333000181"" -addext keyUsage=digitalSignature")
         Openssl("pkcs12 -export -in a1.crt -inkey a1.key -out a1.pfx -passout pass:" & SenhaA1 & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         ' The fixture, not the libraries, sends every request to the stand-in and accepts its
         ' self-signed certificate.
