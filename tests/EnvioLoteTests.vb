@@ -68,6 +68,22 @@ Public Class EnvioLoteTests
     End Sub
 
     <Fact>
+    Public Sub EnviaDpec_LeOCnpjDeIdeDecERecusaCodigoErrado()
+        Dim ws As IDpecEnvia = New Ws_Dpec_Envia()
+        Dim dpec As String = "<envDPEC xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""1.01""><infDPEC Id=""DPEC" & CNPJ & """>" &
+                             "<ideDec><cUF>35</cUF><tpAmb>2</tpAmb><verProc>1.0</verProc><CNPJ>" & CNPJ & "</CNPJ><IE>123456789</IE></ideDec></infDPEC></envDPEC>"
+
+        Assert.False(ws.EnviaDpec(MyEnum.C_UF.SP, MyEnum.TP_Ambiente.Homologacao, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", Arquivo("dpec.xml", dpec), "123"))
+        Assert.Equal(Recusa, ws.MsgErro)
+
+        ws.MsgErro = ""
+        Dim semIdeDec As String = Arquivo("dpec.xml", dpec.Replace("ideDec", "resNFe"))
+        Assert.False(ws.EnviaDpec(MyEnum.C_UF.SP, MyEnum.TP_Ambiente.Homologacao, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", semIdeDec, "123"))
+        Assert.NotEqual("", ws.MsgErro)
+        Assert.DoesNotContain(Recusa, ws.MsgErro)
+    End Sub
+
+    <Fact>
     Public Sub GetEnderecoWsNFCe_SvrsNaPastaWsEmAmbosOsAmbientes()
         Assert.Equal("https://nfce.svrs.rs.gov.br/ws/NfeAutorizacao/NFeAutorizacao4.asmx",
                      EnderecoWSNFCe.GetEnderecoWsNFCe(MyEnum.TpServico.TpNFeAutorizacao, MyEnum.TP_Ambiente.Producao, MyEnum.C_UF.SC_SVRS, False))

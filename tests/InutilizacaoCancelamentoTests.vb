@@ -95,6 +95,8 @@ Public Class InutilizacaoCancelamentoTests
     ''' first, so a missing file fails there, and a refused code leaves the file as it was.
     ''' </summary>
     <Theory>
+    <InlineData("Cancelamento_Evento.Ws_Cancelamento_Evento")>
+    <InlineData("Ws_NFCeCancelamento")>
     <InlineData("Ws_NFCeCancelamento4G")>
     Public Sub GerarEEnviar_RecusamCodigoErrado(ByVal Classe As String)
         Dim pasta As String = amb.NovaPasta()
@@ -117,6 +119,8 @@ Public Class InutilizacaoCancelamentoTests
     End Sub
 
     <Theory>
+    <InlineData("Cancelamento_Evento.Ws_Cancelamento_Evento")>
+    <InlineData("Ws_NFCeCancelamento")>
     <InlineData("Ws_NFCeCancelamento4G")>
     Public Sub Exportar_GravaProcEventoComOEventoEORetorno(ByVal Classe As String)
         Dim arquivo As String = Path.Combine(amb.NovaPasta(), Chave & "_Canc.xml")
