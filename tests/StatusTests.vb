@@ -42,8 +42,16 @@ Public Class StatusTests
         Assert.Equal(New X509Certificate2(amb.CertificadoA1, Ambiente.SenhaA1).GetExpirationDateString(), Vencimento)
     End Sub
 
-    ' The 1G-3G classes read the issuer's name up to its first comma when AlertaCertificado is on;
-    ' the fixture's self-signed certificate has none, so they are called with it off.
+    <Fact>
+    Public Sub StatusServico1G_PE()
+        Dim s As INfeStatus = New WS_NfeStatus
+        Assert.True(s.StatusServico(MyEnum.C_UF.PE, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, True), s.MsgErro)
+        Assert.Equal("107", s.Cstat)
+        Assert.Equal("Servico em Operacao", s.MsgRetorno)
+        Assert.Equal("2", s.strAmbiente)
+        Assert.Equal(New X509Certificate2(amb.CertificadoA1, Ambiente.SenhaA1).GetExpirationDateString(), s.Vencimento_Certificado)
+    End Sub
+
     <Fact>
     Public Sub StatusServico2G_EmContingencia()
         Dim s As NFeStatus.INfeStatus2 = New NFeStatus.WS_NfeStatus2G
@@ -54,7 +62,7 @@ Public Class StatusTests
     <Fact>
     Public Sub StatusServico3G_BA()
         Dim s As New NFeStatus3G.WS_NfeStatus3G
-        Assert.True(s.StatusServico(MyEnum.C_UF.BA, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, False), s.MsgErro)
+        Assert.True(s.StatusServico(MyEnum.C_UF.BA, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, True), s.MsgErro)
         ConfereStatus(MyEnum.C_UF.BA, s.Cstat, s.MsgRetorno, s.strAmbiente, s.codUF, s.tMed, s.dhRecbto, s.Vencimento_Certificado)
     End Sub
 
@@ -68,7 +76,7 @@ Public Class StatusTests
     <Fact>
     Public Sub NfceStatus3G_MT()
         Dim s As New WS_NfceStatus3G
-        Assert.True(s.StatusServico(MyEnum.C_UF.MT, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, False), s.MsgErro)
+        Assert.True(s.StatusServico(MyEnum.C_UF.MT, Hom, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, True), s.MsgErro)
         ConfereStatus(MyEnum.C_UF.MT, s.Cstat, s.MsgRetorno, s.strAmbiente, s.codUF, s.tMed, s.dhRecbto, s.Vencimento_Certificado)
         Assert.Matches("^[+-]\d{2}:\d{2}$", s.UTC)
     End Sub
