@@ -184,8 +184,8 @@ Public Class  WS_Consulta_NFCe
                     objCab = New NFeConsulta3.nfeCabecMsg
                     Erro = False
                 Case Else
-                    objWs = New NFCeConsulta.NfeConsulta2
-                    objCab = New NFCeConsulta.nfeCabecMsg
+                    objWs = New NFeConsulta2.NfeConsulta2
+                    objCab = New NFeConsulta2.nfeCabecMsg
                     Erro = True
             End Select
 

@@ -165,7 +165,7 @@ Public Class WS_Consulta_NFCe4G
         Dim TProtocolo As TipoProtocolo = GetTipoProtocolo(UF)
         Dim inicio, Fim As Integer
 
-        Dim WS As NFe_GalbeVan.NFCeConsultaProtocolo4G.NFeConsultaProtocolo4 = New NFe_GalbeVan.NFCeConsultaProtocolo4G.NFeConsultaProtocolo4
+        Dim WS As NFe_GalbeVan.NFeConsulta4.NfeConsulta4 = New NFe_GalbeVan.NFeConsulta4.NfeConsulta4
         Try
             Dim cert As New Security.Cryptography.X509Certificates.X509Certificate2
             ' A1 loads the certificate from a file and password. A3 takes it from the current

@@ -84,12 +84,12 @@ Public Class WS_NFCeConsulta_Lote
             ' goes through the NfeRetRecepcao2 proxy. _servicoSVRS picks the method to call
             ' further down.
             If UF = MyEnum.C_UF.PR Then
-                servico = New NFCeRetRecepcao3_PR.NfeRetAutorizacao3
-                cabec = New NFCeRetRecepcao3_PR.nfeCabecMsg
+                servico = New NFeRetRecepcao_PR.NfeRetAutorizacao3
+                cabec = New NFeRetRecepcao_PR.nfeCabecMsg
                 _servicoSVRS = False
             Else
-                servico = New NFCeRetRecepcao2.NfeRetRecepcao2
-                cabec = New NFCeRetRecepcao2.nfeCabecMsg
+                servico = New NFeRetRecepcao3.NfeRetAutorizacao
+                cabec = New NFeRetRecepcao3.nfeCabecMsg
                 _servicoSVRS = True
             End If
 
@@ -419,7 +419,7 @@ Public Class WS_NFCeConsulta_Lote
             If _servicoSVRS = True Then
                 ' InnerXml gives only the children of the returned node, so the root is rebuilt
                 ' below.
-                sRetornoWS = servico.nfeRetRecepcao2(xmlGerado).InnerXml
+                sRetornoWS = servico.nfeRetAutorizacaoLote(xmlGerado).InnerXml
             Else
                 sRetornoWS = servico.nfeRetAutorizacao(xmlGerado).InnerXml
             End If

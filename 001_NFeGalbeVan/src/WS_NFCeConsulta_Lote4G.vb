@@ -64,7 +64,7 @@ Public Class WS_NFCeConsulta_Lote4G
         Dim TPServico As MyEnum.TpServico
 
         TPServico = GetTipoProtocolo(UF)
-        Dim objNFe As New NFCeRetAutorizacao4G.NFeRetAutorizacao4
+        Dim objNFe As New NFeRetRecepcao4.NFeRetAutorizacao4
 
         Dim Retorno As String
 

@@ -217,7 +217,7 @@ Public Class Ws_NFCeEnvia_Lote4G
 
         TPServico = GetTipoProtocolo(UF)
 
-        Dim objNFe As New NFCeAutorizacao4G.NFeAutorizacao4
+        Dim objNFe As New NFeRecepcao4.NFeAutorizacao4
         Try
             Dim xmlReader As New XmlTextReader(ArquivoLote)
             ' This is set before Load so that DTDs and external references in the batch file are

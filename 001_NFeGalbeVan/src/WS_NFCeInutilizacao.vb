@@ -98,8 +98,8 @@ Public Class WS_NFCeInutilizacao
                     Header = New NfeInutilizacao3.nfeCabecMsg
                     SV2 = False
                 Case Else
-                    ServicoR = New NFCeInutilizacao.NfeInutilizacao2
-                    Header = New NFCeInutilizacao.nfeCabecMsg
+                    ServicoR = New NfeInutilizacao2.NfeInutilizacao2
+                    Header = New NfeInutilizacao2.nfeCabecMsg
                     SV2 = True
             End Select
             ' The XML fields carry unpadded values ("000000015" becomes "15"), while the Id keeps

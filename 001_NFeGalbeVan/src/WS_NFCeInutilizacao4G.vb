@@ -82,7 +82,7 @@ Public Class WS_NFCeInutilizacao4G
 
         TPServico = GetTipoProtocolo(CType(UF, MyEnum.C_UF))
 
-        Dim objNFe As New NFCeInutilizacao4G.NFeInutilizacao4
+        Dim objNFe As New NfeInutilizacao4.NFeInutilizacao4
         Try
             ' The body elements take the numbers without leading zeros, so "000000005" becomes
             ' "5", while the Id keeps the padding. For that reason the Id must be built before

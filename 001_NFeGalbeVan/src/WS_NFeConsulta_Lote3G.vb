@@ -45,8 +45,8 @@ Public Class WS_NFeConsulta_Lote3G
                     oNFe = New NFeRetRecepcao_PR.NfeRetAutorizacao3
                     oCabec = New NFeRetRecepcao_PR.nfeCabecMsg
                 Case C_UF.MT And Not Contigencia
-                    oNFe = New NFeRetRecepcao_MT.NfeRetAutorizacao
-                    oCabec = New NFeRetRecepcao_MT.nfeCabecMsg
+                    oNFe = New NFeRetRecepcao3.NfeRetAutorizacao
+                    oCabec = New NFeRetRecepcao3.nfeCabecMsg
                 Case Else
                     oNFe = New NFeRetRecepcao3.NfeRetAutorizacao
                     oCabec = New NFeRetRecepcao3.nfeCabecMsg

@@ -146,8 +146,8 @@ Imports System.IO
                 Cabecalho = New NFe_GalbeVan.NfeStatusServico3.nfeCabecMsg
                 TipoOperacao = False
             Case Else
-                Servico = New NFe_GalbeVan.NFCeStatusServico2.NfceStatusServico2
-                Cabecalho = New NFe_GalbeVan.NFCeStatusServico2.nfeCabecMsg
+                Servico = New NFe_GalbeVan.NfeStatusServico2.NfeStatusServico2
+                Cabecalho = New NFe_GalbeVan.NfeStatusServico2.nfeCabecMsg
                 TipoOperacao = True
 
         End Select

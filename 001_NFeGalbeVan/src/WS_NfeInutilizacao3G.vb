@@ -82,7 +82,7 @@ Public Class WS_NfeInutilizacao3G
             Case 29
                 MyXml = New NFe_GalbeVan.NfeInutilizacao_BA.NfeInutilizacao
             Case 12, 13, 15, 16, 17, 21, 22, 24, 25, 26, 28, 31, 32, 33, 35, 42, 43, 50, 51, 52, 53, 11
-                MyXml = New NFe_GalbeVan.NfeInutilizacao_2.NfeInutilizacao2
+                MyXml = New NFe_GalbeVan.NfeInutilizacao2.NfeInutilizacao2
             Case Else
                 MyXml = New NFe_GalbeVan.NfeInutilizacao3.NfeInutilizacao3
         End Select
@@ -404,7 +404,7 @@ Public Class WS_NfeInutilizacao3G
                 Case 29
                     MyCabecMsg = New NFe_GalbeVan.NfeInutilizacao_BA.nfeCabecMsg
                 Case 12, 13, 15, 16, 17, 21, 22, 24, 25, 26, 28, 31, 32, 33, 35, 42, 43, 50, 51, 52, 53, 11
-                    MyCabecMsg = New NFe_GalbeVan.NfeInutilizacao_2.nfeCabecMsg
+                    MyCabecMsg = New NFe_GalbeVan.NfeInutilizacao2.nfeCabecMsg
                 Case Else
                     MyCabecMsg = New NFe_GalbeVan.NfeInutilizacao3.nfeCabecMsg
             End Select

@@ -207,12 +207,12 @@ Public Class Ws_NFCeEnvia_Lote
             ' for the PR class and the general one. This needs Option Strict Off.
             Select Case UF
                 Case MyEnum.C_UF.PR
-                    objWs = New NFCeAutorizacao_PR.NfeAutorizacao3
-                    objWsCab = New NFCeAutorizacao_PR.nfeCabecMsg
+                    objWs = New NFeRecepcao3_PR.NfeAutorizacao3
+                    objWsCab = New NFeRecepcao3_PR.nfeCabecMsg
                     ComponenteRS = False
                 Case Else
-                    objWs = New NFCeAutorizacao.NfeAutorizacao
-                    objWsCab = New NFCeAutorizacao.nfeCabecMsg
+                    objWs = New NFeRecepcao3.NfeAutorizacao
+                    objWsCab = New NFeRecepcao3.nfeCabecMsg
                     ComponenteRS = True
             End Select
 

@@ -15,30 +15,6 @@ Namespace NFCeConsultaProtocolo4G
     <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")>  _
     Public Delegate Sub nfeConsultaNFCompletedEventHandler(ByVal sender As Object, ByVal e As nfeConsultaNFCompletedEventArgs)
     
-    ''' <summary>
-    ''' SOAP 1.2 client of NFeConsultaProtocolo4, without header; the reply is read from
-    ''' nfeResultMsg.
-    ''' </summary>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
-     System.Diagnostics.DebuggerStepThroughAttribute(),  _
-     System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Web.Services.WebServiceBindingAttribute(Name:="NFeConsultaProtocolo4Soap12", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")>  _
-    Public Class NFeConsultaProtocolo4
-        Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
-        
-        Public Sub New()
-            MyBase.New
-            Me.SoapVersion = System.Web.Services.Protocols.SoapProtocolVersion.Soap12
-            Me.Url = "https://homologacao.nfce.sefa.pr.gov.br/nfce/NFeConsultaProtocolo4"
-        End Sub
-        
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4/nfeConsultaNF", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Bare)>  _
-        Public Function nfeConsultaNF(<System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")> ByVal nfeDadosMsg As System.Xml.XmlNode) As <System.Xml.Serialization.XmlElementAttribute("nfeResultMsg", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")> System.Xml.XmlNode
-            Dim results() As Object = Me.Invoke("nfeConsultaNF", New Object() {nfeDadosMsg})
-            Return CType(results(0),System.Xml.XmlNode)
-        End Function
-    End Class
-    
     <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
