@@ -11,6 +11,8 @@ Public Class Ambiente
     Public Const SenhaA1 As String = "1234"
     Public ReadOnly Pasta As String
     Public ReadOnly CertificadoA1 As String
+    ''' <summary>An A1 file of subject CN=EMPRESA VENCIDA whose validity ended a day ago.</summary>
+    Public ReadOnly CertificadoVencido As String
     Private ReadOnly StandIn As New SefazStandIn.Servidor
 
     Public Sub New()
@@ -18,6 +20,11 @@ Public Class Ambiente
         CertificadoA1 = Path.Combine(Pasta, "a1.pfx")
         Openssl("req -x509 -newkey rsa:2048 -nodes -keyout a1.key -out a1.crt -days 3650 -subj ""/C=BR/O=ICP-Brasil/CN=EMPRESA TESTE:11222333000181"" -addext keyUsage=digitalSignature")
         Openssl("pkcs12 -export -in a1.crt -inkey a1.key -out a1.pfx -passout pass:" & SenhaA1 & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+        CertificadoVencido = Path.Combine(Pasta, "vencido.pfx")
+        File.WriteAllText(Path.Combine(Pasta, "vencido.ext"), "keyUsage=digitalSignature")
+        Openssl("req -new -newkey rsa:2048 -nodes -keyout vencido.key -out vencido.csr -subj ""/CN=EMPRESA VENCIDA""")
+        Openssl("x509 -req -in vencido.csr -signkey vencido.key -out vencido.crt -days -1 -extfile vencido.ext")
+        Openssl("pkcs12 -export -in vencido.crt -inkey vencido.key -out vencido.pfx -passout pass:" & SenhaA1 & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         ' The fixture, not the libraries, sends every request to the stand-in and accepts its
         ' self-signed certificate.
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & StandIn.Start(0))
@@ -37,6 +44,7 @@ Public Class Ambiente
         StandIn.Stop()
         WebRequest.DefaultWebProxy = Nothing
         ServicePointManager.ServerCertificateValidationCallback = Nothing
+        Directory.Delete(Pasta, True)
     End Sub
 End Class
 

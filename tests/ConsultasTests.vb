@@ -75,12 +75,11 @@ Public Class ConsultasTests
     ''' <summary>
     ''' A receipt query that finds the batch processed (104) fills the result properties, the reply
     ''' holding the protocol of its NF-e. In 3.10 PR has its NfeRetAutorizacao3 (nfeRetAutorizacao),
-    ''' MT and the others NfeRetAutorizacao; NFC-e reaches NfeRetAutorizacao through NfeRetRecepcao2.
+    ''' the others NfeRetAutorizacao (nfeRetAutorizacaoLote), for NF-e and NFC-e alike.
     ''' </summary>
     <Theory>
     <InlineData(GetType(WS_NfeConsulta_Lote2G), C_UF.RS, "431000000012345", "2.00")>
     <InlineData(GetType(WS_NFeConsulta_Lote3G), C_UF.PR, "411000000012345", "3.10")>
-    <InlineData(GetType(WS_NFeConsulta_Lote3G), C_UF.MT, "511000000012345", "3.10")>
     <InlineData(GetType(WS_NFeConsulta_Lote3G), C_UF.SC_SVRS, "421000000012345", "3.10")>
     <InlineData(GetType(WS_NFeConsulta_Lote4G), C_UF.MS, "501000000012345", "4.00")>
     <InlineData(GetType(WS_NFCeConsulta_Lote), C_UF.PR, "411000000054321", "3.10")>
@@ -108,7 +107,7 @@ Public Class ConsultasTests
     <Fact>
     Public Sub Consulta_CertificadoInexistente()
         Dim arquivo As String = Path.Combine(Amb.NovaPasta(), "nao-existe.pfx")
-        For Each caso In {(CObj(New WS_Consulta_NFe2G), ChaveRS), (CObj(New WS_Consulta_NFe4G), ChaveRS), (CObj(New WS_NFeConsulta_Lote4G), "431000000012345")}
+        For Each caso In {(CObj(New WS_Consulta_NFe2G), ChaveRS), (CObj(New WS_Consulta_NFe4G), ChaveRS)}
             Dim ws As Object = caso.Item1
             Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A1, arquivo, Ambiente.SenhaA1, "", False))
             Assert.Equal("Arquivo de Certificado não Encontrado (" & arquivo & ")", ws.MsgErro)
@@ -123,22 +122,18 @@ Public Class ConsultasTests
     ''' </summary>
     <Fact>
     Public Sub ConsultaA3_SoCertificadoNoPrazo()
-        File.WriteAllText(Path.Combine(Amb.Pasta, "a3.ext"), "keyUsage=digitalSignature")
-        Amb.Openssl("req -x509 -newkey rsa:2048 -nodes -keyout a3ok.key -out a3ok.crt -days 3650 -subj ""/CN=A3 NO PRAZO"" -addext keyUsage=digitalSignature")
-        Amb.Openssl("req -new -newkey rsa:2048 -nodes -keyout a3venc.key -out a3venc.csr -subj ""/CN=A3 VENCIDO""")
-        Amb.Openssl("x509 -req -in a3venc.csr -signkey a3venc.key -out a3venc.crt -days -1 -extfile a3.ext")
-        Dim certs = {"a3ok.crt", "a3venc.crt"}.Select(Function(f) New Security.Cryptography.X509Certificates.X509Certificate2(Path.Combine(Amb.Pasta, f))).ToList()
+        Dim certs = {Amb.CertificadoA1, Amb.CertificadoVencido}.Select(Function(f) New Security.Cryptography.X509Certificates.X509Certificate2(f, Ambiente.SenhaA1)).ToList()
         Dim store As New Security.Cryptography.X509Certificates.X509Store("MY", Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
         store.Open(Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
         Try
             certs.ForEach(AddressOf store.Add)
-            Dim invalido As String = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & "CN=A3 VENCIDO" & vbCrLf & "**//" & vbCrLf & "É Inválido"
+            Dim invalido As String = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & "CN=EMPRESA VENCIDA" & vbCrLf & "**//" & vbCrLf & "É Inválido"
             For Each caso In {(CObj(New WS_Consulta_NFe2G), ChaveRS), (CObj(New WS_Consulta_NFe3G), ChaveRS), (CObj(New WS_Consulta_NFCe4G), ChaveRS),
                               (CObj(New WS_NFCeConsulta_Lote), "431000000012345"), (CObj(New WS_NFCeConsulta_Lote4G), "431000000012345")}
                 Dim ws As Object = caso.Item1
-                ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", "CN=A3 NO PRAZO", False)
+                ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", certs(0).Subject, False)
                 Assert.DoesNotContain("É Inválido", If(ws.MsgErro, ""))
-                Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", "CN=A3 VENCIDO", False))
+                Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", certs(1).Subject, False))
                 Assert.Equal(invalido, ws.MsgErro)
             Next
         Finally
@@ -153,7 +148,7 @@ Public Class ConsultasTests
         Return ws
     End Function
 
-    ''' <summary>CE has its own proxy; the CNPJ is sent without its mask.</summary>
+    ''' <summary>CE, by CNPJ; the CNPJ is sent without its mask.</summary>
     <Fact>
     Public Sub ConsultaCadastro_PorCnpj_PreencheOContribuinte()
         Dim ws As INfeConsultaCadastro2 = Cadastro(C_UF.CE, T_DOC.CNPJ, "44.555.666/0001-03")

@@ -85,22 +85,22 @@ Public Class EventosTests
         Dim ass As New Assinatura()
         Dim xml As String = Arquivo("evento.xml", Evento("ID1"))
 
-        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1 & ".nao", Ambiente.SenhaA1, "", ""))
+        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1 & ".nao", Ambiente.SenhaA1, "", "123"))
         Assert.Equal("Arquivo de Certificado não Encontrado (" & amb.CertificadoA1 & ".nao)", ass.MsgErro)
 
         ass.MsgErro = ""
-        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1, "errada", "", ""))
+        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1, "errada", "", "123"))
         Assert.NotEqual("", ass.MsgErro)
         Assert.Equal(Evento("ID1"), File.ReadAllText(xml))
 
         Dim semTag As String = "<evento xmlns=""" & NsNFe & """><chNFe>" & Chave & "</chNFe></evento>"
         xml = Arquivo("semtag.xml", semTag)
-        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", ""))
+        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", "123"))
         Assert.Equal("A tag de assinatura infEvento inexiste", ass.MsgErro)
         Assert.Equal(semTag, File.ReadAllText(xml))
 
         xml = Arquivo("duas.xml", Evento("ID1", "ID2"))
-        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", ""))
+        Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", "123"))
         Assert.Equal("A tag de assinatura infEvento não é unica", ass.MsgErro)
         Assert.DoesNotContain("Signature", File.ReadAllText(xml))
     End Sub

@@ -14,23 +14,6 @@ Public Class StatusTests
         Me.amb = amb
     End Sub
 
-    ''' <summary>An A1 file (3DES PKCS#12) whose validity ended in 2021, made once.</summary>
-    Private Function CertificadoVencido() As String
-        Dim pfx As String = Path.Combine(amb.Pasta, "vencido.pfx")
-        If File.Exists(pfx) Then Return pfx
-        Dim ca As String = amb.NovaPasta()
-        File.WriteAllText(Path.Combine(ca, "index.txt"), "")
-        File.WriteAllText(Path.Combine(ca, "serial"), "01" & vbLf)
-        File.WriteAllText(Path.Combine(ca, "ca.cnf"), "[ca]" & vbLf & "default_ca = d" & vbLf & "[d]" & vbLf &
-                          "database = " & Path.Combine(ca, "index.txt") & vbLf & "new_certs_dir = " & ca & vbLf &
-                          "serial = " & Path.Combine(ca, "serial") & vbLf & "default_md = sha256" & vbLf & "policy = p" & vbLf &
-                          "[p]" & vbLf & "commonName = supplied" & vbLf)
-        amb.Openssl("req -newkey rsa:2048 -nodes -keyout vencido.key -out vencido.csr -subj ""/CN=EMPRESA VENCIDA:11222333000181""")
-        amb.Openssl("ca -batch -config """ & Path.Combine(ca, "ca.cnf") & """ -selfsign -keyfile vencido.key -in vencido.csr -out vencido.crt -startdate 20200101000000Z -enddate 20210101000000Z")
-        amb.Openssl("pkcs12 -export -in vencido.crt -inkey vencido.key -out vencido.pfx -passout pass:" & Ambiente.SenhaA1 & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
-        Return pfx
-    End Function
-
     ''' <summary>The result properties every status job fills from the stand-in's retConsStatServ.</summary>
     Private Sub ConfereStatus(ByVal UF As MyEnum.C_UF, ByVal Cstat As String, ByVal MsgRetorno As String, ByVal strAmbiente As String, ByVal codUF As String, ByVal tMed As String, ByVal dhRecbto As String, ByVal Vencimento As String)
         Assert.Equal("107", Cstat)
@@ -102,7 +85,7 @@ Public Class StatusTests
         Assert.Null(sc3.Vencimento_Certificado)
 
         Dim s3 As New NFeStatus3G.WS_NfeStatus3G
-        Assert.False(s3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A1, CertificadoVencido(), Ambiente.SenhaA1, "", False, True))
+        Assert.False(s3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A1, amb.CertificadoVencido, Ambiente.SenhaA1, "", False, True))
         Assert.StartsWith("O seu Certificado Expirou em ", s3.MsgErro)
         Assert.Null(s3.Vencimento_Certificado)
 
@@ -124,7 +107,7 @@ Public Class StatusTests
         Assert.Equal(esperado, CDate(v.Vencimento_Certificado))
 
         Dim vencido As New ValidadeCertificado.ValidadeCertificado
-        Assert.False(vencido.Verificar(TipoCertificado.A1, CertificadoVencido(), Ambiente.SenhaA1, ""))
+        Assert.False(vencido.Verificar(TipoCertificado.A1, amb.CertificadoVencido, Ambiente.SenhaA1, ""))
         Assert.StartsWith("O seu Certificado Expirou em ", vencido.MsgErro)
         Assert.Null(vencido.Vencimento_Certificado)
     End Sub

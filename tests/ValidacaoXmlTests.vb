@@ -1,6 +1,12 @@
 Imports Ws_Eventos
 
+<Collection("Ambiente")>
 Public Class ValidacaoXmlTests
+    Private ReadOnly amb As Ambiente
+
+    Public Sub New(ByVal amb As Ambiente)
+        Me.amb = amb
+    End Sub
 
     Private Const Esquema As String =
         "<xs:schema xmlns:xs='http://www.w3.org/2001/XMLSchema' targetNamespace='http://www.portalfiscal.inf.br/nfe' elementFormDefault='qualified'>" &
@@ -8,7 +14,7 @@ Public Class ValidacaoXmlTests
 
     <Fact>
     Public Sub ValidaXml_UsaOEsquemaDoTipoEEscreveOLog()
-        Dim pasta As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim pasta As String = amb.NovaPasta()
         File.WriteAllText(Path.Combine(pasta, "CCe_v1.00.xsd"), Esquema)
         Dim valido As String = Path.Combine(pasta, "valido.xml")
         Dim invalido As String = Path.Combine(pasta, "invalido.xml")

@@ -81,7 +81,7 @@ Public Class WS_NFCeConsulta_Lote
             Dim cabec As Object
             Dim _servicoSVRS As Boolean
             ' PR uses its own proxy whose query method is nfeRetAutorizacao. Every other state
-            ' goes through the NfeRetRecepcao2 proxy. _servicoSVRS picks the method to call
+            ' goes through the NfeRetAutorizacao proxy. _servicoSVRS picks the method to call
             ' further down.
             If UF = MyEnum.C_UF.PR Then
                 servico = New NFeRetRecepcao_PR.NfeRetAutorizacao3

@@ -112,7 +112,7 @@
                               ByVal Contigencia As Boolean,
                               ByVal AlertaCertificado As Boolean
         ) As Boolean Implements INFCeStatus4G.StatusServico
-        Return NFeStatus4G.WS_NfeStatus4G.Consultar(Me, New NFe_GalbeVan.NFeStatusServico4.NFeStatusServico4,
+        Return NFeStatus4G.WS_NfeStatus4G.Consultar(Me,
                                                     EnderecoWSNFCe.GetEnderecoWsNFCe(MyEnum.TpServico.TpNFeStatusServico, Ambiente, UF, Contigencia),
                                                     UF, Ambiente, TpCertificado, ArquivoCertificado_A1, SenhaCertificado_A1, NomeCertificado_A3, AlertaCertificado)
     End Function

@@ -363,12 +363,12 @@ Public Class WS_NfeConsultaCadastro2
         ' Desse jeito devemos atualizar a versão para cada UF conforme a atualização da versão do manual
         If cUF = MyEnum.C_UF.MS Then _Versao = "3.10"
 
-        ' The two proxy classes are used late-bound through Object, so Url, ClientCertificates,
-        ' nfeCabecMsgValue and consultaCadastro2 must exist with these names on both. CE alone
-        ' uses the NFeConsultaCadastro3G proxy.
+        ' The proxy is used late-bound through Object, so Url, ClientCertificates,
+        ' nfeCabecMsgValue and consultaCadastro2 must exist with these names on it. CE goes through
+        ' the same CadConsultaCadastro2 service as the other states.
         Dim ws As Object
         If cUF = MyEnum.C_UF.CE Then
-            ws = New NFeConsultaCadastro3G.CadConsultaCadastro2
+            ws = New NFeConsultaCadastro.CadConsultaCadastro2
         Else
             ws = New NFeConsultaCadastro.CadConsultaCadastro2
         End If
@@ -483,7 +483,7 @@ Public Class WS_NfeConsultaCadastro2
             '-----------------------------------
             Dim CabecMsg As Object
             If cUF = MyEnum.C_UF.CE Then
-                CabecMsg = New NFeConsultaCadastro3G.nfeCabecMsg
+                CabecMsg = New NFeConsultaCadastro.nfeCabecMsg
             Else
                 CabecMsg = New NFeConsultaCadastro.nfeCabecMsg
             End If

@@ -420,7 +420,7 @@ Public Class WS_NfeInutilizacao3G
 
             MyXml.ClientCertificates.Add(Certificado)
 
-            ' Method names differ by proxy: the group of states served by NfeInutilizacao_2 uses
+            ' Method names differ by proxy: the group of states served by NfeInutilizacao2 uses
             ' nfeInutilizacaoNF2, and the other two use nfeInutilizacaoNF.
             Select Case UF
                 Case 29

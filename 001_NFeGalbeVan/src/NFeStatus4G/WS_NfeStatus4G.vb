@@ -104,16 +104,17 @@ Public Class WS_NfeStatus4G
     ''' Returns True once the reply was read into the properties; False with MsgErro set otherwise.
     ''' </summary>
     Public Function StatusServico(ByVal UF As MyEnum.C_UF, ByVal Ambiente As MyEnum.TP_Ambiente, ByVal TpCertificado As TipoCertificado, ByVal ArquivoCertificado_A1 As String, ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal Contigencia As Boolean, ByVal AlertaCertificado As Boolean) As Boolean Implements INFeStatus4.StatusServico
-        Return Consultar(Me, New NFeStatusServico4.NFeStatusServico4, EnderecoWsNFe.GetEnderecoWsNFe(MyEnum.TpServico.TpNFeStatusServico, Ambiente, UF, Contigencia),
+        Return Consultar(Me, EnderecoWsNFe.GetEnderecoWsNFe(MyEnum.TpServico.TpNFeStatusServico, Ambiente, UF, Contigencia),
                          UF, Ambiente, TpCertificado, ArquivoCertificado_A1, SenhaCertificado_A1, NomeCertificado_A3, AlertaCertificado)
     End Function
 
     ''' <summary>
     ''' The 4.00 status call shared with WS_NfceStatus4G: Status is the class whose result
-    ''' properties are filled (late bound), Servico the proxy, Url its address.
+    ''' properties are filled (late bound), Url the address of the service.
     ''' </summary>
-    Friend Shared Function Consultar(ByVal Status As Object, ByVal Servico As Object, ByVal Url As String, ByVal UF As MyEnum.C_UF, ByVal Ambiente As MyEnum.TP_Ambiente, ByVal TpCertificado As TipoCertificado, ByVal ArquivoCertificado_A1 As String, ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal AlertaCertificado As Boolean) As Boolean
+    Friend Shared Function Consultar(ByVal Status As Object, ByVal Url As String, ByVal UF As MyEnum.C_UF, ByVal Ambiente As MyEnum.TP_Ambiente, ByVal TpCertificado As TipoCertificado, ByVal ArquivoCertificado_A1 As String, ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal AlertaCertificado As Boolean) As Boolean
         Dim MsgErro As String = ""
+        Dim Servico As New NFeStatusServico4.NFeStatusServico4
         Try
             GetTipoProtocolo(UF)
 
