@@ -32,7 +32,8 @@ Public Class ConsultasTests
     ''' <summary>
     ''' A key query that finds the NF-e authorised fills the result properties from the reply, each
     ''' job and UF branch through its own service: in 3.10 BA has its SOAP 1.1 NfeConsulta, PR its
-    ''' NfeConsulta3 and the others NfeConsulta2.
+    ''' NfeConsulta3 and the others NfeConsulta2. The reply has no event, so the event fields that an
+    ''' earlier query on the instance left are emptied.
     ''' </summary>
     <Theory>
     <InlineData(GetType(WS_Consulta_NFe2G), C_UF.SP, "35240511222333000181550010000001231000001232", "2.01")>
@@ -45,10 +46,14 @@ Public Class ConsultasTests
     <InlineData(GetType(WS_Consulta_NFCe4G), C_UF.PR, "41240511222333000181650010000001231000001232", "4.00")>
     Public Sub ConsultaChave_DevolveANotaAutorizada(ByVal Job As Type, ByVal UF As C_UF, ByVal Chave As String, ByVal Versao As String)
         Dim ws As Object = Activator.CreateInstance(Job)
+        ws.Evento_Tipo = "110110"
+        ws.Evento_Correcao = "Correcao de uma consulta anterior"
         Assert.True(Chama(ws, UF, Chave), ws.MsgErro)
         Assert.Equal("100", ws.Cstat)
         Assert.Equal("2", ws.strAmbiente)
         Assert.Equal("Autorizado o uso da NF-e", ws.Motivo)
+        Assert.Equal("", ws.Evento_Tipo)
+        Assert.Equal("", ws.Evento_Correcao)
         Assert.StartsWith("<retConsSitNFe versao=""" & Versao & """ xmlns=""http://www.portalfiscal.inf.br/nfe""><tpAmb>2</tpAmb>", ws.MsgRetorno)
         Assert.Matches("<protNFe versao=""" & Versao & """><infProt Id=""ID\d{15}""><tpAmb>2</tpAmb>.*<chNFe>" & Chave & "</chNFe>", ws.MsgRetorno)
         Assert.Equal("", ws.Evento_Retorno)
@@ -173,9 +178,11 @@ Public Class ConsultasTests
         Assert.Equal("133000111", ws.IE)
     End Sub
 
+    ''' <summary>A lookup that finds nobody, on an instance that found a taxpayer before, keeps none of its fields.</summary>
     <Fact>
     Public Sub ConsultaCadastro_ContribuinteNaoEncontrado()
-        Dim ws As INfeConsultaCadastro2 = Cadastro(C_UF.SP, T_DOC.CNPJ, "11222333000181")
+        Dim ws As INfeConsultaCadastro2 = Cadastro(C_UF.CE, T_DOC.CNPJ, "44555666000103")
+        Assert.True(ws.ConsultaCadastro(C_UF.SP, T_DOC.CNPJ, "11222333000181", TipoCertificado.A1, Amb.CertificadoA1, Ambiente.SenhaA1, ""), ws.MsgErro)
         Assert.Equal("259", ws.Cstat)
         Assert.Equal("Rejeicao: CNPJ da consulta nao cadastrado como contribuinte na UF", ws.xMotivo)
         Assert.Equal("", ws.xNome)

@@ -89,6 +89,9 @@ Public Class EnvioLoteTests
                      EnderecoWSNFCe.GetEnderecoWsNFCe(MyEnum.TpServico.TpNFeAutorizacao, MyEnum.TP_Ambiente.Producao, MyEnum.C_UF.SC_SVRS, False))
         Assert.Equal("https://nfce-homologacao.svrs.rs.gov.br/ws/recepcaoevento/recepcaoevento4.asmx",
                      EnderecoWSNFCe.GetEnderecoWsNFCe(MyEnum.TpServico.TpRecepcaoEvento, MyEnum.TP_Ambiente.Homologacao, MyEnum.C_UF.BA, False))
+        ' BA's contingency is SVC-RS: its events still go to the event service.
+        Assert.Equal("https://nfce-homologacao.svrs.rs.gov.br/ws/recepcaoevento/recepcaoevento4.asmx",
+                     EnderecoWSNFCe.GetEnderecoWsNFCe(MyEnum.TpServico.TpRecepcaoEvento, MyEnum.TP_Ambiente.Homologacao, MyEnum.C_UF.BA, True))
         Assert.Equal("https://nfce.svrs.rs.gov.br/ws/nfeinutilizacao/nfeinutilizacao4.asmx",
                      EnderecoWSNFCe.GetEnderecoWsNFCe(MyEnum.TpServico.TpNFeInutilizacao, MyEnum.TP_Ambiente.Producao, MyEnum.C_UF.BA, False))
     End Sub

@@ -47,11 +47,11 @@ Public Class InutilizacaoCancelamentoTests
         Dim pasta As String = amb.NovaPasta()
         Dim ws As Object = Criar(Classe)
 
-        Assert.False(CBool(ws.Inutilizar(pasta, 35, "11.222.333/0001-81", "2024", "55", "1", "10", "20", "Numeracao pulada por falha no sistema",
+        Assert.False(CBool(ws.Inutilizar(pasta, 35, "11.222.333/0001-81", "2024", "55", "1", "10", "20", "Numeracao pulada por falha & erro <sistema>",
                                          MyEnum.TP_Ambiente.Homologacao, TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, "123")))
         Assert.Equal(FalhaAssinatura, CStr(ws.MsgErro))
         ConfereArquivo(Path.Combine(pasta, "nfeInut.xml"), "inutNFe", Versao, Id,
-                       "tpAmb=2;xServ=INUTILIZAR;cUF=35;ano=24;CNPJ=" & CNPJ & ";mod=55;serie=1;nNFIni=10;nNFFin=20;xJust=Numeracao pulada por falha no sistema")
+                       "tpAmb=2;xServ=INUTILIZAR;cUF=35;ano=24;CNPJ=" & CNPJ & ";mod=55;serie=1;nNFIni=10;nNFFin=20;xJust=Numeracao pulada por falha & erro <sistema>")
     End Sub
 
     <Theory>
@@ -61,11 +61,11 @@ Public Class InutilizacaoCancelamentoTests
         Dim pasta As String = amb.NovaPasta()
         Dim ws As Object = Criar(Classe)
 
-        Assert.False(CBool(ws.Cancelar(MyEnum.C_UF.SP, pasta, MyEnum.TP_Ambiente.Homologacao, Chave, "135240000000001", "Nota emitida com erro de valor",
+        Assert.False(CBool(ws.Cancelar(MyEnum.C_UF.SP, pasta, MyEnum.TP_Ambiente.Homologacao, Chave, "135240000000001", "Nota emitida com erro de valor & <frete>",
                                        TipoCertificado.A1, amb.CertificadoA1, Ambiente.SenhaA1, "", False, "123")))
         Assert.Equal(FalhaAssinatura, CStr(ws.MsgErro))
         ConfereArquivo(Path.Combine(pasta, "nfeCancel.xml"), "cancNFe", Versao, "ID" & Chave,
-                       "tpAmb=2;xServ=CANCELAR;chNFe=" & Chave & ";nProt=135240000000001;xJust=Nota emitida com erro de valor")
+                       "tpAmb=2;xServ=CANCELAR;chNFe=" & Chave & ";nProt=135240000000001;xJust=Nota emitida com erro de valor & <frete>")
     End Sub
 
     Private Shared Function Evento() As String

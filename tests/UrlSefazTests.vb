@@ -8,6 +8,7 @@ Public Class UrlSefazTests
         Assert.Equal("http://sistemas.sefaz.am.gov.br/nfceweb/consultarNFCe.jsp?", url.GetUrl(MyEnum.C_UF.AM, MyEnum.TP_Ambiente.Producao))
         Assert.Equal("http://homnfce.sefaz.am.gov.br/nfceweb/consultarNFCe.jsp?", url.GetUrl(MyEnum.C_UF.AM, MyEnum.TP_Ambiente.Homologacao))
         Assert.Equal("https://www.sefaz.rs.gov.br/NFCE/NFCE-COM.aspx?", url.GetUrl(MyEnum.C_UF.TO_SVRS, MyEnum.TP_Ambiente.Homologacao))
+        Assert.Equal("https://appnfc.sefa.pa.gov.br/portal/view/consultas/nfce/nfceForm.seam?", url.GetUrl(MyEnum.C_UF.PA, MyEnum.TP_Ambiente.Producao))
         Assert.Equal("", url.GetUrl(MyEnum.C_UF.AM, CType(3, MyEnum.TP_Ambiente)))
     End Sub
 

@@ -58,7 +58,7 @@ Public Class EnderecoWSNFCe
             If Sefaz_Contigencia(uF) = "AN" Then
                 Url_Servico = ""
             ElseIf Sefaz_Contigencia(uF) = "RS" Then
-                Url_Servico = "NfeStatusServico4.asmx"
+                Url_Servico = "recepcaoevento/recepcaoevento4.asmx"
             End If
         End If
         Return Url_Base & Url_Servico

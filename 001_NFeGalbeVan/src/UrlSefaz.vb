@@ -104,7 +104,7 @@ Public Class UrlSefaz
                 Url = "http://www.nfce.sefaz.ma.gov.br/portal/consultarNFCe.jsp?"
             End If
             If UF = MyEnum.C_UF.PA Then
-                Url = "https://appnfc.sefa.pa.gov.br/portal-homologacao/view/consultas/nfce/nfceForm.seam?"
+                Url = "https://appnfc.sefa.pa.gov.br/portal/view/consultas/nfce/nfceForm.seam?"
             End If
             If UF = MyEnum.C_UF.PB_SVRS Then
                 ' This address already carries the cdFuncao parameter, so it ends in "&" instead

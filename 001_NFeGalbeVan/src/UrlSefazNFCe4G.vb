@@ -150,7 +150,7 @@ Public Class UrlSefazNFCe4G
             If UF = MyEnum.C_UF.AL_SVRS Then UrlBase = "http://nfce.sefaz.al.gov.br/consultaNFCe.htm"
             If UF = MyEnum.C_UF.AP_SVRS Then UrlBase = "https://www.sefaz.ap.gov.br/sate1/seg/SEGf_AcessarFuncao.jsp?cdFuncao=FIS_1261"
             If UF = MyEnum.C_UF.AM Then UrlBase = "http://homnfce.sefaz.am.gov.br/nfceweb/formConsulta.do" 'Navegador redireciona para: http://homnfce.sefaz.am.gov.br/nfceweb
-            If UF = MyEnum.C_UF.BA Then UrlBase = "http://hnfe.sefaz.ba.gov.br/servicos/nfce/default.aspx " ' O codigo-fonte da pagina é apenas redirecinamento
+            If UF = MyEnum.C_UF.BA Then UrlBase = "http://hnfe.sefaz.ba.gov.br/servicos/nfce/default.aspx" ' O codigo-fonte da pagina é apenas redirecinamento
             If UF = MyEnum.C_UF.CE Then UrlBase = "http://nfceh.sefaz.ce.gov.br/pages/consultaNota.jsf"
             If UF = MyEnum.C_UF.DF_SVRS Then UrlBase = "http://dec.fazenda.df.gov.br/NFCE/"
             If UF = MyEnum.C_UF.ES Then UrlBase = "http://homologacao.sefaz.es.gov.br/ConsultaNFCe" ' Como nao tem chave teste o site é o mesmo da produção

@@ -73,7 +73,9 @@ Public Class ValidacaoXml
         AddHandler settings.ValidationEventHandler, AddressOf ValidationEventHandler
         Try
             settings.ValidationType = ValidationType.Schema
-            settings.Schemas.Add("http://www.portalfiscal.inf.br/nfe", XmlReader.Create(NomeArquivoSchema))
+            Using LeitorSchema As XmlReader = XmlReader.Create(NomeArquivoSchema)
+                settings.Schemas.Add("http://www.portalfiscal.inf.br/nfe", LeitorSchema)
+            End Using
             Using vr As XmlReader = XmlReader.Create(ArquivoXml, settings)
                 While vr.Read()
                 End While

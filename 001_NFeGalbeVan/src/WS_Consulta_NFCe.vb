@@ -399,6 +399,9 @@ Public Class  WS_Consulta_NFCe
             Cstat = List.Item(0).InnerText
 
             'tratamento de retorno de cancelamento
+            ' The event fields start empty, so a reply without an event, or without one of its
+            ' tags, leaves none of an earlier call's values.
+            Evento_cOrgao = "" : Evento_DataHora = "" : Evento_Tipo = "" : Evento_Sequencial = "" : Evento_Versao = "" : Evento_Descricao = "" : Evento_Correcao = ""
             Try
                 List = XmlRet.GetElementsByTagName("cOrgao")
                 Evento_cOrgao = List.Item(0).InnerText

@@ -276,8 +276,9 @@ Public Class WS_Consulta_NFCe4G
             strAmbiente = Lista(0).InnerText
             Lista = xmlNFeProtocolo.GetElementsByTagName("cStat")
             Cstat = Lista(0).InnerText
-            ' The event fields are optional. The first missing tag silently ends this block, and
-            ' the remaining fields keep their earlier values.
+            ' The event fields are optional. They start empty, the first missing tag silently ends
+            ' this block, and the remaining fields stay empty.
+            Evento_cOrgao = "" : Evento_DataHora = "" : Evento_Tipo = "" : Evento_Sequencial = "" : Evento_Versao = "" : Evento_Descricao = "" : Evento_Correcao = ""
             Try
                 Lista = xmlNFeProtocolo.GetElementsByTagName("cOrgao")
                 Evento_cOrgao = Lista(0).InnerText

@@ -379,8 +379,9 @@ Imports System.Text
             Me.strAmbiente = nodes(0).InnerText
             nodes = xDoc2.GetElementsByTagName("cStat")
             Me.Cstat = nodes(0).InnerText
-            ' Event data is optional. The first missing element silently ends this block, so that
-            ' field and the ones after it keep their earlier values.
+            ' Event data is optional. The fields start empty and the first missing element
+            ' silently ends this block, so that field and the ones after it stay empty.
+            Me.Evento_cOrgao = "" : Me.Evento_DataHora = "" : Me.Evento_Tipo = "" : Me.Evento_Sequencial = "" : Me.Evento_Versao = "" : Me.Evento_Descricao = "" : Me.Evento_Correcao = ""
             Try
                 nodes = xDoc2.GetElementsByTagName("cOrgao")
                 Me.Evento_cOrgao = nodes(0).InnerText

@@ -437,12 +437,12 @@ Public Class WS_Consulta_NFe3G
             Cstat = lista(0).InnerText
 
             'Capturar dados do Evento
+            ' Event fields are optional. They start empty, and the first missing tag silently ends
+            ' this block. Fields read before it get new values, and the rest stay empty. For
+            ' example, a reply with an event but no xCorrecao fills the first six fields and leaves
+            ' Evento_Correcao empty. A reply with no event fills none of them.
+            Evento_cOrgao = "" : Evento_DataHora = "" : Evento_Tipo = "" : Evento_Sequencial = "" : Evento_Versao = "" : Evento_Descricao = "" : Evento_Correcao = ""
             Try
-                ' Event fields are optional, and the first missing tag silently ends this block.
-                ' Fields read before it get new values, and the rest keep what an earlier call
-                ' left. For example, a reply with an event but no xCorrecao updates the first six
-                ' fields and leaves Evento_Correcao unchanged. A reply with no event updates none
-                ' of them.
                 lista = xmlRet.GetElementsByTagName("cOrgao")
                 Evento_cOrgao = lista(0).InnerText
 

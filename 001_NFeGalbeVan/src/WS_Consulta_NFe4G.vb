@@ -289,8 +289,9 @@ Imports System.Text
             Me.Cstat = ElemList(0).InnerText
 
 
-            ' Event fields are optional. The first missing one silently ends this block, so it and
-            ' the later fields keep whatever values an earlier call on this instance left.
+            ' Event fields are optional. They start empty, and the first missing one silently ends
+            ' this block, so it and the later fields stay empty.
+            Me.Evento_cOrgao = "" : Me.Evento_DataHora = "" : Me.Evento_Tipo = "" : Me.Evento_Sequencial = "" : Me.Evento_Versao = "" : Me.Evento_Descricao = "" : Me.Evento_Correcao = ""
             Try
 
 

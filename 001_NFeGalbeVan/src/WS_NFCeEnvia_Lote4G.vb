@@ -369,6 +369,8 @@ Public Class Ws_NFCeEnvia_Lote4G
                 ' Failures inside this block are swallowed and the call still returns True. Fields
                 ' read before the failure keep their new values.
                 If Sincrono Then
+                    ' The protocol fields start empty, so none keeps a value from an earlier send.
+                    NFCe_tpAmb = "" : NFCe_verAplic = "" : NFCe_chNFe = "" : NFCe_dhRecbto = "" : NFCe_cStat = "" : NFCe_xMotivo = "" : NFCe_digVal = "" : NFCe_nProt = ""
 
                     Dim Posf As Integer
                     POSI = InStr(Retorno, "<infProt", CompareMethod.Text)
@@ -418,8 +420,7 @@ Public Class Ws_NFCeEnvia_Lote4G
 
             Catch ex As Exception
                 ' With no infProt, POSI is 0 and Mid throws. The batch status is then copied into
-                ' the NFCe_ fields, but only while NFCe_xMotivo is empty, and Nothing compares
-                ' equal to "".
+                ' the NFCe_ fields, which were emptied above.
                 If (POSI = 0) And (NFCe_xMotivo = "") Then
                     NFCe_xMotivo = xMotivo
                     NFCe_cStat = Cstat

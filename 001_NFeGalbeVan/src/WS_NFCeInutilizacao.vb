@@ -121,9 +121,8 @@ Public Class WS_NFCeInutilizacao
             Xml &= "<serie>" & Serie & "</serie>"
             Xml &= "<nNFIni>" & NumeroInicial & "</nNFIni>"
             Xml &= "<nNFFin>" & NumeroFinal & "</nNFFin>"
-            ' Justificativa is concatenated without escaping, so any & or < in it makes the
-            ' document ill-formed before signing.
-            Xml &= "<xJust>" & Justificativa & "</xJust>"
+            ' Justificativa is escaped, so an & or < in it stays text.
+            Xml &= "<xJust>" & System.Security.SecurityElement.Escape(Justificativa) & "</xJust>"
             Xml &= "</infInut>"
             Xml &= "</inutNFe>"
 

@@ -104,7 +104,7 @@ Public Class WS_NFCeInutilizacao4G
             xml = xml & "<serie>" & Serie & "</serie>"
             xml = xml & "<nNFIni>" & NumeroInicial & "</nNFIni>"
             xml = xml & "<nNFFin>" & NumeroFinal & "</nNFFin>"
-            xml = xml & "<xJust>" & Justificativa & "</xJust>"
+            xml = xml & "<xJust>" & System.Security.SecurityElement.Escape(Justificativa) & "</xJust>"
 
             xml = xml & "</infInut>"
             xml = xml & "</inutNFe>"

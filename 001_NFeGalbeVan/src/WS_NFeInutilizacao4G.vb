@@ -116,7 +116,7 @@ Imports System.IO
             valor &= "<serie>" & Serie & "</serie>"
             valor &= "<nNFIni>" & NumeroInicial & "</nNFIni>"
             valor &= "<nNFFin>" & NumeroFinal & "</nNFFin>"
-            valor &= "<xJust>" & Justificativa & "</xJust>"
+            valor &= "<xJust>" & System.Security.SecurityElement.Escape(Justificativa) & "</xJust>"
             valor &= "</infInut>"
             valor &= "</inutNFe>"
 

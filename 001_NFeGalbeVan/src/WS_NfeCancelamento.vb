@@ -74,9 +74,8 @@ Public Class WS_NfeCancelamento
             XMLConteudo = XMLConteudo & "<xServ>CANCELAR</xServ>"
             XMLConteudo = XMLConteudo & "<chNFe>" & ChaveNFe & "</chNFe>"
             XMLConteudo = XMLConteudo & "<nProt>" & NAutorizacao & "</nProt>"
-            ' Values are concatenated without escaping, so text with <, & or quotes produces
-            ' malformed XML and fails when the signed file is loaded.
-            XMLConteudo = XMLConteudo & "<xJust>" & Justificativa & "</xJust>"
+            ' The justification is escaped, so text with <, & or quotes stays well-formed.
+            XMLConteudo = XMLConteudo & "<xJust>" & System.Security.SecurityElement.Escape(Justificativa) & "</xJust>"
             XMLConteudo = XMLConteudo & "</infCanc>"
             XMLConteudo = XMLConteudo & "</cancNFe>"
             Dim SW As Object

@@ -89,9 +89,8 @@ Public Class WS_NfeCancelamento2G
             xmlnfeCancel += "<xServ>CANCELAR</xServ>"
             xmlnfeCancel += "<chNFe>" & ChaveNFe & "</chNFe>"
             xmlnfeCancel += "<nProt>" & NAutorizacao & "</nProt>"
-            ' Values are inserted as raw text without XML escaping. A justification containing &
-            ' or < makes the file unparsable, and signing or loading fails.
-            xmlnfeCancel += "<xJust>" & Justificativa & "</xJust>"
+            ' The justification is escaped, so an & or < in it stays text.
+            xmlnfeCancel += "<xJust>" & System.Security.SecurityElement.Escape(Justificativa) & "</xJust>"
             xmlnfeCancel += "</infCanc>"
             xmlnfeCancel += "</cancNFe>"
 

@@ -545,7 +545,10 @@ Public Class WS_NfeConsultaCadastro2
             xMotivo = nodelist(0).InnerText
 
             ' Only status 111 fills the registration fields. Any other status, 113 included, still
-            ' returns True with only CStat and xMotivo updated, so callers must check CStat.
+            ' returns True with only CStat and xMotivo updated and the fields empty, so callers must
+            ' check CStat. The fields start empty, so none keeps an earlier lookup's taxpayer.
+            IE = "" : CNPJ = "" : UF = "" : cSit = "" : indCredNFe = "" : indCredCTe = "" : xNome = "" : xFant = "" : xRegApur = "" : CNAE = ""
+            dIniAtiv = "" : dUltSit = "" : xLgr = "" : nro = "" : xCpl = "" : xBairro = "" : cMun = "" : xMun = "" : CEP = ""
             If CStat = 111 Then
                 Dim posInfCad As Long = InStr(response, "<infCad>", CompareMethod.Text)
                 Dim posInfCadF As Long = InStr(response, "</infCad>", CompareMethod.Text)
@@ -576,9 +579,7 @@ Public Class WS_NfeConsultaCadastro2
 
                         ' GetElementsByTagName does not return Nothing. When a tag is absent,
                         ' nodelist(0) is Nothing and InnerText throws, so the empty Catch leaves
-                        ' the property with its earlier value. Properties are never cleared, so
-                        ' values from an earlier lookup on this instance stay when a tag is
-                        ' missing.
+                        ' the property empty.
                         If Not nodelist Is Nothing Then
                             IE = nodelist(0).InnerText
                         End If

@@ -73,7 +73,7 @@ Public Class WS_NfeInutilizacao
             XML = XML & "<serie>" & Serie & "</serie>"
             XML = XML & "<nNFIni>" & NumeroInicial & "</nNFIni>"
             XML = XML & "<nNFFin>" & NumeroFinal & "</nNFFin>"
-            XML = XML & "<xJust>" & Justificativa & "</xJust>"
+            XML = XML & "<xJust>" & System.Security.SecurityElement.Escape(Justificativa) & "</xJust>"
             XML = XML & "</infInut>"
             XML = XML & "</inutNFe>"
 

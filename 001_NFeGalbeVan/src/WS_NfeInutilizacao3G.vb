@@ -111,7 +111,7 @@ Public Class WS_NfeInutilizacao3G
             Xml &= "<serie>" & Serie & "</serie>"
             Xml &= "<nNFIni>" & NumeroInicial & "</nNFIni>"
             Xml &= "<nNFFin>" & NumeroFinal & "</nNFFin>"
-            Xml &= "<xJust>" & Justificativa & "</xJust>"
+            Xml &= "<xJust>" & System.Security.SecurityElement.Escape(Justificativa) & "</xJust>"
             Xml &= "</infInut>"
             Xml &= "</inutNFe>"
 

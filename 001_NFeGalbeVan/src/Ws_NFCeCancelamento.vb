@@ -414,8 +414,8 @@ End Property
             Dim ArquivoXml As String
 
             ArquivoXml = ""
-            ' Values are concatenated without escaping. Property text must not contain "<" or
-            ' "&", or the file will not load as XML later.
+            ' Values other than xJust are concatenated without escaping. Their text must not
+            ' contain "<" or "&", or the file will not load as XML later.
             ArquivoXml = ArquivoXml & "<evento xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">"
             ' The Id is "ID" followed by tpEvento, chNFe and the two-digit nSeqEvento. With
             ' nSeqEvento "1" it ends in "01", while the nSeqEvento element below holds "1".
@@ -437,7 +437,7 @@ End Property
             ' The nProt element carries the nAut property, i.e. the protocol of the invoice
             ' being cancelled.
             ArquivoXml = ArquivoXml & "<nProt>" & nAut & "</nProt>"
-            ArquivoXml = ArquivoXml & "<xJust>" & Me.xJust & "</xJust>"
+            ArquivoXml = ArquivoXml & "<xJust>" & System.Security.SecurityElement.Escape(Me.xJust) & "</xJust>"
             ArquivoXml = ArquivoXml & "</detEvento>"
 
             ArquivoXml = ArquivoXml & "</infEvento>"

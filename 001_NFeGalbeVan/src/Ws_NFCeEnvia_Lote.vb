@@ -464,6 +464,8 @@ Public Class Ws_NFCeEnvia_Lote
 
 
                 If blnSincrono = True Then
+                    ' The protocol fields start empty, so none keeps a value from an earlier send.
+                    NFCe_tpAmb = "" : NFCe_verAplic = "" : NFCe_chNFe = "" : NFCe_dhRecbto = "" : NFCe_cStat = "" : NFCe_xMotivo = "" : NFCe_digVal = "" : NFCe_nProt = ""
 
                     'Pegando o Protocolo
                     posi = InStr(Retorno, "<infProt", CompareMethod.Text)
@@ -514,8 +516,8 @@ Public Class Ws_NFCeEnvia_Lote
 
             Catch ex As Exception
                 ' With no "<infProt" in the reply, posi is 0 and Mid throws. Then the batch-level
-                ' status and reason are copied so callers still see why. A motive that is still
-                ' Nothing compares equal to "" here.
+                ' status and reason are copied into the fields emptied above, so callers still see
+                ' why.
                 If posi = 0 And NFCe_xMotivo = "" Then
                     NFCe_xMotivo = xMotivo
                     NFCe_cStat = Cstat

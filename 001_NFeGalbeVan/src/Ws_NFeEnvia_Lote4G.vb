@@ -102,8 +102,11 @@ Imports System.Security.Cryptography.X509Certificates
             Dim Cnpj As String
             Dim XMLDoc As New XmlDocument
 
-            XMLDoc.Load(ReadXML)
-            ReadXML.Close()
+            Try
+                XMLDoc.Load(ReadXML)
+            Finally
+                ReadXML.Close()
+            End Try
 
             '//Verifica a Liberação do Software
             '//--------------------------------------------------------------------------

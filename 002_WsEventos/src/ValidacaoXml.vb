@@ -58,11 +58,13 @@ Public Class ValidacaoXml
         AddHandler settings.ValidationEventHandler, AddressOf ValidationEventHandler
         Try
             settings.ValidationType = ValidationType.Schema
+            Using LeitorSchema As XmlReader = XmlReader.Create(NomeArquivoSchema)
             If Tipo = TP_Validacao.CCe_CTe Or Tipo = TP_Validacao.Lote_CCe_CTe Or Tipo = TP_Validacao.Proc_Evento_CTe Then
-                settings.Schemas.Add("http://www.portalfiscal.inf.br/cte", XmlReader.Create(NomeArquivoSchema))
+                settings.Schemas.Add("http://www.portalfiscal.inf.br/cte", LeitorSchema)
             Else
-                settings.Schemas.Add("http://www.portalfiscal.inf.br/nfe", XmlReader.Create(NomeArquivoSchema))
+                settings.Schemas.Add("http://www.portalfiscal.inf.br/nfe", LeitorSchema)
             End If
+            End Using
             Using vr As XmlReader = XmlReader.Create(ArquivoXml, settings)
                 While vr.Read()
                 End While

@@ -60,8 +60,8 @@ Public Class Ws_Cancelamento_Evento
             '------------------------------------------------------------
             'Monta a String XML
             Dim STRXML As String = ""
-            ' Values are joined as raw text with no escaping. A value containing < or & produces a
-            ' file that the later Load calls cannot parse.
+            ' Values other than the free-text xJust are joined as raw text with no escaping. Such a
+            ' value containing < or & produces a file that the later Load calls cannot parse.
             STRXML = STRXML & "<evento xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">"
             ' The Id uses the nSeqEvento getter, which pads to two digits. For example, tpEvento
             ' "110111", a 44-character key and sequence 1 give "ID110111" & key & "01", which is
@@ -93,7 +93,7 @@ Public Class Ws_Cancelamento_Evento
             'PROTOCOLO RECEBIDO na aprovação'
             '-------------------------------
             STRXML = STRXML & "<nProt>" & nAut & "</nProt>" 'Obrigatório
-            STRXML = STRXML & "<xJust>" & xJust & "</xJust>" 'Obrigatório
+            STRXML = STRXML & "<xJust>" & System.Security.SecurityElement.Escape(xJust) & "</xJust>" 'Obrigatório
             STRXML = STRXML & "</detEvento>"
             STRXML = STRXML & "</infEvento>"
             STRXML = STRXML & "</evento>"

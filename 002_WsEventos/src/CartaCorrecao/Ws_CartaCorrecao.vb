@@ -244,7 +244,7 @@ Public Class Ws_CartaCorrecao
             msg = msg & "<verEvento>" & verEvento & "</verEvento>"
             msg = msg & "<detEvento versao=""" & verEvento & """>"
             msg = msg & "<descEvento>Carta de Correcao</descEvento>"
-            msg = msg & "<xCorrecao>" & xCorrecao & "</xCorrecao>"
+            msg = msg & "<xCorrecao>" & System.Security.SecurityElement.Escape(xCorrecao) & "</xCorrecao>"
             msg = msg & "<xCondUso>" & xCondUso & "</xCondUso>"
             msg = msg & "</detEvento>"
             msg = msg & "</infEvento>"

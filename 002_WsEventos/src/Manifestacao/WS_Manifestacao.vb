@@ -268,7 +268,7 @@ Public Class Ws_Manifestacao
                 Dim FS As System.IO.StreamWriter
 
                 XmlCCe = ""
-                ' Values are concatenated without XML escaping, so xJust and the other fields must
+                ' Values other than xJust are concatenated without XML escaping, so those fields must
                 ' not contain <, > or &, or the file handed to the signer is not well-formed.
                 XmlCCe = XmlCCe & "<evento xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">"
                 ' The Id is "ID" + tpEvento + chNFe + "01". For example, 210210 with a 44-digit
@@ -288,7 +288,7 @@ Public Class Ws_Manifestacao
                 XmlCCe = XmlCCe & "<detEvento versao=" & Chr(34) & verEvento & Chr(34) & ">"
                 XmlCCe = XmlCCe & "<descEvento>" & Tag_EventoNFe & "</descEvento>"
                 ' xJust is emitted only for 210240 and is ignored for the other event types.
-                If tpEvento = "210240" Then XmlCCe = XmlCCe & "<xJust>" & xJust & "</xJust>"
+                If tpEvento = "210240" Then XmlCCe = XmlCCe & "<xJust>" & System.Security.SecurityElement.Escape(xJust) & "</xJust>"
                 XmlCCe = XmlCCe & "</detEvento>"
                 XmlCCe = XmlCCe & "</infEvento>"
                 XmlCCe = XmlCCe & "</evento>"

@@ -148,8 +148,8 @@ Public Class Ws_NFeDistribuicaoDFe
 
     ''' <summary>
     ''' Queries documents addressed to CNPJ_Destinatario after NSU. Returns False with MsgErro on a
-    ''' release-code, certificate or transport failure, and True once a response arrives, even if
-    ''' its status reports an error. Notas is only appended to and never cleared here, so repeated
+    ''' release-code, certificate or transport failure or a document that cannot be read, and True
+    ''' once a response arrives, even if its status reports an error. Notas is only appended to and never cleared here, so repeated
     ''' calls accumulate entries.
     ''' </summary>
     Public Function Consultar(ByVal UF As C_UF_CCe, _
@@ -349,12 +349,16 @@ Public Class Ws_NFeDistribuicaoDFe
                                 Nota.Serie = Mid(Nota.Chave, 23, 3)
                                 Nota.NumeroNota = Mid(Nota.Chave, 26, 9)
 
+                                ' The issuer is the emit element of a full invoice and the root
+                                ' of a summary.
+                                Dim Emitente As XmlElement = XmlDocumento.GetElementsByTagName("emit").Item(0)
+                                If Emitente Is Nothing Then Emitente = XmlDocumento.DocumentElement
                                 Try
-                                    ' Takes the first CNPJ in document order. An issuer identified
-                                    ' by CPF has none, so its CPF is used instead.
-                                    Nota.CNPJ = XmlDocumento.GetElementsByTagName("CNPJ").Item(0).InnerXml
+                                    ' An issuer identified by CPF has no CNPJ, so its CPF is used
+                                    ' instead.
+                                    Nota.CNPJ = Emitente("CNPJ").InnerXml
                                 Catch ex As Exception
-                                    Nota.CNPJ = XmlDocumento.GetElementsByTagName("CPF").Item(0).InnerXml
+                                    Nota.CNPJ = Emitente("CPF").InnerXml
                                 End Try
 
                                 Nota.Nome = XmlDocumento.GetElementsByTagName("xNome").Item(0).InnerXml
@@ -403,7 +407,9 @@ Public Class Ws_NFeDistribuicaoDFe
                     Next
                 End If
             Catch ex As Exception
-                MsgBox(Err.Description)
+                ' A document that cannot be read fails the call; those before it stay in Notas.
+                MsgErro = ex.Message
+                Return False
             End Try
 
             Consultar = True
