@@ -141,6 +141,9 @@ Public Class ConsultasTests
                 Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", certs(1).Subject, False))
                 Assert.Equal(invalido, ws.MsgErro)
             Next
+            Dim csc As New WS_NFCeConsultaCSC
+            Assert.False(csc.ConsultarCSC(C_UF.AM, Homolog, TipoCertificado.A3, "", "", certs(1).Subject, "11222333000181"))
+            Assert.Equal(invalido, csc.MsgErro)
         Finally
             certs.ForEach(AddressOf store.Remove)
             store.Close()
