@@ -1,4 +1,6 @@
+Imports System.Linq
 Imports System.Net
+Imports System.Security.Cryptography.X509Certificates
 
 ''' <summary>
 ''' Shared fixture: a folder of its own, the A1 test certificate, made with openssl in the
@@ -11,8 +13,9 @@ Public Class Ambiente
     Public Const SenhaA1 As String = "1234"
     Public ReadOnly Pasta As String
     Public ReadOnly CertificadoA1 As String
-    ''' <summary>An A1 file of subject CN=EMPRESA VENCIDA whose validity ended a day ago.</summary>
+    ''' <summary>An A1 file of subject SujeitoVencido whose validity ended a day ago.</summary>
     Public ReadOnly CertificadoVencido As String
+    Public Const SujeitoVencido As String = "CN=EMPRESA VENCIDA"
     Private ReadOnly StandIn As New SefazStandIn.Servidor
 
     Public Sub New()
@@ -39,6 +42,23 @@ Public Class Ambiente
     Public Function NovaPasta() As String
         Return Directory.CreateDirectory(Path.Combine(Pasta, Guid.NewGuid().ToString("N"))).FullName
     End Function
+
+    ''' <summary>
+    ''' Runs Acao with the certificates of these A1 files in the user's MY store, where the jobs look
+    ''' up A3 certificates, and takes them out again.
+    ''' </summary>
+    Public Sub ComCertificadosA3(ByVal Acao As Action, ByVal ParamArray Arquivos As String())
+        Dim certs = Arquivos.Select(Function(f) New X509Certificate2(f, SenhaA1)).ToList()
+        Using store As New X509Store("MY", StoreLocation.CurrentUser)
+            store.Open(OpenFlags.ReadWrite)
+            certs.ForEach(AddressOf store.Add)
+            Try
+                Acao()
+            Finally
+                certs.ForEach(AddressOf store.Remove)
+            End Try
+        End Using
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StandIn.Stop()

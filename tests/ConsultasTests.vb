@@ -127,27 +127,22 @@ Public Class ConsultasTests
     ''' </summary>
     <Fact>
     Public Sub ConsultaA3_SoCertificadoNoPrazo()
-        Dim certs = {Amb.CertificadoA1, Amb.CertificadoVencido}.Select(Function(f) New Security.Cryptography.X509Certificates.X509Certificate2(f, Ambiente.SenhaA1)).ToList()
-        Dim store As New Security.Cryptography.X509Certificates.X509Store("MY", Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
-        store.Open(Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
-        Try
-            certs.ForEach(AddressOf store.Add)
-            Dim invalido As String = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & "CN=EMPRESA VENCIDA" & vbCrLf & "**//" & vbCrLf & "É Inválido"
+        Dim noPrazo As String = New Security.Cryptography.X509Certificates.X509Certificate2(Amb.CertificadoA1, Ambiente.SenhaA1).Subject
+        Amb.ComCertificadosA3(
+        Sub()
+            Dim invalido As String = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & Ambiente.SujeitoVencido & vbCrLf & "**//" & vbCrLf & "É Inválido"
             For Each caso In {(CObj(New WS_Consulta_NFe2G), ChaveRS), (CObj(New WS_Consulta_NFe3G), ChaveRS), (CObj(New WS_Consulta_NFCe4G), ChaveRS),
                               (CObj(New WS_NFCeConsulta_Lote), "431000000012345"), (CObj(New WS_NFCeConsulta_Lote4G), "431000000012345")}
                 Dim ws As Object = caso.Item1
-                ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", certs(0).Subject, False)
+                ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", noPrazo, False)
                 Assert.DoesNotContain("É Inválido", If(ws.MsgErro, ""))
-                Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", certs(1).Subject, False))
+                Assert.False(ws.Consulta(C_UF.RS, caso.Item2, Homolog, TipoCertificado.A3, "", "", Ambiente.SujeitoVencido, False))
                 Assert.Equal(invalido, ws.MsgErro)
             Next
             Dim csc As New WS_NFCeConsultaCSC
-            Assert.False(csc.ConsultarCSC(C_UF.AM, Homolog, TipoCertificado.A3, "", "", certs(1).Subject, "11222333000181"))
+            Assert.False(csc.ConsultarCSC(C_UF.AM, Homolog, TipoCertificado.A3, "", "", Ambiente.SujeitoVencido, "11222333000181"))
             Assert.Equal(invalido, csc.MsgErro)
-        Finally
-            certs.ForEach(AddressOf store.Remove)
-            store.Close()
-        End Try
+        End Sub, Amb.CertificadoA1, Amb.CertificadoVencido)
     End Sub
 
     Private Function Cadastro(ByVal UF As C_UF, ByVal Tipo As T_DOC, ByVal Numero As String) As INfeConsultaCadastro2

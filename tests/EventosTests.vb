@@ -94,17 +94,11 @@ Public Class EventosTests
         Assert.Equal(Evento("ID1"), File.ReadAllText(xml))
 
         ' An A3 certificate out of its validity is not among those looked up by name.
-        Dim vencido As New X509Certificate2(amb.CertificadoVencido, Ambiente.SenhaA1)
-        Using store As New X509Store("MY", StoreLocation.CurrentUser)
-            store.Open(OpenFlags.ReadWrite)
-            store.Add(vencido)
-            Try
-                Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A3, "", "", vencido.Subject, "123"))
-                Assert.EndsWith("É Inválido", ass.MsgErro)
-            Finally
-                store.Remove(vencido)
-            End Try
-        End Using
+        amb.ComCertificadosA3(
+        Sub()
+            Assert.False(ass.Assinar(xml, TipoUri.Carta_Correcao, TipoCertificado_CCe.A3, "", "", Ambiente.SujeitoVencido, "123"))
+            Assert.EndsWith("É Inválido", ass.MsgErro)
+        End Sub, amb.CertificadoVencido)
 
         Dim semTag As String = "<evento xmlns=""" & NsNFe & """><chNFe>" & Chave & "</chNFe></evento>"
         xml = Arquivo("semtag.xml", semTag)

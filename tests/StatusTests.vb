@@ -102,28 +102,22 @@ Public Class StatusTests
     ''' <summary>An A3 certificate out of its validity is not among those the status jobs look up by name.</summary>
     <Fact>
     Public Sub StatusA3_RecusaCertificadoVencido()
-        Dim vencido As New X509Certificate2(amb.CertificadoVencido, Ambiente.SenhaA1)
-        Using store As New X509Store("MY", StoreLocation.CurrentUser)
-            store.Open(OpenFlags.ReadWrite)
-            store.Add(vencido)
-            Try
-                Dim s1 As INfeStatus = New WS_NfeStatus
-                Dim s2 As NFeStatus.INfeStatus2 = New NFeStatus.WS_NfeStatus2G
-                Dim s3 As New NFeStatus3G.WS_NfeStatus3G
-                Dim sc3 As New WS_NfceStatus3G
-                Dim s4 As New NFeStatus4G.WS_NfeStatus4G
-                Assert.False(s1.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", vencido.Subject, False, False))
-                Assert.False(s2.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", vencido.Subject, False, False))
-                Assert.False(s3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", vencido.Subject, False, False))
-                Assert.False(sc3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", vencido.Subject, False, False))
-                Assert.False(s4.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", vencido.Subject, False, False))
-                For Each MsgErro As String In {s1.MsgErro, s2.MsgErro, s3.MsgErro, sc3.MsgErro, s4.MsgErro}
-                    Assert.EndsWith("É Inválido", MsgErro)
-                Next
-            Finally
-                store.Remove(vencido)
-            End Try
-        End Using
+        amb.ComCertificadosA3(
+        Sub()
+            Dim s1 As INfeStatus = New WS_NfeStatus
+            Dim s2 As NFeStatus.INfeStatus2 = New NFeStatus.WS_NfeStatus2G
+            Dim s3 As New NFeStatus3G.WS_NfeStatus3G
+            Dim sc3 As New WS_NfceStatus3G
+            Dim s4 As New NFeStatus4G.WS_NfeStatus4G
+            Assert.False(s1.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", Ambiente.SujeitoVencido, False, False))
+            Assert.False(s2.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", Ambiente.SujeitoVencido, False, False))
+            Assert.False(s3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", Ambiente.SujeitoVencido, False, False))
+            Assert.False(sc3.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", Ambiente.SujeitoVencido, False, False))
+            Assert.False(s4.StatusServico(MyEnum.C_UF.SP, Hom, TipoCertificado.A3, "", "", Ambiente.SujeitoVencido, False, False))
+            For Each MsgErro As String In {s1.MsgErro, s2.MsgErro, s3.MsgErro, sc3.MsgErro, s4.MsgErro}
+                Assert.EndsWith("É Inválido", MsgErro)
+            Next
+        End Sub, amb.CertificadoVencido)
     End Sub
 
     <Fact>
