@@ -1,10 +1,9 @@
 Public Class ProtocoloWeb
 
     ''' <summary>
-    ''' This sets the protocol for the whole process, so call it before connecting to each UF. It
-    ''' returns the protocol set.
+    ''' This sets the protocol for the whole process, so call it before connecting to each UF.
     ''' </summary>
-    Public Shared Function GetTipoProtocolo(UF As MyEnum.C_UF) As Net.SecurityProtocolType
+    Public Shared Sub GetTipoProtocolo(UF As MyEnum.C_UF)
 
         If UF = MyEnum.C_UF.PE Then
             ' PE also accepts TLS 1.0 and 1.1.
@@ -12,7 +11,7 @@ Public Class ProtocoloWeb
         Else
             Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
         End If
-        Return Net.ServicePointManager.SecurityProtocol
-    End Function
+
+    End Sub
 
 End Class

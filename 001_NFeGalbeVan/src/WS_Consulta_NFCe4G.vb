@@ -162,7 +162,7 @@ Public Class WS_Consulta_NFCe4G
     Public Function Consulta(ByVal UF As MyEnum.C_UF, ByVal Chave As String, ByVal Ambiente As MyEnum.TP_Ambiente, ByVal TpCertificado As TipoCertificado, ByVal ArquivoCertificado_A1 As String _
                              , ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal Contigencia As Boolean) As Boolean Implements IConsultaNFCe4G.Consulta
         Dim strRetorno As String = ""
-        Dim TProtocolo As TipoProtocolo = GetTipoProtocolo(UF)
+        GetTipoProtocolo(UF)
         Dim inicio, Fim As Integer
 
         Dim WS As NFe_GalbeVan.NFeConsulta4.NfeConsulta4 = New NFe_GalbeVan.NFeConsulta4.NfeConsulta4

@@ -174,7 +174,7 @@ Imports System.Text
                              ) As Boolean Implements IConsultaNFe4.Consulta
 
         Dim XMLStr As String = ""
-        Dim Tipo = ProtocoloWeb.GetTipoProtocolo(UF)
+        ProtocoloWeb.GetTipoProtocolo(UF)
 
 
         Dim Inicio As Integer

@@ -61,9 +61,8 @@ Public Class WS_NFCeConsulta_Lote4G
     ''' </summary>
     Public Function Consulta(UF As MyEnum.C_UF, NRecibo As String, Ambiente As MyEnum.TP_Ambiente, TpCertificado As TipoCertificado, ArquivoCertificado_A1 As String,
                              SenhaCertificado_A1 As String, NomeCertificado_A3 As String, Contigencia As Boolean) As Boolean Implements INFCeConsultaLote4G.Consulta
-        Dim TPServico As MyEnum.TpServico
 
-        TPServico = GetTipoProtocolo(UF)
+        GetTipoProtocolo(UF)
         Dim objNFe As New NFeRetRecepcao4.NFeRetAutorizacao4
 
         Dim Retorno As String

@@ -211,11 +211,10 @@ Public Class Ws_NFCeEnvia_Lote4G
         Dim Retorno As String = ""
 
         Dim CNPJ_EMIT As String
-        Dim TPServico As MyEnum.TpServico
         Dim POSI As Integer
 
 
-        TPServico = GetTipoProtocolo(UF)
+        GetTipoProtocolo(UF)
 
         Dim objNFe As New NFeRecepcao4.NFeAutorizacao4
         Try

@@ -78,9 +78,8 @@ Public Class WS_NFCeInutilizacao4G
         Dim xDoc As New XmlDocument
         Dim Retorno As String = ""
         Dim xml As String = ""
-        Dim TPServico As MyEnum.TpServico
 
-        TPServico = GetTipoProtocolo(CType(UF, MyEnum.C_UF))
+        GetTipoProtocolo(CType(UF, MyEnum.C_UF))
 
         Dim objNFe As New NfeInutilizacao4.NFeInutilizacao4
         Try

@@ -65,7 +65,7 @@ Imports System.Text
                              ByVal Contigencia As Boolean _
                              ) As Boolean Implements INFeConsultaLote4.Consulta
 
-        Dim Tipo = ProtocoloWeb.GetTipoProtocolo(UF)
+        ProtocoloWeb.GetTipoProtocolo(UF)
         Dim XMLStr As String
 
         Dim WsNFeConsulta As New NFeRetRecepcao4.NFeRetAutorizacao4

@@ -90,7 +90,7 @@ Imports System.IO
 
         Dim xmlDados As New XmlDocument
         Dim Retorno As String = ""
-        Dim Tipo = ProtocoloWeb.GetTipoProtocolo(UF)
+        ProtocoloWeb.GetTipoProtocolo(UF)
         Dim WsNFeInutiliza As New NfeInutilizacao4.NFeInutilizacao4()
 
 

@@ -343,7 +343,7 @@ Public Class Ws_NFCeCancelamento4G
         Dim doc As New XmlDocument
         Dim strArquivo As String
         Dim strRetorno As String
-        Dim TProtocolo As TipoProtocolo = GetTipoProtocolo(UF)
+        GetTipoProtocolo(UF)
 
         Dim WS As NFe_GalbeVan.NFCeRecepcaoEvento4G.NFeRecepcaoEvento4 = New NFe_GalbeVan.NFCeRecepcaoEvento4G.NFeRecepcaoEvento4
         Try

@@ -90,7 +90,7 @@ Imports System.Security.Cryptography.X509Certificates
                               ByVal IDLiberacao As String) As Boolean Implements INFeEnvia4.EnviaLote
 
         Dim XMLStr As String = ""
-        Dim Tipo As String = ProtocoloWeb.GetTipoProtocolo(UF)
+        ProtocoloWeb.GetTipoProtocolo(UF)
 
         Dim WsEnvia As New NFeRecepcao4.NFeAutorizacao4()
 
