@@ -37,7 +37,7 @@ Imports System.Security.Cryptography.Xml
                 Case Is = TipoCertificado_CCe.A1
                     ' The A1 path must exist on disk before it is loaded; otherwise this returns
                     ' False with the path in MsgErro.
-                    If Not File.Exists(ArquivoCertficado_A1.ToString) Then
+                    If Not File.Exists(ArquivoCertficado_A1) Then
                         MsgErro = "Arquivo de Certificado não Encontrado (" & ArquivoCertficado_A1 & ")"
                         Return False
                     End If
@@ -62,26 +62,26 @@ Imports System.Security.Cryptography.Xml
                     ' An empty name opens the selection dialog. Otherwise the certificate is
                     ' looked up by subject distinguished name.
                     If NomeCertificado_A3 = "" Then
-                        Dim X509Collection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertsValidos, _
+                        Dim CertsSelecionados As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertsValidos, _
                                                                                                                    "Certificado(s) Digital(is) disponível(is)", _
                                                                                                                    "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & _
                                                                                                                    "                                                                                Fornecedor Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
                         'Seleciona o certificado digital para uso no aplicativo
-                        If X509Collection.Count = 0 Then
+                        If CertsSelecionados.Count = 0 Then
                             Cert.Reset()
                             MsgErro = "Nenhum Certificado foi escolhido"
                             ' Exit Function leaves the result at its default, False.
                             Exit Function
                         Else
-                            Cert = X509Collection.Item(0)
+                            Cert = CertsSelecionados.Item(0)
                         End If
                     Else
 
                         ' The name must equal the full subject distinguished name, compared
                         ' without regard to case. The first match is used.
-                        Dim C As X509Certificate2Collection = CertsValidos.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                        Dim CertsEncontrados As X509Certificate2Collection = CertsValidos.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
 
-                        If C.Count = 0 Then
+                        If CertsEncontrados.Count = 0 Then
                             MsgErro = "O Certificado informado: " & vbCrLf & _
                                    "**//" & vbCrLf & _
                                       NomeCertificado_A3 & vbCrLf & _
@@ -90,7 +90,7 @@ Imports System.Security.Cryptography.Xml
                             Cert.Reset()
                             Return (False)
                         Else
-                            Cert = C.Item(0)
+                            Cert = CertsEncontrados.Item(0)
                             'Fecha o repositório de certificados do Windows
                             x509Store.Close()
                         End If
@@ -129,13 +129,13 @@ Imports System.Security.Cryptography.Xml
 
                 ' The element to sign must occur exactly once. Zero gives NJ 4 and more than one
                 ' gives NJ 5; in both cases the file is not touched.
-                Dim CriaElementoAssinatura As Integer = xmlDoc.GetElementsByTagName(TagAssinatura).Count
+                Dim QtdeElementos As Integer = xmlDoc.GetElementsByTagName(TagAssinatura).Count
 
-                If CriaElementoAssinatura = 0 Then
+                If QtdeElementos = 0 Then
                     NJ = 4
                     MsgErro = "A tag de assinatura " & TagAssinatura.Trim() & " inexiste"
 
-                ElseIf CriaElementoAssinatura > 1 Then
+                ElseIf QtdeElementos > 1 Then
 
                     NJ = 5
                     MsgErro = "A tag de assinatura " & TagAssinatura.Trim() & " não é unica"
@@ -157,11 +157,11 @@ Imports System.Security.Cryptography.Xml
                     reference = New Reference()
 
                     'pega o valor do id que será assinado
-                    Dim _uri As XmlAttributeCollection = xmlDoc.GetElementsByTagName(TagAssinatura).Item(0).Attributes
+                    Dim Atributos As XmlAttributeCollection = xmlDoc.GetElementsByTagName(TagAssinatura).Item(0).Attributes
 
                     ' Only an attribute named exactly "Id" sets the reference. For example,
                     ' Id="ID123" gives the URI "#ID123".
-                    For Each Atributo As XmlAttribute In _uri
+                    For Each Atributo As XmlAttribute In Atributos
                         If (Atributo.Name = "Id") Then
                             reference.Uri = "#" & Atributo.InnerText
                         End If
@@ -201,18 +201,13 @@ Imports System.Security.Cryptography.Xml
                     'Adiciona o elemento ao documento a ser retornado
                     xmlDoc.DocumentElement.AppendChild(xmlDoc.ImportNode(xmlDigitalSignature, True))
 
-                    'Cria o novo documento XML
-                    Dim ND As New XmlDocument
-                    ND.PreserveWhitespace = False
-                    ND = xmlDoc
-
                     File.Delete(ArquivoXml)
 
                     Dim objStreamWriter As StreamWriter
                     objStreamWriter = File.CreateText(ArquivoXml.Trim)
                     ' InnerXml is written without indentation. CreateText writes UTF-8 without a
                     ' byte order mark.
-                    objStreamWriter.Write(ND.InnerXml)
+                    objStreamWriter.Write(xmlDoc.InnerXml)
                     objStreamWriter.Close()
 
                 End If

@@ -5,7 +5,6 @@ Module mdlGeral
 
     'Escreve arquivo de LOG para acompanhamento do processo de Transição
     Public Sub EscreveLog(ByVal Texto As String, ByVal ArquivoLog As String)
-        Dim NomeArquivoAux As String = ArquivoLog
         Dim oWrite As StreamWriter
 
         If Not File.Exists(ArquivoLog) Then

@@ -9,26 +9,26 @@ Public Class PegaCertificadoA3
 
 
     Public Function CarregaNome() As String Implements IPegaCertificadoA3.CarregaNome
-        Dim Certificados, CertificadosAux As X509Certificate2Collection
-        Dim CertificadosAux1, CertificadosAux2 As X509Certificate2Collection
+        Dim Certificados, CertificadosValidos As X509Certificate2Collection
+        Dim CertificadosAssinatura, CertificadosSelecionados As X509Certificate2Collection
         Dim AssinaturaDigital As New X509Certificate2
         Dim store As X509Store = New X509Store("MY", StoreLocation.CurrentUser)
         store.Open(OpenFlags.OpenExistingOnly)
 
         Certificados = store.Certificates
-        CertificadosAux = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now(), False)
-        CertificadosAux1 = CertificadosAux.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
-        CertificadosAux2 = X509Certificate2UI.SelectFromCollection(CertificadosAux1, "Certificado(s) Digital(is) disponível(is)", _
+        CertificadosValidos = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now(), False)
+        CertificadosAssinatura = CertificadosValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+        CertificadosSelecionados = X509Certificate2UI.SelectFromCollection(CertificadosAssinatura, "Certificado(s) Digital(is) disponível(is)", _
                                     "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                                     "                                                                                Fornecedor Exemplo (00) 5555-0100", X509SelectionFlag.SingleSelection)
 
-        If CertificadosAux2.Count = 0 Then
+        If CertificadosSelecionados.Count = 0 Then
             AssinaturaDigital.Reset()
             MsgBox("Nenhum Certificado foi escolhido", vbCritical, "Certificados")
             Return ""
         Else
-            AssinaturaDigital = CertificadosAux2.Item(0)
-            Return AssinaturaDigital.Subject.ToString
+            AssinaturaDigital = CertificadosSelecionados.Item(0)
+            Return AssinaturaDigital.Subject
         End If
     End Function
 
