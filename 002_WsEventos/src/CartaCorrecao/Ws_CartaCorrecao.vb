@@ -163,7 +163,6 @@ Public Class Ws_CartaCorrecao
         End Set
     End Property
     Private mvarLote_xMotivo As String
-    Private mvar As String
     Property Cstat() As String Implements ICartaCorrecao.Cstat
         Get
             Cstat = mvarCstat
@@ -216,7 +215,6 @@ Public Class Ws_CartaCorrecao
                             ByVal UF As C_UF_CCe, ByVal Ambiente As Integer, ByVal TpCertificado As TipoCertificado_CCe, ByVal ArquivoCertificado_A1 As String, _
                             ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, _
                             ByVal IDLiberacao As String) As Boolean Implements ICartaCorrecao.Gerar_CCe
-        Dim cx As String = ""
         Try
             If IDLiberacao <> "CODIGO_LIBERACAO_MESTRE" AndAlso IDLiberacao <> CodigoLiberacao(CNPJ) Then
                 MsgErro = "Código de Liberação Inválido Para o CNPJ: " & CNPJ
@@ -335,13 +333,13 @@ Public Class Ws_CartaCorrecao
                 Return False
             End If
             ''Instancia novamente o XML para Realizar a Leitura do arquivo
-            Dim xmlReader2 As XmlTextReader = New XmlTextReader(ArquivoXml)
-            xmlReader2.XmlResolver = Nothing
+            Dim xmlReaderLote As XmlTextReader = New XmlTextReader(ArquivoXml)
+            xmlReaderLote.XmlResolver = Nothing
 
             ''Instancia o XML para Manipulação
             Dim _xml As New XmlDocument
-            _xml.Load(xmlReader2)
-            xmlReader2.Close()
+            _xml.Load(xmlReaderLote)
+            xmlReaderLote.Close()
 
 
             'Escolhe o Certificado Digital
@@ -357,31 +355,31 @@ Public Class Ws_CartaCorrecao
                 Dim store As X509Store = New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim scollection As X509Certificate2Collection = store.Certificates
-                Dim collection1 As X509Certificate2Collection = scollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                Dim collection2 As X509Certificate2Collection = collection1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim CertsValidos As X509Certificate2Collection = scollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                Dim CertsAssinatura As X509Certificate2Collection = CertsValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
-                    Dim collection4 As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection2, "Certificado(s) Digital(is) disponível(is)", "Selecione o " _
+                    Dim CertsSelecionados As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertsAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o " _
                     & "Certificado Digital para uso no Vallerel" & vbCrLf & "                                                                                Empresa Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
-                    If collection4.Count = 0 Then
+                    If CertsSelecionados.Count = 0 Then
                         Certificado.Reset()
                         MsgErro = ("Nenhum Certificado foi escolhido")
                         Return False
                     Else
-                        Certificado = collection4.Item(0)
+                        Certificado = CertsSelecionados.Item(0)
                     End If
                 Else
-                    Dim collection4 As X509Certificate2Collection = collection2.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If collection4.Count = 0 Then
+                    Dim CertsEncontrados As X509Certificate2Collection = CertsAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If CertsEncontrados.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         Certificado.Reset()
                         Return False
                     Else
-                        Certificado = collection4.Item(0)
+                        Certificado = CertsEncontrados.Item(0)
                     End If
                     store.Close()
                 End If
             End If
-            If Ambiente = 2 Then
+            If Ambiente = TP_Ambiente_CCe.Homologacao Then
                 If UF = C_UF_CCe.AM Then
                     Ws.Url = "https://homnfe.sefaz.am.gov.br/services2/services/RecepcaoEvento"
                 End If
@@ -462,7 +460,7 @@ Public Class Ws_CartaCorrecao
                     Ws.Url = "https://hom.nfe.fazenda.gov.br/RecepcaoEvento/RecepcaoEvento.asmx"
                 End If
             End If
-            If Ambiente = 1 Then
+            If Ambiente = TP_Ambiente_CCe.Producao Then
                 If UF = C_UF_CCe.AM Then
                     Ws.Url = "https://nfe.sefaz.am.gov.br/services2/services/RecepcaoEvento"
                 End If
