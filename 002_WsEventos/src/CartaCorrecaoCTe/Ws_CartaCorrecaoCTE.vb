@@ -208,7 +208,6 @@ Namespace CartaCorrecaoCTe
         End Property
 
         Public Function Gerar_CCe(ByVal PastaDestino As String, ByVal PastaSchema As String, ByVal CaminhoArquivoLog As String, ByVal UF As C_UF_CCe, ByVal Ambiente As Integer, ByVal TpCertificado As TipoCertificado_CCe, ByVal ArquivoCertificado_A1 As String, ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal IDLiberacao As String) As Boolean Implements ICartaCorrecaoCTe.Gerar_CCe
-            Dim Id As String = ""
             Dim x As Integer
             Dim raiz As String
             Dim xCondUso As String
@@ -248,10 +247,10 @@ Namespace CartaCorrecaoCTe
 
                 For x = 1 To mvarCampos.Count
                     raiz += "<infCorrecao>"
-                    raiz += "<grupoAlterado>" & System.Security.SecurityElement.Escape(CStr(mvarCampos(x).Grupo)) & "</grupoAlterado>"
-                    raiz += "<campoAlterado>" & System.Security.SecurityElement.Escape(CStr(mvarCampos(x).Campo)) & "</campoAlterado>"
-                    raiz += "<valorAlterado>" & System.Security.SecurityElement.Escape(CStr(mvarCampos(x).Valor)) & "</valorAlterado>"
-                    raiz += "<nroItemAlterado>" & System.Security.SecurityElement.Escape(CStr(mvarCampos(x).nItem)) & "</nroItemAlterado>"
+                    raiz += "<grupoAlterado>" & System.Security.SecurityElement.Escape(mvarCampos(x).Grupo) & "</grupoAlterado>"
+                    raiz += "<campoAlterado>" & System.Security.SecurityElement.Escape(mvarCampos(x).Campo) & "</campoAlterado>"
+                    raiz += "<valorAlterado>" & System.Security.SecurityElement.Escape(mvarCampos(x).Valor) & "</valorAlterado>"
+                    raiz += "<nroItemAlterado>" & System.Security.SecurityElement.Escape(mvarCampos(x).nItem) & "</nroItemAlterado>"
                     raiz += "</infCorrecao>"
                 Next
 
@@ -281,9 +280,9 @@ Namespace CartaCorrecaoCTe
                     Return False
                 End If
 
-                Dim val1 As ValidacaoXml = New ValidacaoXml
+                Dim Validacao As ValidacaoXml = New ValidacaoXml
 
-                If val1.ValidaXml(ArquivoXml, PastaSchema, CaminhoArquivoLog, TP_Validacao.CCe_CTe) = False Or CLng(idLote) = 0 Then
+                If Validacao.ValidaXml(ArquivoXml, PastaSchema, CaminhoArquivoLog, TP_Validacao.CCe_CTe) = False Or CLng(idLote) = 0 Then
 
                     If CLng(idLote) = 0 Then
                         If File.Exists(CaminhoArquivoLog) Then File.Delete(CaminhoArquivoLog)
@@ -335,9 +334,9 @@ Namespace CartaCorrecaoCTe
                 sw.WriteLine(Lote)
                 sw.Close()
 
-                Dim val1 As ValidacaoXml = New ValidacaoXml()
+                Dim Validacao As ValidacaoXml = New ValidacaoXml()
 
-                If val1.ValidaXml(ArquivoXml, PastaSchema, CaminhoArquivoLog, TP_Validacao.Lote_CCe_CTe) = False Or CLng(idLote) = 0 Then
+                If Validacao.ValidaXml(ArquivoXml, PastaSchema, CaminhoArquivoLog, TP_Validacao.Lote_CCe_CTe) = False Or CLng(idLote) = 0 Then
 
                     If CLng(idLote) = 0 Then
                         If File.Exists(CaminhoArquivoLog) Then File.Delete(CaminhoArquivoLog)
@@ -405,7 +404,7 @@ Namespace CartaCorrecaoCTe
                     End If
                 End If
 
-                If Ambiente = 2 Then
+                If Ambiente = TP_Ambiente_CCe.Homologacao Then
                     If UF = C_UF_CCe.MT Then myEnv.Url = "https://homologacao.sefaz.mt.gov.br/ctews2/services/CteRecepcaoEvento?wsdl"
                     If UF = C_UF_CCe.MS Then myEnv.Url = "https://homologacao.cte.ms.gov.br/cteWEB/CteRecepcaoEvento.asmx"
                     If UF = C_UF_CCe.MG Then myEnv.Url = "https://hcte.fazenda.mg.gov.br/cte/services/RecepcaoEvento"
@@ -432,7 +431,7 @@ Namespace CartaCorrecaoCTe
                 End If
 
                 'Producao
-                If Ambiente = 1 Then
+                If Ambiente = TP_Ambiente_CCe.Producao Then
                     If UF = C_UF_CCe.MT Then myEnv.Url = "https://cte.sefaz.mt.gov.br/ctews2/services/CteRecepcaoEvento?wsdl"
                     If UF = C_UF_CCe.MS Then myEnv.Url = "https://producao.cte.ms.gov.br/cteWEB/CteRecepcaoEvento.asmx"
                     If UF = C_UF_CCe.MG Then myEnv.Url = "https://cte.fazenda.mg.gov.br/cte/services/RecepcaoEvento"
@@ -535,60 +534,60 @@ Namespace CartaCorrecaoCTe
         Public Function Exportar_CCe(ByVal ArquivoXML As String, ByVal PastaSchema As String, ByVal CaminhoArquivoLog As String) As Boolean Implements ICartaCorrecaoCTe.Exportar_CCe
             Try
 
-                Dim xmlReader2 As New XmlTextReader(ArquivoXML)
-                xmlReader2.XmlResolver = Nothing
-                Dim xmlenviolote2 As New XmlDocument
-                xmlenviolote2.Load(xmlReader2)
-                xmlReader2.Close()
+                Dim Reader As New XmlTextReader(ArquivoXML)
+                Reader.XmlResolver = Nothing
+                Dim xmlEnvioLote As New XmlDocument
+                xmlEnvioLote.Load(Reader)
+                Reader.Close()
 
-                Dim xml1 As String
-                Dim XmlFinalCancelamento As String
+                Dim xmlEvento As String
+                Dim XmlProcEvento As String
                 Dim sw As StreamWriter
 
-                xml1 = xmlenviolote2.InnerXml
-                xml1 = xml1.Replace("<envEvento xmlns=""http://www.portalfiscal.inf.br/cte"" versao=""1.00"">", "")
-                xml1 = xml1.Replace("<?xml version=""1.0"" encoding=""UTF-8"" ?>", "")
-                xml1 = xml1.Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", "")
-                xml1 = xml1.Replace("<envEvento>", "")
-                xml1 = xml1.Replace("</envEvento>", "")
+                xmlEvento = xmlEnvioLote.InnerXml
+                xmlEvento = xmlEvento.Replace("<envEvento xmlns=""http://www.portalfiscal.inf.br/cte"" versao=""1.00"">", "")
+                xmlEvento = xmlEvento.Replace("<?xml version=""1.0"" encoding=""UTF-8"" ?>", "")
+                xmlEvento = xmlEvento.Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", "")
+                xmlEvento = xmlEvento.Replace("<envEvento>", "")
+                xmlEvento = xmlEvento.Replace("</envEvento>", "")
 
-                XmlFinalCancelamento = "<?xml version=""1.0"" encoding=""UTF-8"" ?>"
-                XmlFinalCancelamento += "<procEventoCTe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/cte"">"
-                XmlFinalCancelamento += xml1
+                XmlProcEvento = "<?xml version=""1.0"" encoding=""UTF-8"" ?>"
+                XmlProcEvento += "<procEventoCTe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/cte"">"
+                XmlProcEvento += xmlEvento
 
-                XmlFinalCancelamento += "<retEventoCTe versao=""2.00"">"
-                XmlFinalCancelamento += "<infEvento>"
+                XmlProcEvento += "<retEventoCTe versao=""2.00"">"
+                XmlProcEvento += "<infEvento>"
 
-                XmlFinalCancelamento += "<tpAmb>" & tpAmb & "</tpAmb>"
-                XmlFinalCancelamento += "<verAplic>" & System.Security.SecurityElement.Escape(verAplic) & "</verAplic>"
-                XmlFinalCancelamento += "<cOrgao>" & cOrgao & "</cOrgao>"
-                XmlFinalCancelamento += "<cStat>" & Cstat & "</cStat>"
-                XmlFinalCancelamento += "<xMotivo>" & System.Security.SecurityElement.Escape(xMotivo) & "</xMotivo>"
-                XmlFinalCancelamento += "<chCTe>" & chCTe & "</chCTe>"
+                XmlProcEvento += "<tpAmb>" & tpAmb & "</tpAmb>"
+                XmlProcEvento += "<verAplic>" & System.Security.SecurityElement.Escape(verAplic) & "</verAplic>"
+                XmlProcEvento += "<cOrgao>" & cOrgao & "</cOrgao>"
+                XmlProcEvento += "<cStat>" & Cstat & "</cStat>"
+                XmlProcEvento += "<xMotivo>" & System.Security.SecurityElement.Escape(xMotivo) & "</xMotivo>"
+                XmlProcEvento += "<chCTe>" & chCTe & "</chCTe>"
 
-                XmlFinalCancelamento += "<tpEvento>" & tpEvento & "</tpEvento>"
-                XmlFinalCancelamento += "<xEvento>Carta de Correção</xEvento>"
-                XmlFinalCancelamento += "<nSeqEvento>" & CInt(nSeqEvento) & "</nSeqEvento>"
-                XmlFinalCancelamento += "<dhRegEvento>" & dhRegEvento & "</dhRegEvento>"
-                XmlFinalCancelamento += "<nProt>" & nProt & "</nProt>"
-                XmlFinalCancelamento += "</infEvento>"
-                XmlFinalCancelamento += "</retEventoCTe>"
-                XmlFinalCancelamento += "</procEventoCTe>"
+                XmlProcEvento += "<tpEvento>" & tpEvento & "</tpEvento>"
+                XmlProcEvento += "<xEvento>Carta de Correção</xEvento>"
+                XmlProcEvento += "<nSeqEvento>" & CInt(nSeqEvento) & "</nSeqEvento>"
+                XmlProcEvento += "<dhRegEvento>" & dhRegEvento & "</dhRegEvento>"
+                XmlProcEvento += "<nProt>" & nProt & "</nProt>"
+                XmlProcEvento += "</infEvento>"
+                XmlProcEvento += "</retEventoCTe>"
+                XmlProcEvento += "</procEventoCTe>"
 
                 If File.Exists(ArquivoXML) Then File.Delete(ArquivoXML)
 
                 sw = New StreamWriter(ArquivoXML, False)
-                sw.WriteLine(XmlFinalCancelamento)
+                sw.WriteLine(XmlProcEvento)
                 sw.Close()
 
-                Dim val1 As New ValidacaoXml
-                If val1.ValidaXml(ArquivoXML, PastaSchema, CaminhoArquivoLog, TP_Validacao.Proc_Evento_CTe) = False Then
+                Dim Validacao As New ValidacaoXml
+                If Validacao.ValidaXml(ArquivoXML, PastaSchema, CaminhoArquivoLog, TP_Validacao.Proc_Evento_CTe) = False Then
                     MsgErro = "Erro de Validação"
                     Exportar_CCe = False
                 Else
                     Exportar_CCe = True
                 End If
-                val1 = Nothing
+                Validacao = Nothing
             Catch ex As Exception
                 Exportar_CCe = False
                 MsgErro = ex.Message
