@@ -158,7 +158,6 @@ Public Class Ws_Manifestacao
             End Set
         End Property
 
-        Private mvar As String
         Private mvarCstat As String
         Public Property Cstat() As String Implements IManifestacao.Cstat
             Get
@@ -342,7 +341,7 @@ Public Class Ws_Manifestacao
             Dim xmlLote As String
             Dim cabecCCe As n_RecepcaoEvento.nfeCabecMsg
             Dim retorno As String
-            Dim xmlC As XmlDocument = New XmlDocument
+            Dim xmlEnvio As XmlDocument = New XmlDocument
 
             Try
                 'Realiza a montagem do Xml de Envio
@@ -432,7 +431,7 @@ Public Class Ws_Manifestacao
 
                 ' Ambiente 2 is homologation and 1 is production. Any other value sets no address
                 ' here.
-                If Ambiente = 2 Then
+                If Ambiente = TP_Ambiente_CCe.Homologacao Then
                     ' Homologação [Disponiveis]
                     If UF = C_UF_CCe.AM Then objCCe.Url = "https://homnfe.sefaz.am.gov.br/services2/services/RecepcaoEvento"
                     If UF = C_UF_CCe.BA Then objCCe.Url = "https://hnfe.sefaz.ba.gov.br/webservices/sre/recepcaoevento.asmx"
@@ -466,7 +465,7 @@ Public Class Ws_Manifestacao
                     End If
                 End If
 
-                If Ambiente = 1 Then
+                If Ambiente = TP_Ambiente_CCe.Producao Then
                     ' Produção [Disponiveis]
                     If UF = C_UF_CCe.AM Then objCCe.Url = "https://nfe.sefaz.am.gov.br/services2/services/RecepcaoEvento"
                     If UF = C_UF_CCe.BA Then objCCe.Url = "https://nfe.sefaz.ba.gov.br/webservices/sre/recepcaoevento.asmx"
@@ -509,14 +508,14 @@ Public Class Ws_Manifestacao
 
                 ' The request document is loaded into a fresh XmlDocument that is passed to the
                 ' proxy.
-                xmlC.LoadXml(loadDoc_Envio.InnerXml)
+                xmlEnvio.LoadXml(loadDoc_Envio.InnerXml)
 
                 ' The certificate is presented as the TLS client certificate for the call.
                 objCCe.ClientCertificates.Add(X509Cert_CCe)
                 ' Only the inner XML of the returned node is kept. The namespace repeated on each
                 ' child is stripped, and the whole is wrapped again in a single retEnvEvento root
                 ' that declares it once.
-                retorno = objCCe.nfeRecepcaoEvento(xmlC).InnerXml
+                retorno = objCCe.nfeRecepcaoEvento(xmlEnvio).InnerXml
                 retorno = retorno.Replace(" xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34), "")
                 retorno = "<retEnvEvento" & " versao=" & Chr(34) & "1.00" & Chr(34) & " xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & ">" & retorno
                 retorno = retorno & "</retEnvEvento>"
