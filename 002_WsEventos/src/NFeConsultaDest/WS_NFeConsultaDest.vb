@@ -108,7 +108,7 @@ Public Class WS_NFeConsultaDest
     Public Function Consultar(ByVal UF As C_UF_CCe, ByVal Ambiente As Ws_Eventos.TP_Ambiente_CCe, ByVal CNPJ_Destinatario As String, ByVal Indicador_Consulta As String, ByVal Indicador_Emitente As String, ByVal NSU As String, ByVal TpCertificado As TipoCertificado_CCe, ByVal ArquivoCertificado_A1 As String, ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal Contigencia As Boolean, ByVal IdLiberacao As String) As Boolean Implements iNFeConsultaDest.Consultar
 
 
-        Dim Retorno As System.Xml.XmlDocument = New System.Xml.XmlDocument()
+        Dim XmlConsulta As System.Xml.XmlDocument = New System.Xml.XmlDocument()
         Dim MsgRet As String = ""
 
 
@@ -147,35 +147,35 @@ Public Class WS_NFeConsultaDest
                 Dim SCertifA3 As New System.Security.Cryptography.X509Certificates.X509Store("MY", System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
                 SCertifA3.Open(OpenFlags.OpenExistingOnly)
                 Dim certs As X509Certificate2Collection = SCertifA3.Certificates
-                Dim Col1 As X509Certificate2Collection = certs.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                Dim CertsValidos As X509Certificate2Collection = certs.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
                 ' Only time-valid store certificates whose key usage includes DigitalSignature are offered in
                 ' the dialog or matched by name.
-                Dim Col2 As X509Certificate2Collection = Col1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim CertsAssinatura As X509Certificate2Collection = CertsValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens a single-selection dialog. Cancelling it leaves the
                 ' collection empty and the query fails.
                 If NomeCertificado_A3 = "" Then
-                    Dim X509Cert2Col1 As Security.Cryptography.X509Certificates.X509Certificate2Collection
-                    X509Cert2Col1 = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(Col2, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema Gestor" & vbCrLf & "                                                                                Exemplo Sistemas (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
+                    Dim CertsSelecionados As Security.Cryptography.X509Certificates.X509Certificate2Collection
+                    CertsSelecionados = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(CertsAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema Gestor" & vbCrLf & "                                                                                Exemplo Sistemas (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
 
-                    If X509Cert2Col1.Count = 0 Then
+                    If CertsSelecionados.Count = 0 Then
                         X509.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     End If
 
-                    X509 = X509Cert2Col1(0)
+                    X509 = CertsSelecionados(0)
                 Else
                     ' The name must match the certificate's subject distinguished name.
-                    Dim Col3 As X509Certificate2Collection = Col2.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If Col3.Count = 0 Then
+                    Dim CertsEncontrados As X509Certificate2Collection = CertsAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If CertsEncontrados.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         X509.Reset()
                         Return False
                     End If
 
-                    X509 = Col3(0)
+                    X509 = CertsEncontrados(0)
 
                     SCertifA3.Close()
                 End If
@@ -229,12 +229,12 @@ Public Class WS_NFeConsultaDest
             Texto += "<ultNSU>" & NSU & "</ultNSU>"
             Texto += "</consNFeDest>"
 
-            Retorno.LoadXml(Texto)
+            XmlConsulta.LoadXml(Texto)
 
             ' The certificate is attached as the TLS client certificate of the SOAP call.
             NFeConsultaDest.ClientCertificates.Add(X509)
 
-            MsgRet = NFeConsultaDest.nfeConsultaNFDest(Retorno).InnerXml
+            MsgRet = NFeConsultaDest.nfeConsultaNFDest(XmlConsulta).InnerXml
 
             ' The namespace is stripped from the returned children and declared once on a new
             ' root. This makes the text one well-formed document, and the <ret> pieces cut from it
@@ -289,13 +289,13 @@ Public Class WS_NFeConsultaDest
                     ' Piece 0 is the header before the first <ret>, so the loop starts at 1. The
                     ' closing </ret>, and on the last piece </retConsNFeDest>, are removed so each
                     ' piece loads as a single element. Pieces containing <xCorrecao> are skipped.
-                    Dim Array() As String = Split(MsgRet, "<ret>")
+                    Dim Pecas() As String = Split(MsgRet, "<ret>")
 
-                    For x = 1 To UBound(Array)
-                        If InStr(Array(x), "<xCorrecao>") <= 0 Then
+                    For x = 1 To UBound(Pecas)
+                        If InStr(Pecas(x), "<xCorrecao>") <= 0 Then
                             Dim Nota As NotasX
                             Nota = Notas.Add
-                            Texto = Array(x)
+                            Texto = Pecas(x)
                             Texto = Replace(Texto, "</ret>", "")
                             Texto = Replace(Texto, "</retConsNFeDest>", "")
                             XmlNota.LoadXml(Texto)
