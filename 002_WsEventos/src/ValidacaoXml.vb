@@ -100,8 +100,7 @@ Public Class ValidacaoXml
         'Proc_Aut A resposta do Estado refere-se ao SIGNATURE da NFe sem 
         'Prot, entao precisa pegar este Prot e tirar para 
         'depois verificar a Assinatura
-        Dim ConteudoAux As XmlNodeList = tagVal
-        Dim ConteudoXml As String = ConteudoAux.Item(0).OuterXml.ToString
+        Dim ConteudoXml As String = tagVal.Item(0).OuterXml
 
         Dim doc As New XmlDocument
         doc.PreserveWhitespace = True

@@ -435,7 +435,6 @@ Namespace DownloadNFe
 
                 ''criar o xml
                 Dim xml As String
-                Dim UF = Left(Chave, 2)
 
                 NFeCabec = New nfeCabecMsg
                 NFeCabec.versaoDados = "1.00"

@@ -167,9 +167,7 @@ Public Class Ws_NFeDistribuicaoDFe
         Dim XmlEnvio As New XmlDocument
         Dim strRetorno As String = ""
         ws = New Ws_Eventos.n_NFeDistribuicaoDFe.NFeDistribuicaoDFe
-        Dim strEvento As String
         Dim XmlRetorno As New XmlDocument
-        strEvento = ""
         ' Pads to the 15-digit ultNSU form, e.g. "42" becomes "000000000000042", and an empty NSU
         ' is sent as 0. This runs before the Try, so a non-numeric NSU throws to the caller
         ' instead of returning False. Double holds 15-digit integers exactly.
@@ -338,7 +336,7 @@ Public Class Ws_NFeDistribuicaoDFe
 
                         Select Case Nota.Schema
                             Case TP_RespostaDFe.resNFe, TP_RespostaDFe.procNFe
-                                Nota.DocZip = ListaDocZip.Item(i).InnerXml.ToString()
+                                Nota.DocZip = ListaDocZip.Item(i).InnerXml
                                 Nota.strDocXml = mdlGeral.unzipResult(Nota.DocZip)
 
                                 XmlDocumento.LoadXml(Nota.strDocXml)
@@ -398,9 +396,8 @@ Public Class Ws_NFeDistribuicaoDFe
                             Case TP_RespostaDFe.resEvento, TP_RespostaDFe.procEventoNFe
                                 ' Events keep only the raw and unzipped XML; no fields are
                                 ' extracted from them.
-                                Nota.DocZip = ListaDocZip.Item(i).InnerXml.ToString()
+                                Nota.DocZip = ListaDocZip.Item(i).InnerXml
                                 Nota.strDocXml = mdlGeral.unzipResult(Nota.DocZip)
-                                strEvento = mdlGeral.unzipResult(Nota.DocZip)
                         End Select
 
                         Nota = Nothing
