@@ -369,9 +369,9 @@ Namespace CartaCorrecaoCTe
                     Dim st As X509Store = New X509Store("MY", StoreLocation.CurrentUser)
                     st.Open(OpenFlags.OpenExistingOnly)
                     Dim certificados As X509Certificate2Collection = st.Certificates
-                    Dim seleccionados As X509Certificate2Collection = certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                    Dim validos As X509Certificate2Collection = certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
-                    Dim filtrados As X509Certificate2Collection = seleccionados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    Dim filtrados As X509Certificate2Collection = validos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                     Dim encontrados As X509Certificate2Collection
 
 
