@@ -189,10 +189,6 @@ Public Class Ws_NFCeEnvia_Lote4G
         End Set
     End Property
 
-    Dim nfeCabecMsg As String = ""
-    Dim nfeDadosMsg As String = ""
-    Dim sta As String
-
     ''' <summary>
     ''' Sends a batch file to the authorization service exactly as stored, and nothing here signs or
     ''' alters it. The release code is checked against the emitter's CNPJ before any certificate is

@@ -14,7 +14,6 @@ Imports System.Security.Cryptography.X509Certificates
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> Public Class Ws_Dpec_Envia	
 	Implements IDpecEnvia
 	
-	Private SceDadosMsg As String = ""
 	Private mvarCstat As String
 	Private mvarMsgRetorno As String
 	Private mvarAmbiente As String

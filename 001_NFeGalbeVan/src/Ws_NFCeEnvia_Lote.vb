@@ -11,10 +11,6 @@ Imports System.Security.Cryptography.X509Certificates
 Public Class Ws_NFCeEnvia_Lote
     Implements INFCeEnvia
 
-    Private nfeCabecMsg As String = ""
-    Private nfeDadosMsg As String = ""
-    Private sta As String
-
 
 #Region "Properties"
     Private mvarCstat As String

@@ -7,11 +7,6 @@ Imports System.Security.Cryptography.X509Certificates
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> Public Class Ws_NFeEnvia_Lote4G
     Implements INFeEnvia4
 
-    Private nfeCabecMsg As String = ""
-    Private nfeDadosMsg As String = ""
-
-    Private sta As String
-
     Private mvarCstat As String 'local copy
     Private mvarMsgRetorno As String 'local copy
     Private mvarAmbiente As String 'local copy

@@ -10,7 +10,6 @@ Public Class Ws_nfeEnvia_Lote
 
     Private nfeCabecMsg As String = ""
     Private nfeDadosMsg As String = ""
-    Dim sta As String
 
 
     Private mvarCstat As String

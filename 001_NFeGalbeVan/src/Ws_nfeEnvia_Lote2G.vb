@@ -20,7 +20,6 @@ Public Class Ws_nfeEnvia_Lote2G
 
     Private nfeCabecMsg As String
     Private nfeDadosMsg As String
-    Private sta As String
     Private mvarCstat As String
     Private mvarMsgRetorno As String
 

@@ -10,9 +10,6 @@ Imports System.IO
 <System.Runtime.InteropServices.ClassInterface(
     System.Runtime.InteropServices.ClassInterfaceType.None)> _
 Public Class Ws_nfeEnvia_Lote3G : Implements INFeEnvia3
-    Private nfeCabecMsg As String = ""
-    Private nfeDadosMsg As String = ""
-    Private sta As String
     Private mvarCstat As String
     Private mvarMsgRetorno As String
     Private mvarAmbiente As String
