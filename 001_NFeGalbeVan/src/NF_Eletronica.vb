@@ -72,13 +72,13 @@ Public Class NF_Eletronica
                 Linha = 13
                 store.Open(OpenFlags.OpenExistingOnly)
                 Linha = 14
-                Dim Collection As X509Certificate2Collection = store.Certificates
+                Dim Certificados As X509Certificate2Collection = store.Certificates
                 Linha = 15
                 ' The third argument False keeps certificates whose chain does not validate. Only
                 ' the date window and, next, the DigitalSignature key usage filter the list.
-                Collection = Collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                Certificados = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                 Linha = 16
-                Dim collection1 As X509Certificate2Collection = Collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim CertificadosAssinatura As X509Certificate2Collection = Certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 Linha = 17
 
 
@@ -87,7 +87,7 @@ Public Class NF_Eletronica
                 ' desktop session.
                 If NomeCertificado_A3 = "" Then
                     Linha = 19
-                    Dim Scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection1, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema Exemplo" & vbNewLine & "                                                                                Empresa Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
+                    Dim Scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertificadosAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema Exemplo" & vbNewLine & "                                                                                Empresa Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
                     Linha = 20
                     If Scollection.Count = 0 Then
                         Linha = 21
@@ -108,7 +108,7 @@ Public Class NF_Eletronica
 
                     Linha = 29
                     ' This matches the whole subject distinguished name, not a part of it.
-                    Dim Scollection As X509Certificate2Collection = collection1.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    Dim Scollection As X509Certificate2Collection = CertificadosAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                     Linha = 30
                     If Scollection.Count = 0 Then
                         Linha = 31

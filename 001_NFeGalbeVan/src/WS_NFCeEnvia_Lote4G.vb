@@ -274,15 +274,15 @@ Public Class Ws_NFCeEnvia_Lote4G
                     x509Store.Open(OpenFlags.OpenExistingOnly)
 
                     ' Opção 1. Carrega certificado válido publicado pelo Windows
-                    Dim collection As X509Certificate2Collection = CType(x509Store.Certificates, X509Certificate2Collection)
+                    Dim collection As X509Certificate2Collection = x509Store.Certificates
                     collection = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                    Dim collection2 As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    Dim CertificadosAssinatura As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                     ' An empty name opens the Windows selection dialog and needs an interactive
                     ' session. Otherwise the full subject distinguished name must match, and the
                     ' first match is used.
                     If NomeCertificado_A3 = "" Then
-                        Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection2,
+                        Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertificadosAssinatura,
                                                                                                                 "Certificado(s) Digital(is) disponível(is)",
                                                                                                                 "Selecione o Certificado Digital para uso no " & "Vallerel" & Chr(13) & Chr(10) &
                                                                                                                 "                                                                                " & "Exemplo Sistemas (00) 5555-0100", X509SelectionFlag.SingleSelection)
@@ -294,7 +294,7 @@ Public Class Ws_NFCeEnvia_Lote4G
                             objCertificado = scollection.Item(0)
                         End If
                     Else
-                        Dim scollection As X509Certificate2Collection = collection2.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                        Dim scollection As X509Certificate2Collection = CertificadosAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                         If scollection.Count = 0 Then
                             MsgErro = "O Certificado informado: " & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & NomeCertificado_A3 & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & "" & "É Inválido"
                             objCertificado.Reset()

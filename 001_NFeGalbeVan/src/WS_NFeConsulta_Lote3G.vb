@@ -26,8 +26,8 @@ Public Class WS_NFeConsulta_Lote3G
         Dim retorno As String
         Dim xmlConsSitNFE As XmlDocument
         Dim MyStores As X509Store
-        Dim MyCertsCol1 As X509Certificate2Collection
-        Dim MyCertsCol2 As X509Certificate2Collection
+        Dim Certificados As X509Certificate2Collection
+        Dim CertificadosAssinatura As X509Certificate2Collection
         Dim xmlRetorno As XmlDocument
 
         Dim oDadosTPAMB As XmlNodeList
@@ -83,36 +83,36 @@ Public Class WS_NFeConsulta_Lote3G
                 With MyStores.Certificates
                     ' Only certificates valid at this moment and carrying the digital-signature
                     ' key usage are offered or matched.
-                    MyCertsCol1 = .Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                    MyCertsCol2 = MyCertsCol1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    Certificados = .Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                    CertificadosAssinatura = Certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 End With
 
                 If NomeCertificado_A3 = "" Then
 
                     ' This opens an interactive selection dialog, so it needs a desktop session.
                     ' If the user cancels, the collection is empty.
-                    MyCertsCol1 = X509Certificate2UI.SelectFromCollection(MyCertsCol2, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema Orbix" & vbCrLf & "                                                                                Orbix Informática", X509SelectionFlag.SingleSelection)
+                    Certificados = X509Certificate2UI.SelectFromCollection(CertificadosAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema Orbix" & vbCrLf & "                                                                                Orbix Informática", X509SelectionFlag.SingleSelection)
 
-                    If MyCertsCol1.Count = 0 Then
+                    If Certificados.Count = 0 Then
                         cx509Certificate2.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     Else
-                        cx509Certificate2 = MyCertsCol1(0)
+                        cx509Certificate2 = Certificados(0)
                     End If
 
                 Else
 
                     ' The subject distinguished name has to match the certificate's subject
                     ' exactly.
-                    MyCertsCol1 = MyCertsCol2.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    Certificados = CertificadosAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
 
-                    If MyCertsCol1.Count = 0 Then
+                    If Certificados.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         cx509Certificate2.Reset()
                         Return False
                     Else
-                        cx509Certificate2 = MyCertsCol1(0)
+                        cx509Certificate2 = Certificados(0)
                     End If
 
                     MyStores.Close()

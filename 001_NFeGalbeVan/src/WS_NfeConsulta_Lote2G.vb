@@ -79,30 +79,30 @@ Public Class WS_NfeConsulta_Lote2G
                 X509_NFe = New X509Certificate2
                 Dim st As New X509Store("MY", StoreLocation.CurrentUser)
                 st.Open(OpenFlags.OpenExistingOnly)
-                Dim _X509CertificadoIcpBr1 As X509Certificate2Collection = st.Certificates
+                Dim Certificados As X509Certificate2Collection = st.Certificates
                 ' Keeps only certificates valid at the current time that allow digital signature.
                 ' With validOnly False, the chain is not checked.
-                _X509CertificadoIcpBr1 = _X509CertificadoIcpBr1.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                Dim _X509CertificadoIcpBr2 As X509Certificate2Collection = _X509CertificadoIcpBr1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Certificados = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                Dim CertificadosAssinatura As X509Certificate2Collection = Certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens a Windows Forms selection dialog, which needs an interactive
                 ' user session. Cancelling it yields an empty collection.
                 If NomeCertificado_A3 = "" Then
-                    Dim _X509CertificadoIcpBr3 As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(_X509CertificadoIcpBr2, "Certificado(s) Digital(is) disponível(is)", _
+                    Dim Escolhidos As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertificadosAssinatura, "Certificado(s) Digital(is) disponível(is)", _
                                                                                                             "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                                                                                                             "                                                                                Northwind Sistemas (00) 5555-0100", _
                                                                                                             X509SelectionFlag.SingleSelection)
-                    If _X509CertificadoIcpBr3.Count = 0 Then
+                    If Escolhidos.Count = 0 Then
                         X509_NFe.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     End If
-                    X509_NFe = _X509CertificadoIcpBr3.Item(0)
+                    X509_NFe = Escolhidos.Item(0)
                 Else
                     Dim objCertificados As X509Certificate2Collection
                     ' The given name must match the whole subject distinguished name, not part of
                     ' it.
-                    objCertificados = _X509CertificadoIcpBr2.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    objCertificados = CertificadosAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
 
                     If objCertificados.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"

@@ -271,16 +271,16 @@ Public Class Ws_NFCeEnvia_Lote
                 objCertificado = New X509Certificate2
                 Dim oStore As New X509Store("MY", StoreLocation.CurrentUser)
                 oStore.Open(OpenFlags.OpenExistingOnly)
-                Dim fcollection As X509Certificate2Collection = DirectCast(oStore.Certificates, X509Certificate2Collection)
+                Dim fcollection As X509Certificate2Collection = oStore.Certificates
                 ' Only certificates valid right now and marked for digital signature reach the
                 ' picker or the name search, so expired ones are never offered.
-                Dim fcollection1 As X509Certificate2Collection = DirectCast(fcollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False), X509Certificate2Collection)
-                Dim collection As X509Certificate2Collection = DirectCast(fcollection1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False), X509Certificate2Collection)
+                Dim CertificadosValidos As X509Certificate2Collection = fcollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                Dim collection As X509Certificate2Collection = CertificadosValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 ' An empty name opens the selection dialog. Otherwise the name must match the
                 ' certificate's subject distinguished name.
                 If NomeCertificado_A3 = "" Then
-                    Dim scollection As X509Certificate2Collection = DirectCast(X509Certificate2UI.SelectFromCollection(collection, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema PDV" & vbCrLf & _
-                                                                                "                                                                                Exemplo Sistemas (11) 5555-0100", X509SelectionFlag.SingleSelection), X509Certificate2Collection)
+                    Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema PDV" & vbCrLf & _
+                                                                                "                                                                                Exemplo Sistemas (11) 5555-0100", X509SelectionFlag.SingleSelection)
                     If scollection.Count = 0 Then
                         objCertificado.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
@@ -290,7 +290,7 @@ Public Class Ws_NFCeEnvia_Lote
                     End If
                 Else
                     ' If several certificates match, the first one is used.
-                    Dim scollection As X509Certificate2Collection = DirectCast(collection.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False), X509Certificate2Collection)
+                    Dim scollection As X509Certificate2Collection = collection.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                     If scollection.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         objCertificado.Reset()

@@ -146,36 +146,36 @@ Public Class Ws_nfeEnvia_Lote3G : Implements INFeEnvia3
                     Dim st As New X509Store("MY", StoreLocation.CurrentUser)
                     st.Open(OpenFlags.OpenExistingOnly)
                     'guarda os certificados(childs) q estao no repositorio.
-                    Dim c1 As X509Certificate2Collection = st.Certificates
+                    Dim Certificados As X509Certificate2Collection = st.Certificates
                     'filtrando pela validade
-                    c1 = c1.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                    Certificados = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                     'filtra pelo uso do certificado
-                    Dim c2 As X509Certificate2Collection =
-                            c1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    Dim CertificadosAssinatura As X509Certificate2Collection =
+                            Certificados.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                     ' An empty name opens the selection dialog, which needs an interactive
                     ' desktop. Only certificates valid now and marked for digital signature are
                     ' offered.
                     If NomeCertificado_A3 = "" Then
                         'abre tela para o usuário escolher o certificado.
-                        Dim c3 As X509Certificate2Collection =
-                                X509Certificate2UI.SelectFromCollection(c2, "Certificado(s) Digital(is) disponível(is)",
+                        Dim Selecionados As X509Certificate2Collection =
+                                X509Certificate2UI.SelectFromCollection(CertificadosAssinatura, "Certificado(s) Digital(is) disponível(is)",
                                                              "Selecione o Certificado Digital para uso no sistema Exemplo Sistemas (00) 0000-0000",
                                                              X509SelectionFlag.SingleSelection)
                         ' The count is zero when the user closes the dialog without choosing.
-                        If c3.Count = 0 Then
+                        If Selecionados.Count = 0 Then
                             Cert.Reset()
                             MsgErro = "Nenhum Certificado foi escolhido"
                             Return False
                         End If
                         'Extrai certificado selecionado.
-                        Cert = c3(0)
+                        Cert = Selecionados(0)
                     Else
                         ' The name must equal the full subject distinguished name, as returned by
                         ' PegaCertificadoA3.CarregaNome. If several certificates match, the first
                         ' is used.
-                        Dim c3 As X509Certificate2Collection = c2.Find(X509FindType.FindBySubjectDistinguishedName,
+                        Dim Selecionados As X509Certificate2Collection = CertificadosAssinatura.Find(X509FindType.FindBySubjectDistinguishedName,
                                                                       NomeCertificado_A3, False)
-                        If c3.Count = 0 Then
+                        If Selecionados.Count = 0 Then
                             MsgErro = "O Certificado informado: " & vbCrLf &
                                 "**//" & vbCrLf &
                                 NomeCertificado_A3 & vbCrLf &
@@ -184,7 +184,7 @@ Public Class Ws_nfeEnvia_Lote3G : Implements INFeEnvia3
                             Cert.Reset()
                             Return False
                         End If
-                        Cert = c3(0)
+                        Cert = Selecionados(0)
                         st.Close()
                     End If
             End Select
