@@ -284,7 +284,7 @@ Public Class Ws_NFCeEnvia_Lote4G
                     If NomeCertificado_A3 = "" Then
                         Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertificadosAssinatura,
                                                                                                                 "Certificado(s) Digital(is) disponível(is)",
-                                                                                                                "Selecione o Certificado Digital para uso no " & "Vallerel" & Chr(13) & Chr(10) &
+                                                                                                                "Selecione o Certificado Digital para uso no " & "Vallerel" & vbCrLf &
                                                                                                                 "                                                                                " & "Exemplo Sistemas (00) 5555-0100", X509SelectionFlag.SingleSelection)
                         If scollection.Count = 0 Then
                             objCertificado.Reset()
@@ -296,7 +296,7 @@ Public Class Ws_NFCeEnvia_Lote4G
                     Else
                         Dim scollection As X509Certificate2Collection = CertificadosAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                         If scollection.Count = 0 Then
-                            MsgErro = "O Certificado informado: " & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & NomeCertificado_A3 & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & "" & "É Inválido"
+                            MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "" & "É Inválido"
                             objCertificado.Reset()
                             Return False
                         Else

@@ -253,11 +253,11 @@ Public Class WS_NFeConsulta_Lote3G
             oNFe.ClientCertificates.Add(cx509Certificate2)
 
             Select Case UF
-                Case 41 And Not Contigencia
+                Case C_UF.PR And Not Contigencia
                     Dim oRetorno = oNFe.nfeRetAutorizacao(xmlConsSitNFE)
                     retorno = oRetorno.InnerXml
 
-                Case 51 And Not Contigencia
+                Case C_UF.MT And Not Contigencia
                     Dim oRetorno = oNFe.nfeRetAutorizacaoLote(xmlConsSitNFE)
                     retorno = oRetorno.InnerXml
                 Case Else
