@@ -375,16 +375,13 @@ Public Class NF_Eletronica
 
                     'Verifica Codigo Hash da NFe
                     Linha = 136
-                    Dim xmlDoc1 As New System.Xml.XmlDocument
                     Linha = 137
-                    xmlDoc1.PreserveWhitespace = False
                     Linha = 138
-                    xmlDoc1 = xmlDoc
                     Linha = 139
                     Try
                         ' The first DigestValue in the document is read. An error here is
                         ' swallowed, so signing still succeeds.
-                        Dim I As XmlNodeList = xmlDoc1.GetElementsByTagName("DigestValue")
+                        Dim I As XmlNodeList = xmlDoc.GetElementsByTagName("DigestValue")
                         DigVal = I(0).InnerText
                     Catch ex As Exception
 
@@ -401,7 +398,7 @@ Public Class NF_Eletronica
                     ' File.CreateText writes UTF-8 without a byte order mark, to the trimmed path.
                     Dim sw As System.IO.StreamWriter = System.IO.File.CreateText(ArquivoXml.Trim)
                     Linha = 146
-                    sw.Write(xmlDoc1.InnerXml)
+                    sw.Write(xmlDoc.InnerXml)
                     Linha = 147
                     sw.Close()
                     Linha = 148

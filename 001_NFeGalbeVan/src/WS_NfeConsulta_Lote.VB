@@ -36,9 +36,8 @@ Public Class WS_NfeConsulta_Lote
                     Return False
                 Else
 
-                    Dim aux As New Security.Cryptography.X509Certificates.X509Certificate2(ArquivoCertificado_A1, _
+                    C_CC = New Security.Cryptography.X509Certificates.X509Certificate2(ArquivoCertificado_A1, _
                                                                                            SenhaCertificado_A1)
-                    C_CC = aux
                 End If
                 'A lista com chaves contém uma posição para cada certificado com chave privada que atende
                 'os critérios de seleção.Se não houver nenhum certificado disponível que atenda

@@ -384,22 +384,18 @@ Public Class Ws_NFCeEnvia_Lote
             objWsCab = Nothing
 
 
-            Dim xmlLote = New XmlDocument()
-            xmlLote = xmlDocumento
-            xmlDocumento = Nothing
-
             ' The certificate is presented as the TLS client certificate on the service call.
             objWs.ClientCertificates.Add(objCertificado)
 
             If ComponenteRS = True Then
 
                 Dim retConsulta As Object
-                retConsulta = objWs.nfeAutorizacaoLote(xmlLote)
+                retConsulta = objWs.nfeAutorizacaoLote(xmlDocumento)
                 Retorno = retConsulta.InnerXml
             Else
 
                 Dim retConsulta As Object
-                retConsulta = objWs.nfeAutorizacaoLote(xmlLote)
+                retConsulta = objWs.nfeAutorizacaoLote(xmlDocumento)
                 Retorno = retConsulta.InnerXml
 
             End If

@@ -141,12 +141,6 @@ Imports System.Security.Cryptography.X509Certificates
             End Try
 
 
-            Dim dadosXML As New XmlDocument()
-
-            dadosXML = XMLDoc
-
-            XMLDoc = Nothing
-
             '//Adiciona o Certificado Digital a Requisição
             '//-----------------------------------------------------------
             WsEnvia.ClientCertificates.Add(Certificado)
@@ -154,7 +148,7 @@ Imports System.Security.Cryptography.X509Certificates
 
             ' The response children are re-wrapped under one retEnviNFe root with the namespace so
             ' the text parses as a document.
-            XMLStr = WsEnvia.nfeAutorizacaoLote(dadosXML).InnerXml
+            XMLStr = WsEnvia.nfeAutorizacaoLote(XMLDoc).InnerXml
             XMLStr = XMLStr.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
 
             XMLStr = "<retEnviNFe versao=""4.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & XMLStr

@@ -366,15 +366,12 @@ Public Class Ws_nfeEnvia_Lote2G
             nfeCabecMsg.cUF = CStr(UF)
             RecepcaoWS.nfeCabecMsgValue = nfeCabecMsg
             nfeCabecMsg = Nothing
-            Dim nfeDadosMsg As XmlDocument = New XmlDocument
-            nfeDadosMsg = xml
-            xml = Nothing
 
             ' The certificate is presented as the client certificate of the TLS connection to the
             ' service.
             RecepcaoWS.ClientCertificates.Add(Certificate)
             ' InnerXml holds only the children of the returned node, without its own element.
-            Resposta = RecepcaoWS.nfeRecepcaoLote2(nfeDadosMsg).InnerXml
+            Resposta = RecepcaoWS.nfeRecepcaoLote2(xml).InnerXml
 
             ' Each child carries its own default namespace declaration. Removing it and wrapping
             ' the children in a root that declares the namespace keeps them in that namespace

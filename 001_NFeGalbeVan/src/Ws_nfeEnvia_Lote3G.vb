@@ -408,16 +408,11 @@ Public Class Ws_nfeEnvia_Lote3G : Implements INFeEnvia3
             '5) Enviando o XML para o WebService
             Cornfecab = Nothing
 
-            ' The new document is replaced at once. The batch sent is the same document loaded
-            ' from ArquivoLote for the licence check.
-            Dim Ocorrodoc As New XmlDocument
-            Ocorrodoc = Xman
-            Xman = Nothing
             ' The certificate goes on the proxy for TLS client authentication.
             wsNfe.ClientCertificates.Add(Cert)
             Dim retornoWS As Object
             ' The call is synchronous. SOAP faults and network errors throw and land in the Catch.
-            retornoWS = wsNfe.nfeAutorizacaoLote(Ocorrodoc)
+            retornoWS = wsNfe.nfeAutorizacaoLote(Xman)
 
             '6)Pode ser necessário para alguns WebServices (Acre fez isso)
             'que retira este trecho, parece que está validando a resposta
