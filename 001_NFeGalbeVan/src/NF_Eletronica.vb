@@ -176,7 +176,6 @@ Public Class NF_Eletronica
                 ' The 6 skips the length of "<CNPJ>". The 14 is the length of a CNPJ.
                 StrCNPJ = Mid(StrConsulta, InStr(StrConsulta, "<CNPJ>", CompareMethod.Text) + 6, 14)
                 Linha = 5423
-                StrConsulta = 1
             ElseIf StrTipoAss = "infCanc" Then
                 ' In the access key the CNPJ occupies characters 7 to 20. The 13 is the 7
                 ' characters of "<chNFe>" plus 6 key characters. For example, a tag starting at
@@ -191,7 +190,6 @@ Public Class NF_Eletronica
                 Linha = 54222
                 StrCNPJ = Mid(StrConsulta, InStr(StrConsulta, "<CNPJ>", CompareMethod.Text) + 6, 14)
                 Linha = 54232
-                StrConsulta = 1
             ElseIf StrTipoAss = "infEvento" Then
                 StrCNPJ = Mid(StrStreamXML, InStr(StrStreamXML, "<chNFe>", CompareMethod.Text) + 13, 14)
             End If
@@ -381,8 +379,8 @@ Public Class NF_Eletronica
                     Try
                         ' The first DigestValue in the document is read. An error here is
                         ' swallowed, so signing still succeeds.
-                        Dim I As XmlNodeList = xmlDoc.GetElementsByTagName("DigestValue")
-                        DigVal = I(0).InnerText
+                        Dim DigestValues As XmlNodeList = xmlDoc.GetElementsByTagName("DigestValue")
+                        DigVal = DigestValues(0).InnerText
                     Catch ex As Exception
 
                     End Try
