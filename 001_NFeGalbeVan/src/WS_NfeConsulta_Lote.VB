@@ -27,7 +27,7 @@ Public Class WS_NfeConsulta_Lote
                 Err.Raise("001", "Lote", "Número do Lote é Inválido")
             End If
 
-            Dim C_CC As New Security.Cryptography.X509Certificates.X509Certificate2
+            Dim Certificado As New Security.Cryptography.X509Certificates.X509Certificate2
 
             If TpCertificado = TipoCertificado.A1 Then
                 If Not System.IO.File.Exists(ArquivoCertificado_A1) Then
@@ -36,7 +36,7 @@ Public Class WS_NfeConsulta_Lote
                     Return False
                 Else
 
-                    C_CC = New Security.Cryptography.X509Certificates.X509Certificate2(ArquivoCertificado_A1, _
+                    Certificado = New Security.Cryptography.X509Certificates.X509Certificate2(ArquivoCertificado_A1, _
                                                                                            SenhaCertificado_A1)
                 End If
                 'A lista com chaves contém uma posição para cada certificado com chave privada que atende
@@ -48,7 +48,7 @@ Public Class WS_NfeConsulta_Lote
 
             ElseIf TpCertificado = TipoCertificado.A3 Then
 
-                C_CC = New Security.Cryptography.X509Certificates.X509Certificate2
+                Certificado = New Security.Cryptography.X509Certificates.X509Certificate2
 
                 Dim store As New Security.Cryptography.X509Certificates.X509Store("MY", Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
 
@@ -66,12 +66,12 @@ Public Class WS_NfeConsulta_Lote
                     Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
 
                     If scollection.Count = 0 Then
-                        C_CC.Reset()
+                        Certificado.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     End If
 
-                    C_CC = scollection(0)
+                    Certificado = scollection(0)
                 Else
                     Dim Findcollection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName,
                                                                         NomeCertificado_A3, False)
@@ -83,11 +83,11 @@ Public Class WS_NfeConsulta_Lote
                                   NomeCertificado_A3 & vbNewLine & _
                                    "**//" & vbNewLine & _
                                    "É Inválido"
-                        C_CC.Reset()
+                        Certificado.Reset()
                         Return False
                     End If
 
-                    C_CC = Findcollection(0)
+                    Certificado = Findcollection(0)
                     store.Close()
                 End If
             End If
@@ -159,20 +159,20 @@ Public Class WS_NfeConsulta_Lote
                         "<tpAmb>" & Ambiente & "</tpAmb><nRec>" & NRecibo & "</nRec></consReciNFe>"
 
 
-            Dim x As New Xml.XmlDocument
+            Dim xmlRetorno As New Xml.XmlDocument
             Dim MRetorno As String
 
-            mNfeconsultaLote.ClientCertificates.Add(C_CC)
+            mNfeconsultaLote.ClientCertificates.Add(Certificado)
             MRetorno = mNfeconsultaLote.nfeRetRecepcao(CabMsg, Texto)
 
             MsgRetorno = MRetorno
-            x.LoadXml(MRetorno)
+            xmlRetorno.LoadXml(MRetorno)
             Dim noNFes As Xml.XmlNodeList
 
-            noNFes = x.GetElementsByTagName("tpAmb")
+            noNFes = xmlRetorno.GetElementsByTagName("tpAmb")
             strAmbiente = noNFes(0).InnerText
 
-            noNFes = x.GetElementsByTagName("cStat")
+            noNFes = xmlRetorno.GetElementsByTagName("cStat")
             Cstat = noNFes(0).InnerText
 
             Return True

@@ -104,16 +104,16 @@ Imports System.Security.Cryptography.X509Certificates
         Dim oDados As New SCERecepcaoRFB
         Try
             Dim CNPJDpec As String = ""
-            Dim xDoc As New XmlTextReader(ArquivoDpec)
+            Dim LeitorDpec As New XmlTextReader(ArquivoDpec)
             ' External references such as DTDs or entities in the file are not resolved while
             ' loading.
-            xDoc.XmlResolver = Nothing
-            Dim xmlC As New System.Xml.XmlDocument
-            xmlC.Load(xDoc)
-            xDoc.Close()
+            LeitorDpec.XmlResolver = Nothing
+            Dim xmlDpec As New System.Xml.XmlDocument
+            xmlDpec.Load(LeitorDpec)
+            LeitorDpec.Close()
 
             'Verifica CNPJ por Causa Do Código De Liberação
-            Dim MeuDPEC As String = Mid(xmlC.InnerXml, InStr(xmlC.InnerXml, "<ideDec>", CompareMethod.Text), 180)
+            Dim MeuDPEC As String = Mid(xmlDpec.InnerXml, InStr(xmlDpec.InnerXml, "<ideDec>", CompareMethod.Text), 180)
             ' The 6 skips the <CNPJ> tag itself, then 14 characters are read. If the tag is not
             ' inside the window, InStr gives 0 and the read starts at position 6 of the window.
             CNPJDpec = Mid(MeuDPEC, InStr(MeuDPEC, "<CNPJ>", CompareMethod.Text) + 6, 14)
@@ -182,31 +182,31 @@ Imports System.Security.Cryptography.X509Certificates
             '// Gera o Arquivo XML que será passado como parâmetro para o Servidor da Sefaz                        *
             '//******************************************************************************************************
 
-            retorno = oDados.sceRecepcaoDPEC(xmlC).InnerXml
+            retorno = oDados.sceRecepcaoDPEC(xmlDpec).InnerXml
             ' The reply's children are put back under a root with the default namespace so they
             ' load as one document.
             retorno = "<retDPEC xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""1.01"">" & retorno
             retorno = retorno & "</retDPEC>"
-            Dim xDoc2 As New XmlDocument
-            xDoc2.LoadXml(retorno)
+            Dim xmlRetorno As New XmlDocument
+            xmlRetorno.LoadXml(retorno)
             ' Set only after the reply parses.
             Xml_Retorno = retorno
 
             Dim nodes As XmlNodeList
-            nodes = xDoc2.GetElementsByTagName("tpAmb")
+            nodes = xmlRetorno.GetElementsByTagName("tpAmb")
             Me.strAmbiente = nodes(0).InnerText
-            nodes = xDoc2.GetElementsByTagName("cStat")
+            nodes = xmlRetorno.GetElementsByTagName("cStat")
             Me.Cstat = nodes(0).InnerText
-            nodes = xDoc2.GetElementsByTagName("xMotivo")
+            nodes = xmlRetorno.GetElementsByTagName("xMotivo")
             Me.MsgRetorno = nodes(0).InnerText
-            nodes = xDoc2.GetElementsByTagName("chNFe")
+            nodes = xmlRetorno.GetElementsByTagName("chNFe")
             Me.ChaveNFe = nodes(0).InnerText
             ' Only status 124 carries nRegDPEC and dhRegDPEC; on any other status, NrecDpec and
             ' DATArecDpec keep their earlier values.
             If Cstat = "124" Then
-                nodes = xDoc2.GetElementsByTagName("nRegDPEC")
+                nodes = xmlRetorno.GetElementsByTagName("nRegDPEC")
                 Me.NrecDpec = nodes(0).InnerText
-                nodes = xDoc2.GetElementsByTagName("dhRegDPEC")
+                nodes = xmlRetorno.GetElementsByTagName("dhRegDPEC")
                 Me.DATArecDpec = nodes(0).InnerText
             End If
 

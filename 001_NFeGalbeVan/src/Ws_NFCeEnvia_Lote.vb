@@ -413,14 +413,14 @@ Public Class Ws_NFCeEnvia_Lote
             strXML = Retorno
             MsgRetornoxml = Retorno
 
-            Dim doc1 As New XmlDocument
-            doc1.XmlResolver = Nothing
-            doc1.LoadXml(Retorno)
+            Dim docRetorno As New XmlDocument
+            docRetorno.XmlResolver = Nothing
+            docRetorno.LoadXml(Retorno)
 
 
             'Buscar CTATUS
             Dim nodeCstat As XmlNodeList
-            nodeCstat = doc1.GetElementsByTagName("cStat")
+            nodeCstat = docRetorno.GetElementsByTagName("cStat")
             ' cStat, xMotivo and dhRecbto are required. If one is missing, (0) yields Nothing, and
             ' the outer Catch returns False. The first occurrence in document order is taken.
             Cstat = nodeCstat(0).InnerText
@@ -428,7 +428,7 @@ Public Class Ws_NFCeEnvia_Lote
             'Buscar xMotivo
 
             Dim nodexMotivo As XmlNodeList
-            nodexMotivo = doc1.GetElementsByTagName("xMotivo")
+            nodexMotivo = docRetorno.GetElementsByTagName("xMotivo")
             xMotivo = nodexMotivo(0).InnerText
 
 
@@ -437,7 +437,7 @@ Public Class Ws_NFCeEnvia_Lote
                 ' A synchronous reply may carry no nRec. The failure is ignored, and Nrecibo keeps
                 ' whatever it held before.
                 Dim nodeNumRecibo As XmlNodeList
-                nodeNumRecibo = doc1.GetElementsByTagName("nRec")
+                nodeNumRecibo = docRetorno.GetElementsByTagName("nRec")
                 Nrecibo = nodeNumRecibo(0).InnerText
             Catch ex As Exception
 
@@ -445,7 +445,7 @@ Public Class Ws_NFCeEnvia_Lote
 
             'Buscar DHRECBTO
             Dim nodedhRecbto As XmlNodeList
-            nodedhRecbto = doc1.GetElementsByTagName("dhRecbto")
+            nodedhRecbto = docRetorno.GetElementsByTagName("dhRecbto")
             dhRecbto = nodedhRecbto(0).InnerText
             dhRecbto = dhRecbto.Replace("T", " ")
             ' Example: "2016-03-01T14:05:09" becomes "2016-03-01 14:05:09" and then "01/03/2016
@@ -466,33 +466,33 @@ Public Class Ws_NFCeEnvia_Lote
 
                     ' The slice replaces the wrapped reply, so the lookups below read values from
                     ' the protocol only, not from the batch level.
-                    doc1.LoadXml(Retorno)
+                    docRetorno.LoadXml(Retorno)
                     Dim node As XmlNodeList
-                    node = doc1.GetElementsByTagName("tpAmb")
+                    node = docRetorno.GetElementsByTagName("tpAmb")
                     NFCe_tpAmb = node(0).InnerText
 
-                    node = doc1.GetElementsByTagName("verAplic")
+                    node = docRetorno.GetElementsByTagName("verAplic")
                     NFCe_verAplic = node(0).InnerText
 
-                    node = doc1.GetElementsByTagName("chNFe")
+                    node = docRetorno.GetElementsByTagName("chNFe")
                     NFCe_chNFe = node(0).InnerText
 
-                    node = doc1.GetElementsByTagName("dhRecbto")
+                    node = docRetorno.GetElementsByTagName("dhRecbto")
                     NFCe_dhRecbto = node(0).InnerText
 
 
-                    node = doc1.GetElementsByTagName("cStat")
+                    node = docRetorno.GetElementsByTagName("cStat")
                     NFCe_cStat = node(0).InnerText
 
-                    node = doc1.GetElementsByTagName("xMotivo")
+                    node = docRetorno.GetElementsByTagName("xMotivo")
                     NFCe_xMotivo = node(0).InnerText
 
-                    node = doc1.GetElementsByTagName("digVal")
+                    node = docRetorno.GetElementsByTagName("digVal")
                     NFCe_digVal = node(0).InnerText
 
                     ' nProt is read only for cStat 100 or 150. Any other status leaves it empty.
                     If NFCe_cStat = "100" Or NFCe_cStat = "150" Then
-                        node = doc1.GetElementsByTagName("nProt")
+                        node = docRetorno.GetElementsByTagName("nProt")
                         NFCe_nProt = node(0).InnerText
                     Else
                         NFCe_nProt = ""
@@ -516,7 +516,7 @@ Public Class Ws_NFCeEnvia_Lote
                 End If
             End Try
 
-            doc1 = Nothing
+            docRetorno = Nothing
 
 
             '--- Final envio por WebServices

@@ -105,8 +105,8 @@ Imports System.Security.Cryptography.X509Certificates
 
             '//Verifica a Liberação do Software
             '//--------------------------------------------------------------------------
-            Dim xx As String = Mid(XMLDoc.InnerXml, InStr(XMLDoc.InnerXml, "<emit>", CompareMethod.Text), 40)
-            Cnpj = Mid(xx, InStr(xx, "<CNPJ>", CompareMethod.Text) + 6, 14)
+            Dim TrechoEmit As String = Mid(XMLDoc.InnerXml, InStr(XMLDoc.InnerXml, "<emit>", CompareMethod.Text), 40)
+            Cnpj = Mid(TrechoEmit, InStr(TrechoEmit, "<CNPJ>", CompareMethod.Text) + 6, 14)
             ' A mismatch returns False before any certificate lookup or network call.
             If IDLiberacao <> mdlGeral.CodigoLiberacao(Cnpj) Then
                 MsgErro = "Código de Liberação Inválido"

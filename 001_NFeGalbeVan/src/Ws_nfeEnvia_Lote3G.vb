@@ -94,28 +94,28 @@ Public Class Ws_nfeEnvia_Lote3G : Implements INFeEnvia3
         ' These are declared Object so either generated proxy fits. Their members are bound late,
         ' so a misspelt or missing member fails only at run time and ends in the Catch.
         Dim wsNfe As Object
-        Dim Cornfecab As Object
+        Dim Cabecalho As Object
         Try
             If UF = (MyEnum.C_UF.PR And Contigencia = False) Then 'PR
                 wsNfe = New NFeRecepcao3_PR.NfeAutorizacao3
-                Cornfecab = New NFeRecepcao3_PR.nfeCabecMsg
+                Cabecalho = New NFeRecepcao3_PR.nfeCabecMsg
             Else
                 wsNfe = New NFeRecepcao3.NfeAutorizacao
-                Cornfecab = New NFeRecepcao3.nfeCabecMsg
+                Cabecalho = New NFeRecepcao3.nfeCabecMsg
             End If
 
             'Verificar Codigo de Liberacao
             Dim xnumEmpresa As String, TextoNumEmpresa As String
             ' The reader is closed right after Load, so the batch file is not held open during the
             ' web call.
-            Dim GXML As New XmlTextReader(ArquivoLote)
-            Dim Xman As New XmlDocument : Xman.Load(GXML) : GXML.Close()
+            Dim LeitorLote As New XmlTextReader(ArquivoLote)
+            Dim DocLote As New XmlDocument : DocLote.Load(LeitorLote) : LeitorLote.Close()
 
             ' This takes a 40-character window starting at the first <emit>, then the 14
             ' characters after <CNPJ>. For "<emit><CNPJ>" followed by 14 digits, the digits start
             ' at window offset 13. If <emit> is absent, InStr gives 0, Mid throws and the Catch
             ' returns False.
-            TextoNumEmpresa = Mid(Xman.InnerXml, InStr(Xman.InnerXml, "<emit>", CompareMethod.Text), 40)
+            TextoNumEmpresa = Mid(DocLote.InnerXml, InStr(DocLote.InnerXml, "<emit>", CompareMethod.Text), 40)
             xnumEmpresa = Mid(TextoNumEmpresa, InStr(TextoNumEmpresa, "<CNPJ>", CompareMethod.Text) + 6, 14)
 
             ' The licence check runs before any certificate work, so a bad code never opens the
@@ -399,20 +399,20 @@ Public Class Ws_nfeEnvia_Lote3G : Implements INFeEnvia3
             End If
 
             '3)informando versaoDados e Cuf
-            Cornfecab.versaoDados = "3.10"
-            Cornfecab.cUF = UF
+            Cabecalho.versaoDados = "3.10"
+            Cabecalho.cUF = UF
 
             '4) Passando o namespace para o webservice
-            wsNfe.nfeCabecMsgValue = Cornfecab
+            wsNfe.nfeCabecMsgValue = Cabecalho
 
             '5) Enviando o XML para o WebService
-            Cornfecab = Nothing
+            Cabecalho = Nothing
 
             ' The certificate goes on the proxy for TLS client authentication.
             wsNfe.ClientCertificates.Add(Cert)
             Dim retornoWS As Object
             ' The call is synchronous. SOAP faults and network errors throw and land in the Catch.
-            retornoWS = wsNfe.nfeAutorizacaoLote(Xman)
+            retornoWS = wsNfe.nfeAutorizacaoLote(DocLote)
 
             '6)Pode ser necessário para alguns WebServices (Acre fez isso)
             'que retira este trecho, parece que está validando a resposta
@@ -429,22 +429,22 @@ Public Class Ws_nfeEnvia_Lote3G : Implements INFeEnvia3
             Oretorno.LoadXml(retorno)
 
             'Pegar dados da Resposta
-            Dim XmlNoCstat As XmlNodeList
+            Dim XmlNos As XmlNodeList
             ' A missing tag gives no item at index 0, so InnerText throws and the Catch returns
             ' False.
-            XmlNoCstat = Oretorno.GetElementsByTagName("cStat")
-            Cstat = XmlNoCstat(0).InnerText
+            XmlNos = Oretorno.GetElementsByTagName("cStat")
+            Cstat = XmlNos(0).InnerText
 
-            XmlNoCstat = Oretorno.GetElementsByTagName("xMotivo")
-            MsgRetorno = XmlNoCstat(0).InnerText
+            XmlNos = Oretorno.GetElementsByTagName("xMotivo")
+            MsgRetorno = XmlNos(0).InnerText
 
             ' A response without nRec throws here after Cstat and MsgRetorno are already set. The
             ' Catch then appends that MsgRetorno to MsgErro.
-            XmlNoCstat = Oretorno.GetElementsByTagName("nRec")
-            Nrecibo = XmlNoCstat(0).InnerText
+            XmlNos = Oretorno.GetElementsByTagName("nRec")
+            Nrecibo = XmlNos(0).InnerText
 
-            XmlNoCstat = Oretorno.GetElementsByTagName("dhRecbto")
-            dhRecbto = XmlNoCstat(0).InnerText
+            XmlNos = Oretorno.GetElementsByTagName("dhRecbto")
+            dhRecbto = XmlNos(0).InnerText
             ' Replacing the T lets CDate parse the value, using the current culture. It is then
             ' rewritten day-first with a 24-hour clock.
             dhRecbto = dhRecbto.Replace("T", " ")
