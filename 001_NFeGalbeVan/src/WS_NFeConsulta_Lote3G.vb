@@ -22,7 +22,6 @@ Public Class WS_NFeConsulta_Lote3G
         Dim oNFe As Object
         Dim oCabec As Object
         Dim cx509Certificate2 As X509Certificate2
-        Dim x509Certificate2_A1 As X509Certificate2
         Dim retorno As String
         Dim xmlConsSitNFE As XmlDocument
         Dim MyStores As X509Store
@@ -69,9 +68,7 @@ Public Class WS_NFeConsulta_Lote3G
 
                 ' A wrong password or an unreadable file throws here and returns False through the
                 ' Catch.
-                x509Certificate2_A1 = New X509Certificate2(ArquivoCertificado_A1, SenhaCertificado_A1)
-
-                cx509Certificate2 = x509Certificate2_A1
+                cx509Certificate2 = New X509Certificate2(ArquivoCertificado_A1, SenhaCertificado_A1)
 
             ElseIf TpCertificado = TipoCertificado.A3 Then
 
