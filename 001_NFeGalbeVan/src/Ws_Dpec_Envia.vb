@@ -101,7 +101,7 @@ Imports System.Security.Cryptography.X509Certificates
     ''' </summary>
     Public Function EnviaDpec(ByVal UF As C_UF, ByVal Ambiente As TP_Ambiente, ByVal TpCertificado As TipoCertificado, ByVal Certificado_A1 As String, ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal ArquivoDpec As String, ByVal IDLiberacao As String) As Boolean Implements IDpecEnvia.EnviaDpec
         Dim retorno As String = ""
-        Dim oDados As New SCERecepcaoRFB
+        Dim wsDpec As New SCERecepcaoRFB
         Try
             Dim CNPJDpec As String = ""
             Dim LeitorDpec As New XmlTextReader(ArquivoDpec)
@@ -166,10 +166,10 @@ Imports System.Security.Cryptography.X509Certificates
             '//******************************************************************************************************
             '//   Informa o Endereco do Webservice                                                                  *
             '//******************************************************************************************************
-            If Ambiente = TP_Ambiente.Homologacao Then oDados.Url = "https://hom.nfe.fazenda.gov.br/SCERecepcaoRFB/SCERecepcaoRFB.asmx"
+            If Ambiente = TP_Ambiente.Homologacao Then wsDpec.Url = "https://hom.nfe.fazenda.gov.br/SCERecepcaoRFB/SCERecepcaoRFB.asmx"
             ' Any other Ambiente value leaves the proxy's existing Url.
-            If Ambiente = TP_Ambiente.Producao Then oDados.Url = "https://www.nfe.fazenda.gov.br/SCERecepcaoRFB/SCERecepcaoRFB.asmx"
-            oDados.ClientCertificates.Add(objCertificado)
+            If Ambiente = TP_Ambiente.Producao Then wsDpec.Url = "https://www.nfe.fazenda.gov.br/SCERecepcaoRFB/SCERecepcaoRFB.asmx"
+            wsDpec.ClientCertificates.Add(objCertificado)
             '//******************************************************************************************************
             '//   Informa o Cabecalho Da Mensagem                                                                   *
             '//******************************************************************************************************
@@ -177,12 +177,12 @@ Imports System.Security.Cryptography.X509Certificates
             ' Must match the versao attribute of the wrapper built around the reply. This header
             ' carries no UF.
             cabec.versaoDados = "1.01"
-            oDados.sceCabecMsgValue = cabec
+            wsDpec.sceCabecMsgValue = cabec
             '//******************************************************************************************************
             '// Gera o Arquivo XML que será passado como parâmetro para o Servidor da Sefaz                        *
             '//******************************************************************************************************
 
-            retorno = oDados.sceRecepcaoDPEC(xmlDpec).InnerXml
+            retorno = wsDpec.sceRecepcaoDPEC(xmlDpec).InnerXml
             ' The reply's children are put back under a root with the default namespace so they
             ' load as one document.
             retorno = "<retDPEC xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""1.01"">" & retorno
