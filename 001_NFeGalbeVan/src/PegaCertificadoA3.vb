@@ -16,19 +16,19 @@ Public Class PegaCertificadoA3 : Implements IPegaCertificadoA3
         Dim st As New X509Store("MY", StoreLocation.CurrentUser)
         st.Open(OpenFlags.OpenExistingOnly)
         'guarda os certificados(childs) q estao no repositorio.
-        Dim c1 As X509Certificate2Collection = st.Certificates
+        Dim Certificados As X509Certificate2Collection = st.Certificates
         'filtrando pela validade
-        c1 = c1.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+        Certificados = Certificados.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
         '   filtra pelo uso do certificado
-        Dim c2 As X509Certificate2Collection = c1.Find(X509FindType.FindByKeyUsage, _
+        Dim CertsAssinatura As X509Certificate2Collection = Certificados.Find(X509FindType.FindByKeyUsage, _
                         X509KeyUsageFlags.DigitalSignature, False)
 
 
         'abre tela para o usuário escolher o certificado.
-        Dim c3 As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(c2, "Certificado(s) Digital(is) disponível(is)", _
+        Dim CertsEscolhidos As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertsAssinatura, "Certificado(s) Digital(is) disponível(is)", _
                                                             "Selecione o Certificado Digital", X509SelectionFlag.SingleSelection)
 
-        If c3.Count = 0 Then
+        If CertsEscolhidos.Count = 0 Then
             Cert.Reset()
             ' MsgBox is modal and needs an interactive desktop. The caller only receives "".
             MsgBox("Nenhum Certificado foi escolhido", MsgBoxStyle.Critical, "Certificados")
@@ -38,7 +38,7 @@ Public Class PegaCertificadoA3 : Implements IPegaCertificadoA3
         End If
 
         'extrai certificado selecionado.
-        Cert = c3(0)
+        Cert = CertsEscolhidos(0)
 
         CarregaNome = Cert.Subject.ToString
 

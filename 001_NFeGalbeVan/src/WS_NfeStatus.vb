@@ -97,12 +97,12 @@ Imports System.Security.Cryptography.X509Certificates
                 ' the picker or the name lookup.
                 collection = collection.Find(X509FindType.FindByTimeValid, Date.Now, False)
 
-                Dim collection1 As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim CertsAssinatura As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens an interactive picker. This path needs a desktop session
                 ' with a user present.
                 If NomeCertificado_A3 = "" Then
-                    Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection1, "Certificado(s) Digital(is) disponível(is)", _
+                    Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(CertsAssinatura, "Certificado(s) Digital(is) disponível(is)", _
                     "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                     "                                                                                Exemplo Sistemas (00) 5555-0100", X509SelectionFlag.SingleSelection)
 
@@ -119,15 +119,15 @@ Imports System.Security.Cryptography.X509Certificates
 
                     ' The match is on the full subject distinguished name. If several certificates
                     ' match, the first one is used.
-                    Dim collection2 As X509Certificate2Collection = collection1.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    Dim CertsPorNome As X509Certificate2Collection = CertsAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
 
-                    If collection2.Count = 0 Then
+                    If CertsPorNome.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         Certificado.Reset()
                         Return False
                     End If
 
-                    Certificado = collection2(0)
+                    Certificado = CertsPorNome(0)
                     store.Close()
                 End If
             End If

@@ -163,13 +163,13 @@ Public Class WS_NfeStatus2G
                 X509Store.Open(OpenFlags.OpenExistingOnly)
                 Dim x509Certs As X509Certificate2Collection = X509Store.Certificates
                 x509Certs = x509Certs.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                Dim x509Certsx As X509Certificate2Collection
-                x509Certsx = x509Certs.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim x509CertsAssinatura As X509Certificate2Collection
+                x509CertsAssinatura = x509Certs.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 ' An empty name opens an interactive selection dialog, so this path needs a
                 ' desktop session. Cancelling it yields an empty collection.
                 If NomeCertificado_A3 = "" Then
                     '07/02/2017
-                    Dim sel As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(x509Certsx, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf &
+                    Dim sel As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(x509CertsAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf &
                                                                                     "                                                                                Fornecedor Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
                     ' Reset leaves the empty placeholder certificate in a known state before
                     ' returning.
@@ -184,7 +184,7 @@ Public Class WS_NfeStatus2G
                     Dim col As X509Certificate2Collection
                     ' Exact match on the full subject distinguished name, among certificates with
                     ' digital-signature key usage. The first of several matches is used.
-                    col = x509Certsx.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    col = x509CertsAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                     If col.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf _
                                 & "**//" & vbCrLf & "É Inválido"
