@@ -130,7 +130,6 @@ Imports System.IO
         ' status methods are resolved at run time. Both proxy types must expose these members
         ' under these names, and the lookup ignores case.
         Dim Cabecalho As Object
-        Dim CabOutput As Object
         ' Objeto Certificado
         Dim Cert As New System.Security.Cryptography.X509Certificates.X509Certificate2
         Dim URLPortal As String = ""
@@ -184,7 +183,7 @@ Imports System.IO
 
                 Dim objCertCol As X509Certificate2Collection
                 Dim objFilteredCerts As X509Certificate2Collection
-                Dim objFilteredCerts2 As X509Certificate2Collection
+                Dim objCertsEscolhidos As X509Certificate2Collection
 
                 objCertCol = objStore.Certificates
 
@@ -197,29 +196,29 @@ Imports System.IO
                 ' An empty name means the user picks the certificate in a dialog. Cancelling it
                 ' returns an empty collection.
                 If NomeCertificado_A3 = "" Then
-                    objFilteredCerts2 = X509Certificate2UI.SelectFromCollection(objFilteredCerts, _
+                    objCertsEscolhidos = X509Certificate2UI.SelectFromCollection(objFilteredCerts, _
                                                                                 "Certificado(s) Digital(is) disponível(is)", _
                                                                                 "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                                                                                 "                                                                                Empresa Exemplo (00) 0000-0000", _
                                                                                 X509SelectionFlag.SingleSelection)
 
-                    If objFilteredCerts2.Count = 0 Then
+                    If objCertsEscolhidos.Count = 0 Then
                         Cert.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     Else
-                        Cert = objFilteredCerts2.Item(0)
+                        Cert = objCertsEscolhidos.Item(0)
                     End If
                 Else
                     ' The name must match the certificate's full subject distinguished name.
-                    objFilteredCerts2 = objFilteredCerts.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    objCertsEscolhidos = objFilteredCerts.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
 
-                    If objFilteredCerts2.Count = 0 Then
+                    If objCertsEscolhidos.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         Cert.Reset()
                         Return False
                     Else
-                        Cert = objFilteredCerts2.Item(0)
+                        Cert = objCertsEscolhidos.Item(0)
 
                         objStore.Close()
                     End If
@@ -458,13 +457,11 @@ Imports System.IO
             ' The certificate is presented as the TLS client certificate on the call.
             Servico.ClientCertificates.Add(Cert)
             If TipoOperacao = True Then
-                CabOutput = Servico.nfeStatusServicoNF2(doc)
                 ' InnerXml holds only the children of the returned node, so the root element is
                 ' rebuilt below.
-                XMLStr = CabOutput.InnerXml
+                XMLStr = Servico.nfeStatusServicoNF2(doc).InnerXml
             ElseIf TipoOperacao = False Then
-                CabOutput = Servico.nfeStatusServicoNF(doc)
-                XMLStr = CabOutput.InnerXml
+                XMLStr = Servico.nfeStatusServicoNF(doc).InnerXml
             End If
 
 

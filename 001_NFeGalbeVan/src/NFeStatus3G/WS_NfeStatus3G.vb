@@ -154,38 +154,38 @@ Public Class WS_NfeStatus3G
                 oCertificado = New X509Certificate2
                 Dim cLoja As New X509Store("MY", StoreLocation.CurrentUser)
                 Dim certCollection As X509Certificate2Collection
-                Dim certCollection2 As X509Certificate2Collection
+                Dim certEscolhidos As X509Certificate2Collection
                 ' OpenExistingOnly does not create the store, so a missing store throws instead.
                 cLoja.Open(OpenFlags.OpenExistingOnly)
-                Dim collection10 = DirectCast(cLoja.Certificates, X509Certificate2Collection)
-                collection10 = collection10.Find(X509FindType.FindByTimeValid, DateTime.Now, False) ' Certificados com validade OK
+                Dim certValidos As X509Certificate2Collection = cLoja.Certificates
+                certValidos = certValidos.Find(X509FindType.FindByTimeValid, DateTime.Now, False) ' Certificados com validade OK
                 ' Only certificates whose key usage allows digital signatures are offered or
                 ' matched.
-                certCollection = collection10.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)   ' Apenas certificados que podem fazer assinaturas
+                certCollection = certValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)   ' Apenas certificados que podem fazer assinaturas
                 ' An empty name opens a selection dialog, which needs an interactive desktop
                 ' session.
                 If NomeCertificado_A3 = "" Then ' Se não foi informado o nome do certificado entao lista todos os certificados
-                    certCollection2 = X509Certificate2UI.SelectFromCollection(certCollection, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
+                    certEscolhidos = X509Certificate2UI.SelectFromCollection(certCollection, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                         "                                                                                Empresa Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
                     ' Cancelling the dialog returns an empty collection. SingleSelection means
                     ' there is never more than one item.
-                    If certCollection2.Count = 0 Then
+                    If certEscolhidos.Count = 0 Then
                         oCertificado.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     Else
-                        oCertificado = certCollection2.Item(0)
+                        oCertificado = certEscolhidos.Item(0)
                     End If
                 Else ' se foi informado o nome do certificado então ...
                     ' The name must match the full subject distinguished name. When several
                     ' certificates match, the first one is used.
-                    certCollection2 = certCollection.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If certCollection2.Count = 0 Then
+                    certEscolhidos = certCollection.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If certEscolhidos.Count = 0 Then
                         MsgErro = "O Certificado informado: " + vbCrLf + "**//" + vbCrLf + NomeCertificado_A3 + vbCrLf + "**//" + vbCrLf + "É Inválido"
                         oCertificado.Reset()
                         Return False
                     Else
-                        oCertificado = certCollection2.Item(0)
+                        oCertificado = certEscolhidos.Item(0)
                     End If
                     cLoja.Close()
                 End If
@@ -200,10 +200,10 @@ Public Class WS_NfeStatus3G
                     Return False
                 End If
                 ' Takes the issuer's first component without its three-character prefix. For
-                ' example, "CN=AC Exemplo, O=X" gives num10 = 14, then "CN=AC Exemplo", then "AC
+                ' example, "CN=AC Exemplo, O=X" gives PosVirgula = 14, then "CN=AC Exemplo", then "AC
                 ' Exemplo".
-                Dim num10 As Integer = InStr(oCertificado.Issuer, ",", CompareMethod.Text)
-                Dim autoridade As String = Mid(oCertificado.Issuer, 1, num10 - 1)
+                Dim PosVirgula As Integer = InStr(oCertificado.Issuer, ",", CompareMethod.Text)
+                Dim autoridade As String = Mid(oCertificado.Issuer, 1, PosVirgula - 1)
                 autoridade = Mid(autoridade, 4, Len(autoridade))
                 ' DateDiff counts calendar-day boundaries, so anything expiring within 15 days
                 ' triggers the warning. For example, 10 days left shows "Restam 10". The box is
@@ -220,7 +220,7 @@ Public Class WS_NfeStatus3G
             End If
             ' Set before the network call, so the expiry date is available even when the call
             ' fails.
-            Vencimento_Certificado = CStr(oCertificado.GetExpirationDateString())
+            Vencimento_Certificado = oCertificado.GetExpirationDateString()
             '>> Informa ao Servidor o protocolo de segurança a utilizar
             If UF = MyEnum.C_UF.PR Then
                 ' ServicePointManager is process-wide, so this also affects every later connection
