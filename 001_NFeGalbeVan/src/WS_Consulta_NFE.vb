@@ -35,7 +35,7 @@ Public Class WS_Consulta_NFE
         Try
 
             'definindo o certificado
-            Dim CC As New Security.Cryptography.X509Certificates.X509Certificate2
+            Dim Certificado As New Security.Cryptography.X509Certificates.X509Certificate2
 
 
             If TpCertificado = TipoCertificado.A1 Then
@@ -46,8 +46,7 @@ Public Class WS_Consulta_NFE
 
                     ' The file is opened with its password. A wrong password or an unreadable file
                     ' throws, and the Catch below turns that into MsgErro.
-                    Dim aux As New Security.Cryptography.X509Certificates.X509Certificate2(ArquivoCertificado_A1, SenhaCertificado_A1)
-                    CC = aux
+                    Certificado = New Security.Cryptography.X509Certificates.X509Certificate2(ArquivoCertificado_A1, SenhaCertificado_A1)
 
                 End If
 
@@ -60,7 +59,7 @@ Public Class WS_Consulta_NFE
 
             ElseIf TpCertificado = TipoCertificado.A3 Then
 
-                CC = New Security.Cryptography.X509Certificates.X509Certificate2
+                Certificado = New Security.Cryptography.X509Certificates.X509Certificate2
 
                 Dim store As New Security.Cryptography.X509Certificates.X509Store("MY", Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
 
@@ -68,13 +67,13 @@ Public Class WS_Consulta_NFE
                 ' missing, this throws.
                 store.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
 
-                Dim _findDate = store.Certificates
+                Dim certsValidos = store.Certificates
                 ' Only certificates valid at this moment are kept. Passing False means the chain
                 ' is not verified.
-                _findDate = _findDate.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
+                certsValidos = certsValidos.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
                 ' This filters the already date-filtered set again, so a candidate must be both
                 ' current and allowed to sign.
-                Dim collection = _findDate.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim collection = certsValidos.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens a selection dialog, so this path needs an interactive
                 ' desktop session.
@@ -87,12 +86,12 @@ Public Class WS_Consulta_NFE
 
                     ' A cancelled dialog returns an empty collection.
                     If scollection.Count = 0 Then
-                        CC.Reset()
+                        Certificado.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     End If
 
-                    CC = scollection(0)
+                    Certificado = scollection(0)
                 Else
                     ' The name is compared with the whole subject distinguished name, not only its
                     ' common name.
@@ -106,13 +105,13 @@ Public Class WS_Consulta_NFE
                                   NomeCertificado_A3 & vbNewLine & _
                                    "**//" & vbNewLine & _
                                    "É Inválido"
-                        CC.Reset()
+                        Certificado.Reset()
                         Return False
                     End If
 
                     ' When several valid certificates share the subject, the first one found is
                     ' used.
-                    CC = Findcollection(0)
+                    Certificado = Findcollection(0)
                     store.Close()
                 End If
             End If
@@ -201,25 +200,25 @@ Public Class WS_Consulta_NFE
                         "<xServ>CONSULTAR</xServ>" &
                         "<chNFe>" & Chave & "</chNFe></consSitNFe>"
 
-            Dim x As New Xml.XmlDocument
+            Dim xmlRetorno As New Xml.XmlDocument
 
             ' The certificate is presented for TLS client authentication on the service call.
-            mNfeConsulta.ClientCertificates.Add(CC)
+            mNfeConsulta.ClientCertificates.Add(Certificado)
             mMsgRetorno = mNfeConsulta.nfeConsultaNF(CabMsg, Texto)
             ' The raw reply is stored before parsing, so it stays available even when parsing
             ' below fails.
             Me.MsgRetorno = mMsgRetorno
 
             ' A reply that is not well-formed XML throws here and ends with False.
-            x.LoadXml(mMsgRetorno)
+            xmlRetorno.LoadXml(mMsgRetorno)
             Dim noNFes As Xml.XmlNodeList
 
             ' Only the first tpAmb in the reply is read. If it is absent, index 0 yields Nothing
             ' and the NullReferenceException is caught below.
-            noNFes = x.GetElementsByTagName("tpAmb")
+            noNFes = xmlRetorno.GetElementsByTagName("tpAmb")
             Me.strAmbiente = noNFes(0).InnerText
 
-            noNFes = x.GetElementsByTagName("cStat")
+            noNFes = xmlRetorno.GetElementsByTagName("cStat")
             Me.Cstat = noNFes(0).InnerText
 
             Return True

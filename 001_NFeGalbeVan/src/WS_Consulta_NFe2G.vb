@@ -203,11 +203,11 @@ Imports System.Text
                 ' or the dialog choice must refer to a certificate installed there.
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
-                Dim smartCardCollection As X509Certificate2Collection = store.Certificates
-                smartCardCollection = smartCardCollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                Dim certsValidos As X509Certificate2Collection = store.Certificates
+                certsValidos = certsValidos.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
                 ' Only certificates whose key usage includes digital signature are offered in the
                 ' dialog or matched by name.
-                Dim signingCertificates As X509Certificate2Collection = smartCardCollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim signingCertificates As X509Certificate2Collection = certsValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 ' An empty name opens a selection dialog, which needs an interactive desktop
                 ' session.
                 If NomeCertificado_A3 = "" Then
@@ -223,14 +223,14 @@ Imports System.Text
                 Else
                     ' The name has to match the certificate's subject distinguished name; the
                     ' first match is used.
-                    Dim Collection As X509Certificate2Collection = signingCertificates.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If Collection.Count = 0 Then
+                    Dim certsPorNome As X509Certificate2Collection = signingCertificates.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If certsPorNome.Count = 0 Then
                         Me.MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         objCertificado.Reset()
                         Consulta = False
                         Exit Function
                     End If
-                    objCertificado = Collection(0)
+                    objCertificado = certsPorNome(0)
                     store.Close()
                 End If
             End If
@@ -326,11 +326,11 @@ Imports System.Text
             '//******************************************************************************************************
             '// Gera o Arquivo XML que será passado como parâmetro para o Servidor da Sefaz                        *
             '//******************************************************************************************************
-            Dim xmlC As New System.Xml.XmlDocument
+            Dim xmlConsulta As New System.Xml.XmlDocument
             ' Concatenating the enum writes its numeric value into tpAmb, so TP_Ambiente values
             ' must be the codes the service expects. Chave goes in unescaped; a character such as
             ' < or & in it makes LoadXml throw.
-            xmlC.LoadXml("<?xml version=""1.0"" encoding=""UTF-8"" ?>" &
+            xmlConsulta.LoadXml("<?xml version=""1.0"" encoding=""UTF-8"" ?>" &
                          "<consSitNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""2.01"">" &
                          "<tpAmb>" & Ambiente & "</tpAmb>" &
                          "<xServ>CONSULTAR</xServ>" &
@@ -340,11 +340,11 @@ Imports System.Text
             ' The certificate is presented for TLS client authentication on the HTTPS call.
             oWs.ClientCertificates.Add(objCertificado)
             ' Stored before the call, so the sent XML is available even when the call throws.
-            XML_Envio = xmlC.InnerXml
+            XML_Envio = xmlConsulta.InnerXml
             ' InnerXml drops the returned root element and keeps its children. The namespace
             ' declaration repeated on each child is removed and one root with that default
             ' namespace is put back, so the text loads as a single document.
-            retorno = oWs.nfeConsultaNF2(xmlC).InnerXml
+            retorno = oWs.nfeConsultaNF2(xmlConsulta).InnerXml
             retorno = retorno.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
             retorno = "<retConsSitNFe versao=""2.01"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & retorno
             retorno = retorno & "</retConsSitNFe>"
@@ -361,41 +361,41 @@ Imports System.Text
             Else
                 Evento_Retorno = ""
             End If
-            xmlC = Nothing
+            xmlConsulta = Nothing
             ' MsgRetorno holds the whole rewrapped reply, not just xMotivo.
             MsgRetorno = retorno
             '
             'Popula as Classes
             '
-            Dim xDoc2 As New XmlDocument
-            xDoc2.LoadXml(retorno)
+            Dim xmlRetorno As New XmlDocument
+            xmlRetorno.LoadXml(retorno)
             Dim nodes As XmlNodeList
             ' GetElementsByTagName lists matches in document order, so nodes(0) is the first
             ' element of that name anywhere in the reply. A missing element leaves nodes(0) empty,
             ' reading InnerText throws, and the call returns False.
-            nodes = xDoc2.GetElementsByTagName("xMotivo")
+            nodes = xmlRetorno.GetElementsByTagName("xMotivo")
             Me.Motivo = nodes(0).InnerText
-            nodes = xDoc2.GetElementsByTagName("tpAmb")
+            nodes = xmlRetorno.GetElementsByTagName("tpAmb")
             Me.strAmbiente = nodes(0).InnerText
-            nodes = xDoc2.GetElementsByTagName("cStat")
+            nodes = xmlRetorno.GetElementsByTagName("cStat")
             Me.Cstat = nodes(0).InnerText
             ' Event data is optional. The fields start empty and the first missing element
             ' silently ends this block, so that field and the ones after it stay empty.
             Me.Evento_cOrgao = "" : Me.Evento_DataHora = "" : Me.Evento_Tipo = "" : Me.Evento_Sequencial = "" : Me.Evento_Versao = "" : Me.Evento_Descricao = "" : Me.Evento_Correcao = ""
             Try
-                nodes = xDoc2.GetElementsByTagName("cOrgao")
+                nodes = xmlRetorno.GetElementsByTagName("cOrgao")
                 Me.Evento_cOrgao = nodes(0).InnerText
-                nodes = xDoc2.GetElementsByTagName("dhEvento")
+                nodes = xmlRetorno.GetElementsByTagName("dhEvento")
                 Me.Evento_DataHora = nodes(0).InnerText
-                nodes = xDoc2.GetElementsByTagName("tpEvento")
+                nodes = xmlRetorno.GetElementsByTagName("tpEvento")
                 Me.Evento_Tipo = nodes(0).InnerText
-                nodes = xDoc2.GetElementsByTagName("nSeqEvento")
+                nodes = xmlRetorno.GetElementsByTagName("nSeqEvento")
                 Me.Evento_Sequencial = nodes(0).InnerText
-                nodes = xDoc2.GetElementsByTagName("verEvento")
+                nodes = xmlRetorno.GetElementsByTagName("verEvento")
                 Me.Evento_Versao = nodes(0).InnerText
-                nodes = xDoc2.GetElementsByTagName("descEvento")
+                nodes = xmlRetorno.GetElementsByTagName("descEvento")
                 Me.Evento_Descricao = nodes(0).InnerText
-                nodes = xDoc2.GetElementsByTagName("xCorrecao")
+                nodes = xmlRetorno.GetElementsByTagName("xCorrecao")
                 Me.Evento_Correcao = nodes(0).InnerText
             Catch ex As Exception
             End Try
