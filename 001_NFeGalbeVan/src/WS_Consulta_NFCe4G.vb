@@ -184,14 +184,14 @@ Public Class WS_Consulta_NFCe4G
                 store.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
 
                 Dim collection As Security.Cryptography.X509Certificates.X509Certificate2Collection = store.Certificates
-                Dim collection1 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
+                Dim certsValidos As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
                 ' Only certificates with the DigitalSignature key usage are offered in the dialog
                 ' or matched by name.
-                Dim collection2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim certsAssinatura As Security.Cryptography.X509Certificates.X509Certificate2Collection = certsValidos.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 ' This opens a Windows selection dialog, so the empty-name path needs an
                 ' interactive desktop session.
                 If NomeCertificado_A3 = "" Then
-                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(collection2, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & "                                                                                Exemplo Sistemas (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
+                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(certsAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & "                                                                                Exemplo Sistemas (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
                     If scollection.Count = 0 Then
                         cert.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
@@ -202,7 +202,7 @@ Public Class WS_Consulta_NFCe4G
                 Else
                     ' The name must match the whole subject distinguished name, and the first
                     ' match is used.
-                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection2.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = certsAssinatura.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                     If scollection.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         cert.Reset()

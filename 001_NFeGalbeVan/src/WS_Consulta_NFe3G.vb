@@ -232,33 +232,33 @@ Public Class WS_Consulta_NFe3G
                 X509Certs = X509Certs.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
                 ' Only certificates whose key usage includes DigitalSignature are offered or
                 ' matched below.
-                Dim collection As Security.Cryptography.X509Certificates.X509Certificate2Collection = X509Certs.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim certsAssinatura As Security.Cryptography.X509Certificates.X509Certificate2Collection = X509Certs.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
                     ' This opens a modal selection dialog, so this branch needs an interactive
                     ' desktop session. SingleSelection returns at most one certificate.
-                    Dim collection2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(collection, "Certificado(s) Digital(is) disponível(is)", _
+                    Dim certsEscolhidos As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(certsAssinatura, "Certificado(s) Digital(is) disponível(is)", _
                                             "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                                             "                                                                                Fornecedor Exemplo (00) 0000-0000", _
                                              Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
 
                     ' A cancelled dialog yields an empty collection, which ends the call here.
-                    If collection2.Count = 0 Then
+                    If certsEscolhidos.Count = 0 Then
                         X509Cert.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     End If
 
-                    X509Cert = collection2(0)
+                    X509Cert = certsEscolhidos(0)
                 Else
                     ' This matches the full subject distinguished name, and when several
                     ' certificates match, the first is used.
-                    Dim collection3 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If collection3.Count = 0 Then
+                    Dim certsPorNome As Security.Cryptography.X509Certificates.X509Certificate2Collection = certsAssinatura.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If certsPorNome.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         X509Cert.Reset()
                         Return False
                     End If
-                    X509Cert = collection3(0)
+                    X509Cert = certsPorNome(0)
                     X509Store.Close()
                 End If
             End If

@@ -180,12 +180,12 @@ Imports System.Text
         Dim Inicio As Integer
         Dim Fim As Integer
 
-        Dim WsCteConsulta As New NFeConsulta4.NfeConsulta4()
+        Dim WsNFeConsulta As New NFeConsulta4.NfeConsulta4()
 
         Try
 
 
-            Dim Mes As Integer = Mid(Chave, 23, 3)
+            Dim Serie As Integer = Mid(Chave, 23, 3)
 
 
 
@@ -211,7 +211,7 @@ Imports System.Text
             Try
 
 
-                WsCteConsulta.Url = EnderecoWsNFe.GetEnderecoWsNFe(MyEnum.TpServico.TpNFeConsultaProtocolo, Ambiente, UF, Contigencia)
+                WsNFeConsulta.Url = EnderecoWsNFe.GetEnderecoWsNFe(MyEnum.TpServico.TpNFeConsultaProtocolo, Ambiente, UF, Contigencia)
 
             Catch ex As Exception
 
@@ -235,13 +235,13 @@ Imports System.Text
 
             '//Adiciona o Certificado Digital a Requisição
             '//-----------------------------------------------------------
-            WsCteConsulta.ClientCertificates.Add(Certificado)
+            WsNFeConsulta.ClientCertificates.Add(Certificado)
 
 
             ' InnerXml holds only the children of the returned node. The per-child namespace
             ' declarations are stripped, then a single retConsSitNFe root carrying the namespace
             ' is added back so the text parses as one document.
-            XMLStr = WsCteConsulta.nfeConsultaNF(dadosXML).InnerXml
+            XMLStr = WsNFeConsulta.nfeConsultaNF(dadosXML).InnerXml
             XMLStr = XMLStr.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
             XMLStr = "<retConsSitNFe versao=""4.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & XMLStr
             XMLStr &= "</retConsSitNFe>"
