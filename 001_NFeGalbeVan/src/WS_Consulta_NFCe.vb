@@ -169,24 +169,24 @@ Public Class  WS_Consulta_NFCe
         Dim objCert As X509Certificate2
         Dim XmlRet As Xml.XmlDocument
         Dim XmlEnvio As Xml.XmlDocument
-        Dim Erro As Boolean
+        Dim UsaConsultaNF2 As Boolean
         Dim URLPortal As String = ""
 
 
         Try
 
-            ' The Erro flag here does not report an error. It picks the proxy method at the call
-            ' below: True calls nfeConsultaNF2 on NfeConsulta2, False calls nfeConsultaNF on
+            ' UsaConsultaNF2 picks the proxy method at the call below: True calls nfeConsultaNF2 on
+            ' NfeConsulta2, False calls nfeConsultaNF on
             ' NfeConsulta3. Only PR uses the NfeConsulta3 proxy.
             Select Case UF
                 Case MyEnum.C_UF.PR
                     objWs = New NFeConsulta3.NfeConsulta3
                     objCab = New NFeConsulta3.nfeCabecMsg
-                    Erro = False
+                    UsaConsultaNF2 = False
                 Case Else
                     objWs = New NFeConsulta2.NfeConsulta2
                     objCab = New NFeConsulta2.nfeCabecMsg
-                    Erro = True
+                    UsaConsultaNF2 = True
             End Select
 
             objCert = New X509Certificate2
@@ -209,33 +209,33 @@ Public Class  WS_Consulta_NFCe
                 store.Open(OpenFlags.OpenExistingOnly)
 
                 'Lista todos os Certificados com Chave Privada
-                Dim objResultado1 As X509Certificate2Collection = store.Certificates
-                Dim objResultado2 As X509Certificate2Collection
-                Dim objResultado3 As X509Certificate2Collection
-                Dim objResultado4 As X509Certificate2Collection
+                Dim objCertificados As X509Certificate2Collection = store.Certificates
+                Dim objCertsValidos As X509Certificate2Collection
+                Dim objCertsAssinatura As X509Certificate2Collection
+                Dim objCertsEscolhidos As X509Certificate2Collection
 
                 'Filtra Certificados A3 para uso somente de Assinatura
-                objResultado2 = objResultado1.Find(X509FindType.FindByTimeValid, Date.Now, False)
-                objResultado3 = objResultado2.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                objCertsValidos = objCertificados.Find(X509FindType.FindByTimeValid, Date.Now, False)
+                objCertsAssinatura = objCertsValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' An empty name opens a selection dialog that blocks until the user picks or
                 ' cancels. SingleSelection returns at most one certificate.
                 If NomeCertificado_A3 = "" Then
                     'Abre Tela para Selecionar o Certificado
-                    objResultado4 = X509Certificate2UI.SelectFromCollection(objResultado3, "Certificado(s) Digital(is) disponível(is)",
+                    objCertsEscolhidos = X509Certificate2UI.SelectFromCollection(objCertsAssinatura, "Certificado(s) Digital(is) disponível(is)",
                                                                              "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf &
                                                                              "                                                                                Exemplo Sistemas (00) 5555-0100", X509SelectionFlag.SingleSelection)
-                    If objResultado4.Count = 0 Then
+                    If objCertsEscolhidos.Count = 0 Then
                         objCert.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     Else
-                        objCert = objResultado4.Item(0)
+                        objCert = objCertsEscolhidos.Item(0)
                     End If
                 Else
                     'Pesquisa Certificado no Repositório do Windows
-                    objResultado4 = objResultado3.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If objResultado4.Count = 0 Then
+                    objCertsEscolhidos = objCertsAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If objCertsEscolhidos.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf &
                                     "**//" & vbCrLf &
                                      NomeCertificado_A3 & vbCrLf &
@@ -244,7 +244,7 @@ Public Class  WS_Consulta_NFCe
                         objCert.Reset()
                         Return False
                     Else
-                        objCert = objResultado4.Item(0)
+                        objCert = objCertsEscolhidos.Item(0)
                     End If
                     store.Close()
                 End If
@@ -348,13 +348,13 @@ Public Class  WS_Consulta_NFCe
             ' The certificate is sent as the TLS client certificate. The request body itself is
             ' not signed.
             objWs.ClientCertificates.Add(objCert)
-            If Erro Then
+            If UsaConsultaNF2 Then
                 RetornoWS = objWs.nfeConsultaNF2(XmlEnvio).InnerXml
 
             Else
                 RetornoWS = objWs.nfeConsultaNF(XmlEnvio).InnerXml
 
-            End If      'If Erro then 
+            End If      'If UsaConsultaNF2 then 
 
 
             'tratamento string retorno msg
