@@ -84,7 +84,7 @@ Public Class WS_NFCeConsultaCSC
 
         ' The proxy starts on its constructor default address. Only AM and GO overwrite it below,
         ' so any other UF keeps that default.
-        Dim mObj = New NFe_GalbeVan.NFCeConsultaCSC.CscNFCe
+        Dim wsCsc = New NFe_GalbeVan.NFCeConsultaCSC.CscNFCe
 
         Dim cabec = New NFe_GalbeVan.NFCeConsultaCSC.nfeCabecMsg
         '=================================================================================
@@ -109,27 +109,27 @@ Public Class WS_NFCeConsultaCSC
 
                 xcollection = xcollection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
-                Dim collection1 As X509Certificate2Collection = xcollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim certsAssinatura As X509Certificate2Collection = xcollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
                     ' An empty name opens a Windows selection dialog, which needs an interactive
                     ' session. Cancelling returns an empty collection.
-                    Dim collection2 As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection1, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & "                                                                                Sistemas Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
-                    If collection2.Count = 0 Then
+                    Dim certsEscolhidos As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(certsAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & "                                                                                Sistemas Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
+                    If certsEscolhidos.Count = 0 Then
                         objCerts.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     End If
-                    objCerts = collection2.Item(0)
+                    objCerts = certsEscolhidos.Item(0)
                 Else
                     ' The name must match the whole subject distinguished name, not a fragment of
                     ' it.
-                    Dim collection2 As X509Certificate2Collection = collection1.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If collection2.Count = 0 Then
+                    Dim certsEscolhidos As X509Certificate2Collection = certsAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If certsEscolhidos.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         objCerts.Reset()
                         Return False
                     End If
-                    objCerts = collection2.Item(0)
+                    objCerts = certsEscolhidos.Item(0)
                     XStoreMy.Close()
                 End If
             End If
@@ -137,18 +137,18 @@ Public Class WS_NFCeConsultaCSC
             If Ambiente = MyEnum.TP_Ambiente.Producao Then
                 Select Case UF
                     Case MyEnum.C_UF.AM
-                        mObj.Url = "https://nfce.sefaz.am.gov.br/nfce-services/services/CscNFCe"
+                        wsCsc.Url = "https://nfce.sefaz.am.gov.br/nfce-services/services/CscNFCe"
                     Case MyEnum.C_UF.GO
-                        mObj.Url = "https://nfe.sefaz.go.gov.br/nfe/services/v2/CscNFCe"
+                        wsCsc.Url = "https://nfe.sefaz.go.gov.br/nfe/services/v2/CscNFCe"
                 End Select
             End If
 
             If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
                 Select Case UF
                     Case MyEnum.C_UF.AM
-                        mObj.Url = "https://homnfce.sefaz.am.gov.br/nfce-services/services/CscNFCe"
+                        wsCsc.Url = "https://homnfce.sefaz.am.gov.br/nfce-services/services/CscNFCe"
                     Case MyEnum.C_UF.GO
-                        mObj.Url = "https://homolog.sefaz.go.gov.br/nfe/services/v2/CscNFCe"
+                        wsCsc.Url = "https://homolog.sefaz.go.gov.br/nfe/services/v2/CscNFCe"
                 End Select
             End If
 
@@ -156,8 +156,8 @@ Public Class WS_NFCeConsultaCSC
             ' Assigning the enum to a String stores its underlying number, not the member name.
             cabec.cUF = UF
 
-            mObj.nfeCabecMsgValue = cabec
-            ' This clears only the local variable. The header stays attached to mObj.
+            wsCsc.nfeCabecMsgValue = cabec
+            ' This clears only the local variable. The header stays attached to wsCsc.
             cabec = Nothing
 
             Dim mXml As String = ""
@@ -177,11 +177,11 @@ Public Class WS_NFCeConsultaCSC
             m_XmlDoc.LoadXml(mXml)
 
             'Informa o Certificado Digital do Emissor
-            mObj.ClientCertificates.Add(objCerts)
+            wsCsc.ClientCertificates.Add(objCerts)
 
             ' InnerXml keeps only the children of the returned node, so the lines below rebuild
             ' the outer element.
-            mStrRetorno = mObj.admCscNFCe(m_XmlDoc).InnerXml
+            mStrRetorno = wsCsc.admCscNFCe(m_XmlDoc).InnerXml
 
             ' Each child carries its own namespace declaration. After removal the children inherit
             ' it from the wrapper added next, so they stay in the nfe namespace.

@@ -406,39 +406,39 @@ Public Class WS_NfeConsultaCadastro2
                 Dim store As X509Store = New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
 
-                Dim collection As X509Certificate2Collection = CType(store.Certificates, X509Certificate2Collection)
+                Dim collection As X509Certificate2Collection = store.Certificates
                 ' Only certificates valid at this moment and allowed for digital signature are
                 ' offered or matched.
-                Dim collection1 As X509Certificate2Collection = CType(collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False), X509Certificate2Collection)
-                Dim collection2 As X509Certificate2Collection = CType(collection1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False), X509Certificate2Collection)
+                Dim certsValidos As X509Certificate2Collection = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
+                Dim certsAssinatura As X509Certificate2Collection = certsValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 ' With no name given, a selection dialog is shown, so this path needs an
                 ' interactive desktop session. Cancelling it returns False.
                 If NomeCertificado_A3 = "" Then
-                    Dim collection3 As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection2, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & _
+                    Dim certsEscolhidos As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(certsAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & _
                                                                                                             "                                                                                Fornecedor Exemplo (00) 0000-0000", X509SelectionFlag.SingleSelection)
 
-                    If collection3.Count = 0 Then
+                    If certsEscolhidos.Count = 0 Then
                         Certificado.Reset()
 
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     End If
 
-                    Certificado = collection3.Item(0)
+                    Certificado = certsEscolhidos.Item(0)
                 Else
                     ' The name must equal the full subject distinguished name. A partial name
                     ' matches nothing.
-                    Dim collection3 As X509Certificate2Collection = CType(collection2.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False), X509Certificate2Collection)
+                    Dim certsEscolhidos As X509Certificate2Collection = certsAssinatura.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
 
-                    If collection3.Count = 0 Then
+                    If certsEscolhidos.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         Certificado.Reset()
 
                         Return False
                     End If
 
-                    Certificado = collection3.Item(0)
+                    Certificado = certsEscolhidos.Item(0)
                     store.Close()
                 End If
 
@@ -515,12 +515,10 @@ Public Class WS_NfeConsultaCadastro2
                 IO.File.AppendAllText("C:\Ped_ConsultaCadastro.xml", "<?xml version=""1.0"" encoding=""UTF-8""?><ConsCad xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""" & _Versao & """><infCons><xServ>CONS-CAD</xServ><UF>" & SiglaUF & "</UF><" & tipoconsulta & ">" & NumeroDoc & "</" & tipoconsulta & "></infCons></ConsCad>")
             End If
 
-            Dim oRetorno = ws.consultaCadastro2(doc)
-
             ' The proxy returns the result node; its inner XML is taken, the namespace is stripped
             ' from each child, and the whole is rewrapped in one retConsCad root carrying that
             ' namespace. Lookups below work by tag name on this rebuilt text.
-            response = oRetorno.InnerXml
+            response = ws.consultaCadastro2(doc).InnerXml
 
             response = response.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
             response = "<retConsCad versao=""" & _Versao & """ xmlns=""http://www.portalfiscal.inf.br/nfe"">" & response
