@@ -178,7 +178,7 @@ Imports System.Text
     ''' </summary>
     Public Function Consulta(ByVal UF As C_UF, ByVal Chave As String, ByVal Ambiente As TP_Ambiente, ByVal TpCertificado As TipoCertificado, ByVal ArquivoCertificado_A1 As String, ByVal SenhaCertificado_A1 As String, ByVal NomeCertificado_A3 As String, ByVal Contigencia As Boolean) As Boolean Implements IConsultaNfe2.Consulta
         Dim retorno As String = ""
-        Dim CodigoUF As Integer
+        Dim Serie As Integer
         Dim posIni As Integer, posFim As Integer
         Dim oWs As New NFeConsulta2.NfeConsulta2
         Try
@@ -186,7 +186,7 @@ Imports System.Text
             ' higher, contingency queries go to the first address in the blocks below. A key with
             ' fewer than 23 characters, or non-digits there, makes CInt throw and the call returns
             ' False.
-            CodigoUF = CInt(Mid(Chave, 23, 3))
+            Serie = CInt(Mid(Chave, 23, 3))
 
             Dim objCertificado As New X509Certificate2
             If TpCertificado = TipoCertificado.A1 Then
@@ -294,7 +294,7 @@ Imports System.Text
             ' Runs after the UF tables and overrides their choice. When Sefaz_Contigencia returns
             ' neither "AN" nor "RS", the normal UF address set above stays.
             If Ambiente = TP_Ambiente.Homologacao And Contigencia Then
-                If CodigoUF >= 900 Then
+                If Serie >= 900 Then
                     oWs.Url = "https://hom.nfe.fazenda.gov.br/SCAN/NfeConsulta2/NfeConsulta2.asmx"
                 ElseIf Sefaz_Contigencia(UF) = "AN" Then
                     oWs.Url = "https://hom.svc.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
@@ -305,7 +305,7 @@ Imports System.Text
             ' Production counterpart of the block above, with the same order of checks: the code
             ' taken from the key first, then the UF's contingency service.
             If Ambiente = TP_Ambiente.Producao And Contigencia Then
-                If CodigoUF >= 900 Then
+                If Serie >= 900 Then
                     oWs.Url = "https://www.scan.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
                 ElseIf Sefaz_Contigencia(UF) = "AN" Then
                     oWs.Url = "https://www.svc.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"

@@ -177,10 +177,10 @@ Public Class WS_Consulta_NFe3G
         ' True sends the call to nfeConsultaNF2, and False to nfeConsultaNF. BA leaves this False
         ' and has its own branch.
         Dim NewWSConsulta As Boolean
-        Dim UF_Int As Integer
+        Dim Serie As Integer
         Dim PosIni_Evento As Integer
         Dim PosFim_Evento As Integer
-        Dim strURL_Evento As String = ""
+        Dim strURL_SVRS As String = ""
 
         Try
 
@@ -204,7 +204,7 @@ Public Class WS_Consulta_NFe3G
             ' "900" there yields 900. It runs on every call, so a key shorter than 23 characters
             ' or with non-digits there makes CInt throw and the call return False, even without
             ' contingency.
-            UF_Int = CInt(Mid(Chave, 23, 3))
+            Serie = CInt(Mid(Chave, 23, 3))
 
             'Selecionar o Certificado Digital
             'Por pesquisa no repositório://MY do Windows
@@ -281,21 +281,21 @@ Public Class WS_Consulta_NFe3G
                 ' The RS contingency branch below reuses this address. It must therefore be set in
                 ' both environment blocks, point at that same environment, and be assigned before
                 ' the contingency blocks run.
-                strURL_Evento = "https://nfe.svrs.rs.gov.br/ws/NfeConsulta/NfeConsulta2.asmx"
+                strURL_SVRS = "https://nfe.svrs.rs.gov.br/ws/NfeConsulta/NfeConsulta2.asmx"
 
-                If UF = MyEnum.C_UF.AC_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.AL_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.AP_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.DF_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.ES Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.PB_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.RJ_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.RN_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.RO_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.SC_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.SE_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.TO_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.PI_SRVS Then WS_NFeConsulta.Url = strURL_Evento
+                If UF = MyEnum.C_UF.AC_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.AL_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.AP_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.DF_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.ES Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.PB_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.RJ_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.RN_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.RO_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.SC_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.SE_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.TO_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.PI_SRVS Then WS_NFeConsulta.Url = strURL_SVRS
 
                 If UF = MyEnum.C_UF.MA_SVAN Then WS_NFeConsulta.Url = "https://www.sefazvirtual.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
                 If UF = MyEnum.C_UF.PA Then WS_NFeConsulta.Url = "https://www.sefazvirtual.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
@@ -315,21 +315,21 @@ Public Class WS_Consulta_NFe3G
                 If UF = MyEnum.C_UF.RS Then WS_NFeConsulta.Url = "https://nfe-homologacao.sefazrs.rs.gov.br/ws/NfeConsulta/NfeConsulta2.asmx"
                 If UF = MyEnum.C_UF.SP Then WS_NFeConsulta.Url = "https://homologacao.nfe.fazenda.sp.gov.br/ws/nfeconsulta2.asmx"
 
-                strURL_Evento = "https://nfe-homologacao.svrs.rs.gov.br/ws/NfeConsulta/NfeConsulta2.asmx"
+                strURL_SVRS = "https://nfe-homologacao.svrs.rs.gov.br/ws/NfeConsulta/NfeConsulta2.asmx"
 
-                If UF = MyEnum.C_UF.AC_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.AL_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.AP_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.DF_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.ES Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.RJ_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.RN_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.RO_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.PB_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.SC_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.SE_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.TO_SVRS Then WS_NFeConsulta.Url = strURL_Evento
-                If UF = MyEnum.C_UF.PI_SRVS Then WS_NFeConsulta.Url = strURL_Evento
+                If UF = MyEnum.C_UF.AC_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.AL_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.AP_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.DF_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.ES Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.RJ_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.RN_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.RO_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.PB_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.SC_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.SE_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.TO_SVRS Then WS_NFeConsulta.Url = strURL_SVRS
+                If UF = MyEnum.C_UF.PI_SRVS Then WS_NFeConsulta.Url = strURL_SVRS
 
                 If UF = MyEnum.C_UF.PA Then WS_NFeConsulta.Url = "https://hom.sefazvirtual.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
                 If UF = MyEnum.C_UF.MA_SVAN Then WS_NFeConsulta.Url = "https://hom.sefazvirtual.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
@@ -340,23 +340,23 @@ Public Class WS_Consulta_NFe3G
                 ' This runs after the normal URL is chosen and overwrites it. A series of 900 or
                 ' more wins over the state's contingency mapping. If Sefaz_Contigencia returns
                 ' neither "AN" nor "RS", the normal URL stays.
-                If UF_Int >= 900 Then
+                If Serie >= 900 Then
                     WS_NFeConsulta.Url = "https://hom.nfe.fazenda.gov.br/SCAN/NfeConsulta2/NfeConsulta2.asmx"
                 ElseIf mdlGeral.Sefaz_Contigencia(UF) = "AN" Then
                     WS_NFeConsulta.Url = "https://hom.svc.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
                 ElseIf mdlGeral.Sefaz_Contigencia(UF) = "RS" Then
-                    WS_NFeConsulta.Url = strURL_Evento
+                    WS_NFeConsulta.Url = strURL_SVRS
                 End If
             End If
 
             'Seleciona o Ambiente de Produção com Contigência
             If Ambiente = MyEnum.TP_Ambiente.Producao And Contigencia = True Then
-                If UF_Int >= 900 Then
+                If Serie >= 900 Then
                     WS_NFeConsulta.Url = "https://www.scan.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
                 ElseIf mdlGeral.Sefaz_Contigencia(UF) = "AN" Then
                     WS_NFeConsulta.Url = "https://www.svc.fazenda.gov.br/NfeConsulta2/NfeConsulta2.asmx"
                 ElseIf mdlGeral.Sefaz_Contigencia(UF) = "RS" Then
-                    WS_NFeConsulta.Url = strURL_Evento
+                    WS_NFeConsulta.Url = strURL_SVRS
                 End If
             End If
 
