@@ -65,12 +65,12 @@ Imports System.Security.Cryptography.X509Certificates
         Dim Cabecalho As String
         Dim Dados As String
         Dim Retorno As String
-        Dim obj1 As NfeStatusServico
+        Dim wsStatusServico As NfeStatusServico
 
         Cabecalho = ""
         Dados = ""
         Retorno = ""
-        obj1 = New NfeStatusServico
+        wsStatusServico = New NfeStatusServico
 
         Try
             Dim Certificado As New Security.Cryptography.X509Certificates.X509Certificate2
@@ -166,34 +166,34 @@ Imports System.Security.Cryptography.X509Certificates
             ' unless Contigencia replaces it.
             If UF = MyEnum.C_UF.BA Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://hnfe.sefaz.ba.gov.br/webservices/nfe/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://hnfe.sefaz.ba.gov.br/webservices/nfe/NfeStatusServico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefaz.ba.gov.br/webservices/nfe/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://nfe.sefaz.ba.gov.br/webservices/nfe/NfeStatusServico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.ES Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.MG Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://hnfe.fazenda.mg.gov.br/nfe/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://hnfe.fazenda.mg.gov.br/nfe/services/NfeStatusServico")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.fazenda.mg.gov.br/nfe/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://nfe.fazenda.mg.gov.br/nfe/services/NfeStatusServico")
                 End If
 
             ElseIf UF = MyEnum.C_UF.MS Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.ms.gov.br/homologacao/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://homologacao.nfe.ms.gov.br/homologacao/services/NfeStatusServico")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://producao.nfe.ms.gov.br/producao/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://producao.nfe.ms.gov.br/producao/services/NfeStatusServico")
                 End If
 
             ElseIf UF = MyEnum.C_UF.MT Then
@@ -203,82 +203,82 @@ Imports System.Security.Cryptography.X509Certificates
                 Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12 Or Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls
 
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.sefaz.mt.gov.br/nfews/NfeStatusServico")
+                    wsStatusServico.Url = ("https://homologacao.sefaz.mt.gov.br/nfews/NfeStatusServico")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefaz.mt.gov.br/nfews/NfeStatusServico")
+                    wsStatusServico.Url = ("https://nfe.sefaz.mt.gov.br/nfews/NfeStatusServico")
                 End If
 
             ElseIf UF = MyEnum.C_UF.PR Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.fazenda.pr.gov.br/NFENWebServices/services/nfeStatusServicoNF")
+                    wsStatusServico.Url = ("https://homologacao.nfe.fazenda.pr.gov.br/NFENWebServices/services/nfeStatusServicoNF")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.fazenda.pr.gov.br/NFENWebServices/services/nfeStatusServicoNF")
+                    wsStatusServico.Url = ("https://nfe.fazenda.pr.gov.br/NFENWebServices/services/nfeStatusServicoNF")
                 End If
 
             ElseIf UF = MyEnum.C_UF.SP Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.fazenda.sp.gov.br/nfeweb/services/nfestatusservico.asmx")
+                    wsStatusServico.Url = ("https://homologacao.nfe.fazenda.sp.gov.br/nfeweb/services/nfestatusservico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.fazenda.sp.gov.br/nfeweb/services/nfestatusservico.asmx")
+                    wsStatusServico.Url = ("https://nfe.fazenda.sp.gov.br/nfeweb/services/nfestatusservico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.RS Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.sefaz.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://homologacao.nfe.sefaz.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefaz.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://nfe.sefaz.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.RN_SVRS Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://hom.nfe.fazenda.gov.br/NFeStatusServico/NFeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://hom.nfe.fazenda.gov.br/NFeStatusServico/NFeStatusServico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://www.sefazvirtual.fazenda.gov.br/NFeStatusServico/NFeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://www.sefazvirtual.fazenda.gov.br/NFeStatusServico/NFeStatusServico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.PB_SVRS Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.RJ_SVRS Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.SC_SVRS Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://homologacao.nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
+                    wsStatusServico.Url = ("https://nfe.sefazvirtual.rs.gov.br/ws/nfestatusservico/NfeStatusServico.asmx")
                 End If
 
             ElseIf UF = MyEnum.C_UF.CE Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://nfeh.sefaz.ce.gov.br/nfe/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://nfeh.sefaz.ce.gov.br/nfe/services/NfeStatusServico")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefaz.ce.gov.br/nfe/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://nfe.sefaz.ce.gov.br/nfe/services/NfeStatusServico")
                 End If
 
             ElseIf UF = MyEnum.C_UF.PE Then
                 If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
-                    obj1.Url = ("https://nfehomolog.sefaz.pe.gov.br/nfe-service/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://nfehomolog.sefaz.pe.gov.br/nfe-service/services/NfeStatusServico")
                 End If
                 If Ambiente = MyEnum.TP_Ambiente.Producao Then
-                    obj1.Url = ("https://nfe.sefaz.pe.gov.br/nfe-service/services/NfeStatusServico")
+                    wsStatusServico.Url = ("https://nfe.sefaz.pe.gov.br/nfe-service/services/NfeStatusServico")
                 End If
 
             End If
@@ -286,11 +286,11 @@ Imports System.Security.Cryptography.X509Certificates
             ' This runs after the UF block, so with Contigencia on, the SCAN address replaces
             ' whatever URL the UF selected. It also applies to a UF with no branch above.
             If Ambiente = MyEnum.TP_Ambiente.Homologacao And Contigencia = True Then
-                obj1.Url = ("https://hom.nfe.fazenda.gov.br/SCAN/NfeStatusServico/NfeStatusServico.asmx")
+                wsStatusServico.Url = ("https://hom.nfe.fazenda.gov.br/SCAN/NfeStatusServico/NfeStatusServico.asmx")
             End If
 
             If Ambiente = MyEnum.TP_Ambiente.Producao And Contigencia = True Then
-                obj1.Url = ("https://www.scan.fazenda.gov.br/NfeStatusServico/NfeStatusServico.asmx")
+                wsStatusServico.Url = ("https://www.scan.fazenda.gov.br/NfeStatusServico/NfeStatusServico.asmx")
             End If
 
             ' The header declares version 1.02, while the data declares 1.07.
@@ -306,8 +306,8 @@ Imports System.Security.Cryptography.X509Certificates
 
 
             ' The certificate is sent for TLS client authentication on the service call.
-            obj1.ClientCertificates.Add(Certificado)
-            Retorno = obj1.nfeStatusServicoNF(Cabecalho, Dados)
+            wsStatusServico.ClientCertificates.Add(Certificado)
+            Retorno = wsStatusServico.nfeStatusServicoNF(Cabecalho, Dados)
 
             Dim xmlLeitor As New XmlDocument
             Dim objNodeList As XmlNodeList
