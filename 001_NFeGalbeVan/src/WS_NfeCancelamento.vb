@@ -117,34 +117,34 @@ Public Class WS_NfeCancelamento
                 NFECertificado = New Security.Cryptography.X509Certificates.X509Certificate2
                 Dim oSt As New System.Security.Cryptography.X509Certificates.X509Store("MY", System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
                 oSt.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
-                Dim col1 As Security.Cryptography.X509Certificates.X509Certificate2Collection = oSt.Certificates
-                col1 = col1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, False)
+                Dim colCertificados As Security.Cryptography.X509Certificates.X509Certificate2Collection = oSt.Certificates
+                colCertificados = colCertificados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, False)
 
                 ' Only certificates whose key usage includes digital signature are offered or
                 ' matched.
-                Dim col2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = col1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim colAssinatura As Security.Cryptography.X509Certificates.X509Certificate2Collection = colCertificados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
                     ' With no name given, the user picks from a dialog, so this path needs an
                     ' interactive desktop session.
-                    Dim cols As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(col2, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
+                    Dim colEscolhidos As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(colAssinatura, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Mycommerce" & vbCrLf & _
                                                                     "                                                                                Exemplo Sistemas (11) 5555-0100", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
-                    If cols.Count = 0 Then
+                    If colEscolhidos.Count = 0 Then
                         NFECertificado.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
                         Return False
                     Else
-                        NFECertificado = cols.Item(0)
+                        NFECertificado = colEscolhidos.Item(0)
                     End If
                 Else
                     ' The name must be the certificate's full subject distinguished name, not a
                     ' partial name.
-                    Dim cols As Security.Cryptography.X509Certificates.X509Certificate2Collection = col2.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If cols.Count = 0 Then
+                    Dim colEscolhidos As Security.Cryptography.X509Certificates.X509Certificate2Collection = colAssinatura.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If colEscolhidos.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         NFECertificado.Reset()
                         Return False
                     Else
-                        NFECertificado = cols.Item(0)
+                        NFECertificado = colEscolhidos.Item(0)
                     End If
                     oSt.Close()
                 End If

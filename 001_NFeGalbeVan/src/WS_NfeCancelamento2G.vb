@@ -113,12 +113,12 @@ Public Class WS_NfeCancelamento2G
                 Return False
             End If
 
-            Dim xmlDoc As New XmlTextReader(arquivoXml)
-            Dim docConsulta As New XmlDocument
-            docConsulta.Load(xmlDoc)
+            Dim leitor As New XmlTextReader(arquivoXml)
+            Dim docCancel As New XmlDocument
+            docCancel.Load(leitor)
             ' The reader is closed right after loading, so the request file is released before the
             ' network call.
-            xmlDoc.Close()
+            leitor.Close()
 
             ' If TpCertificado is neither A1 nor A3, this empty certificate is what gets attached
             ' to the request.
@@ -247,10 +247,6 @@ Public Class WS_NfeCancelamento2G
             _WSCancelamento.nfeCabecMsgValue = cabecNfe
             cabecNfe = Nothing
 
-            Dim docCancel As New XmlDocument
-            docCancel = docConsulta
-            docConsulta = Nothing
-
             _WSCancelamento.ClientCertificates.Add(certificado)
             ' The certificate goes to the HTTPS connection as its client certificate. This is
             ' separate from the XML signature applied by Assinar, and both use the same chosen
@@ -263,17 +259,17 @@ Public Class WS_NfeCancelamento2G
             strMsgRetorno = "<retCancNFe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & strMsgRetorno
             strMsgRetorno += "</retCancNFe>"
             MsgRetorno = strMsgRetorno
-            Dim objError As New XmlDocument
+            Dim docRetorno As New XmlDocument
             Dim objElemento As XmlNodeList
-            objError.LoadXml(strMsgRetorno)
-            objElemento = objError.GetElementsByTagName("xMotivo")
+            docRetorno.LoadXml(strMsgRetorno)
+            objElemento = docRetorno.GetElementsByTagName("xMotivo")
             ' GetElementsByTagName returns an empty list when the tag is absent, so (0) yields
             ' Nothing and InnerText throws. The Catch then returns False, though properties
             ' already assigned before that point keep their new values.
             Motivo = objElemento(0).InnerText
-            objElemento = objError.GetElementsByTagName("tpAmb")
+            objElemento = docRetorno.GetElementsByTagName("tpAmb")
             strAmbiente = objElemento(0).InnerText
-            objElemento = objError.GetElementsByTagName("cStat")
+            objElemento = docRetorno.GetElementsByTagName("cStat")
             Cstat = objElemento(0).InnerText
             ' True only means a response arrived and was parsed. Whether the invoice was cancelled
             ' must be read from Cstat and Motivo.

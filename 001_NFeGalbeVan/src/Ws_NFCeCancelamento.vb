@@ -553,8 +553,8 @@ End Property
             ' network call.
             Dim Arq As New XmlTextReader(ArquivoXml)
             Arq.XmlResolver = Nothing
-            Dim Doch As New XmlDocument
-            Doch.Load(Arq)
+            Dim DocLote As New XmlDocument
+            DocLote.Load(Arq)
             Arq.Close()
 
 
@@ -576,16 +576,16 @@ End Property
                 ' registered.
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
-                Dim collection As X509Certificate2Collection = CType(store.Certificates, X509Certificate2Collection)
+                Dim collection As X509Certificate2Collection = store.Certificates
                 collection = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
 
                 ' Only certificates whose key usage includes digital signature are offered or
                 ' matched.
-                Dim collection1 As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim signingCertificates As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 ' An empty name opens a selection window, which needs an interactive desktop
                 ' session. Cancelling it returns an empty collection.
                 If NomeCertificado_A3 = "" Then
-                    Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection1,
+                    Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(signingCertificates,
                                  "Certificado(s) Digital(is) disponível(is)",
                                 "Selecione o Certificado Digital para uso no Sistema Exemplo
                                                                                 Empresa Exemplo (00) 0000-0000",
@@ -601,7 +601,7 @@ End Property
                     Cert = scollection(0)
                 Else
                     ' The name must match the certificate's full subject distinguished name.
-                    Dim scollection As X509Certificate2Collection = collection1.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    Dim scollection As X509Certificate2Collection = signingCertificates.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
 
                     If scollection.Count = 0 Then
                         MsgErro = "O Certificado informado: " & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & NomeCertificado_A3 & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & "É Inválido"
@@ -714,7 +714,7 @@ End Property
             Cabecalho = Nothing
 
             XmlNota.XmlResolver = Nothing
-            XmlNota.LoadXml(Doch.InnerXml)
+            XmlNota.LoadXml(DocLote.InnerXml)
 
             ' Cert is presented as the TLS client certificate for the call.
             NFE_Servico.ClientCertificates.Add(Cert)

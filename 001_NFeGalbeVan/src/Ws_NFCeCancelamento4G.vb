@@ -347,19 +347,19 @@ Public Class Ws_NFCeCancelamento4G
 
         Dim WS As NFe_GalbeVan.NFCeRecepcaoEvento4G.NFeRecepcaoEvento4 = New NFe_GalbeVan.NFCeRecepcaoEvento4G.NFeRecepcaoEvento4
         Try
-            Dim objDomDoc As New XmlTextReader(ArquivoXml)
+            Dim LeitorEvento As New XmlTextReader(ArquivoXml)
             ' DTD processing is prohibited, so a file containing a DOCTYPE fails to load.
-            objDomDoc.DtdProcessing = DtdProcessing.Prohibit
-            Dim docLoadPpl As New XmlDocument
-            docLoadPpl.Load(objDomDoc)
-            objDomDoc.Close()
+            LeitorEvento.DtdProcessing = DtdProcessing.Prohibit
+            Dim docEvento As New XmlDocument
+            docEvento.Load(LeitorEvento)
+            LeitorEvento.Close()
 
             strArquivo = "<?xml version=""1.0"" encoding=""UTF-8"" ?>"
             strArquivo = strArquivo & "<envEvento xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""1.00"">"
             strArquivo = strArquivo & "<idLote>" & idLote & "</idLote>"
-            strArquivo = strArquivo & docLoadPpl.InnerXml
+            strArquivo = strArquivo & docEvento.InnerXml
             strArquivo = strArquivo & "</envEvento>"
-            docLoadPpl = Nothing
+            docEvento = Nothing
 
 
             ' The release code is checked after the event is read but before the file is
@@ -380,11 +380,11 @@ Public Class Ws_NFCeCancelamento4G
             GravaArq.Close()
 
             ' The batch is read back from disk, so exactly what was saved is what gets sent.
-            Dim objDomDoc1 As New XmlTextReader(ArquivoXml)
-            objDomDoc1.DtdProcessing = DtdProcessing.Prohibit
-            Dim docLoadPpl1 As New XmlDocument
-            docLoadPpl1.Load(objDomDoc1)
-            objDomDoc1.Close()
+            Dim LeitorLote As New XmlTextReader(ArquivoXml)
+            LeitorLote.DtdProcessing = DtdProcessing.Prohibit
+            Dim docLote As New XmlDocument
+            docLote.Load(LeitorLote)
+            LeitorLote.Close()
             Dim cert As New Security.Cryptography.X509Certificates.X509Certificate2
             If TpCertificado = NFe_GalbeVan.TipoCertificado.A1 Then
                 If Not IO.File.Exists(ArquivoCertificado_A1) Then
@@ -399,10 +399,10 @@ Public Class Ws_NFCeCancelamento4G
                 store.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
 
                 Dim collection As Security.Cryptography.X509Certificates.X509Certificate2Collection = store.Certificates
-                Dim collection1 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
-                Dim collection2 As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection1.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim validCertificates As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, Date.Now, False)
+                Dim signingCertificates As Security.Cryptography.X509Certificates.X509Certificate2Collection = validCertificates.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 If NomeCertificado_A3 = "" Then
-                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(collection2, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & "                                                                                Exemplo Sistemas (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
+                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection(signingCertificates, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Vallerel" & vbCrLf & "                                                                                Exemplo Sistemas (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
                     If scollection.Count = 0 Then
                         cert.Reset()
                         MsgErro = "Nenhum Certificado foi escolhido"
@@ -411,7 +411,7 @@ Public Class Ws_NFCeCancelamento4G
                         cert = scollection(0)
                     End If
                 Else
-                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = collection2.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = signingCertificates.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                     If scollection.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbCrLf & "**//" & vbCrLf & NomeCertificado_A3 & vbCrLf & "**//" & vbCrLf & "É Inválido"
                         cert.Reset()
@@ -429,7 +429,7 @@ Public Class Ws_NFCeCancelamento4G
             If WS.Url = "" Then
                 Err.Raise(999, "DLL", "Atenção UF " & UF & " Não Suportada entre em Contato com o Desenvolvedor ")
             End If
-            doc.LoadXml(docLoadPpl1.InnerXml)
+            doc.LoadXml(docLote.InnerXml)
 
             WS.ClientCertificates.Add(cert)
 
@@ -508,16 +508,16 @@ Public Class Ws_NFCeCancelamento4G
     Public Function Exportar_XML_Cancelamento(ByVal ArquivoXML As String, ByVal PastaSchema As String, ByVal CaminhoArquivoLog As String) As Boolean Implements INFCeCancelamento4G.Exportar_XML_Cancelamento
         Try
             'Exportar
-            Dim objDomDoc1 As New XmlTextReader(ArquivoXML)
-            objDomDoc1.DtdProcessing = DtdProcessing.Prohibit
-            Dim docLoadPpl1 As New XmlDocument
-            docLoadPpl1.Load(objDomDoc1)
-            objDomDoc1.Close()
+            Dim LeitorLote As New XmlTextReader(ArquivoXML)
+            LeitorLote.DtdProcessing = DtdProcessing.Prohibit
+            Dim docLote As New XmlDocument
+            docLote.Load(LeitorLote)
+            LeitorLote.Close()
 
 
             ' Only the signed evento is kept from the envEvento batch, without its declaration,
             ' idLote or envEvento wrapper.
-            Dim strEnvEvento As String = docLoadPpl1.GetElementsByTagName("evento")(0).OuterXml
+            Dim strEnvEvento As String = docLote.GetElementsByTagName("evento")(0).OuterXml
 
 
             Dim strArquivo As String

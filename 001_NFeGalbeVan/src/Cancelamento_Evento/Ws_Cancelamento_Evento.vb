@@ -175,10 +175,10 @@ Public Class Ws_Cancelamento_Evento
             arquivo.Close()
             ' The rewritten file is parsed again. That document is what gets sent, so any parse
             ' error stops the call before contacting the service.
-            Dim rdXml2 As New XmlTextReader(ArquivoXml)
-            Dim XmlParcial2 As New XmlDocument()
-            XmlParcial2.Load(rdXml2)
-            rdXml2.Close()
+            Dim rdXmlLote As New XmlTextReader(ArquivoXml)
+            Dim XmlLote As New XmlDocument()
+            XmlLote.Load(rdXmlLote)
+            rdXmlLote.Close()
             ' If TpCertificado is neither A1 nor A3, this empty certificate is the one attached to
             ' the request.
             Dim cert As New X509Certificate2
@@ -367,7 +367,7 @@ Public Class Ws_Cancelamento_Evento
             WebNFE.nfeCabecMsgValue = Cabecalho
             Cabecalho = Nothing
 
-            XmlDoc.LoadXml(XmlParcial2.InnerXml)
+            XmlDoc.LoadXml(XmlLote.InnerXml)
             ' The certificate is presented as the TLS client certificate. The authority identifies
             ' the caller by it.
             WebNFE.ClientCertificates.Add(cert)
