@@ -139,19 +139,19 @@ Public Class WS_NFCeInutilizacao
             objStream.WriteLine(Xml)
             objStream.Close()
 
-            Dim o As New NF_Eletronica
-            If Not o.Assinar(ArquivoInut, TipoUri.infInut, TpCertificado, ArquivoCertificado_A1, _
+            Dim NFe As New NF_Eletronica
+            If Not NFe.Assinar(ArquivoInut, TipoUri.infInut, TpCertificado, ArquivoCertificado_A1, _
                              SenhaCertificado_A1, NomeCertificado_A3, IDLiberacao) Then
                 MsgErro = "Falha na Assinatura do Arquivo"
                 Return False
             End If
 
             'le o arquivo assinado e carrega no xmlDoc
-            Dim str As New XmlTextReader(ArquivoInut)
-            str.DtdProcessing = DtdProcessing.Prohibit
+            Dim leitor As New XmlTextReader(ArquivoInut)
+            leitor.DtdProcessing = DtdProcessing.Prohibit
             Dim oXml As New XmlDocument
-            oXml.Load(str)
-            str.Close()
+            oXml.Load(leitor)
+            leitor.Close()
 
             ' If TpCertificado is neither A1 nor A3, this empty certificate is the one attached to
             ' the request.

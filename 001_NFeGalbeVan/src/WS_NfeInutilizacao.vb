@@ -117,8 +117,8 @@ Public Class WS_NfeInutilizacao
                 Dim Store As New X509Store("MY", StoreLocation.CurrentUser)
                 Store.Open(OpenFlags.OpenExistingOnly)
                 Dim fcollection As X509Certificate2Collection = Store.Certificates
-                Dim collection1 As X509Certificate2Collection = fcollection.Find(X509FindType.FindByTimeValid, Date.Now, False)
-                Dim collection As X509Certificate2Collection = collection1.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Dim validCertificates As X509Certificate2Collection = fcollection.Find(X509FindType.FindByTimeValid, Date.Now, False)
+                Dim collection As X509Certificate2Collection = validCertificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                 If NomeCertificado_A3 = "" Then
                     Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no Sistema" & vbCrLf & "Suporte Técnico", X509SelectionFlag.SingleSelection)

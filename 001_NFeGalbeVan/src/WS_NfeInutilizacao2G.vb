@@ -70,7 +70,7 @@ Public Class WS_NfeInutilizacao2G
         ' The Id takes the padded fields, so it must be built before the unpadding below.
         Dim IdInut As String = UF & Ano & Cnpj & Modelo & Serie & NumeroInicial & NumeroFinal
         Dim MyDoc As New XmlDocument
-        Dim Erro As String = ""
+        Dim Retorno As String = ""
         Dim MyXml As New NfeInutilizacao2.NfeInutilizacao2
         Dim Xml As String = ""
 
@@ -186,19 +186,19 @@ Public Class WS_NfeInutilizacao2G
             ' The request body is the signed XML, not the unsigned string built above.
             MyDoc.LoadXml(MyXmlDocument.InnerXml)
             MyXml.ClientCertificates.Add(Certificado)
-            Erro = MyXml.nfeInutilizacaoNF2(MyDoc).InnerXml
+            Retorno = MyXml.nfeInutilizacaoNF2(MyDoc).InnerXml
 
             ' The children of retInutNFe each carry the namespace; they are wrapped again in one
             ' retInutNFe element for MsgRetorno and the parsing below.
-            Erro = Erro.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
-            Erro = "<retInutNFe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & Erro & "</retInutNFe>"
-            MsgRetorno = Erro
+            Retorno = Retorno.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
+            Retorno = "<retInutNFe versao=""2.00"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & Retorno & "</retInutNFe>"
+            MsgRetorno = Retorno
 
-            Dim MyDocErro As New XmlDocument
-            MyDocErro.LoadXml(Erro)
+            Dim MyDocRetorno As New XmlDocument
+            MyDocRetorno.LoadXml(Retorno)
 
-            strAmbiente = MyDocErro.GetElementsByTagName("tpAmb").Item(0).InnerText
-            Cstat = MyDocErro.GetElementsByTagName("cStat").Item(0).InnerText
+            strAmbiente = MyDocRetorno.GetElementsByTagName("tpAmb").Item(0).InnerText
+            Cstat = MyDocRetorno.GetElementsByTagName("cStat").Item(0).InnerText
 
             Return True
 

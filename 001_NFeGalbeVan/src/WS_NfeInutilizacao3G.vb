@@ -72,7 +72,7 @@ Public Class WS_NfeInutilizacao3G
         ' CNPJ + 55 + 001 + 000000015 + 000000020. This must be built before the unpadding below.
         Dim IdInut As String = UF & Ano & Cnpj & Modelo & Serie & NumeroInicial & NumeroFinal
         Dim MyDoc As New XmlDocument
-        Dim Erro As String = ""
+        Dim Retorno As String = ""
 
         Dim MyXml As Object
 
@@ -169,12 +169,12 @@ Public Class WS_NfeInutilizacao3G
                 store.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
                 Dim encontrados As Security.Cryptography.X509Certificates.X509Certificate2Collection = store.Certificates()
                 encontrados = encontrados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, False)
-                Dim col As Security.Cryptography.X509Certificates.X509Certificate2Collection = encontrados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
+                Dim colAssinatura As Security.Cryptography.X509Certificates.X509Certificate2Collection = encontrados.Find(Security.Cryptography.X509Certificates.X509FindType.FindByKeyUsage, Security.Cryptography.X509Certificates.X509KeyUsageFlags.DigitalSignature, False)
                 ' With no name given, the Windows selection dialog is shown, so this path needs an
                 ' interactive session. Cancelling gives an empty collection.
                 If NomeCertificado_A3 = "" Then
                     Dim scollection As Security.Cryptography.X509Certificates.X509Certificate2Collection = Security.Cryptography.X509Certificates.X509Certificate2UI.SelectFromCollection( _
-                    col, "Certificado(s) Digital(is) disponível(is)", _
+                    colAssinatura, "Certificado(s) Digital(is) disponível(is)", _
                     "Selecione o Certificado Digital para uso no Sistema Exemplo" & vbCrLf & _
                     "Exemplo Informática (00) 0000-0000", Security.Cryptography.X509Certificates.X509SelectionFlag.SingleSelection)
 
@@ -190,14 +190,14 @@ Public Class WS_NfeInutilizacao3G
                 Else
                     ' The name must equal the certificate's full subject distinguished name. If
                     ' several match, the first is used.
-                    Dim Col1 As Security.Cryptography.X509Certificates.X509Certificate2Collection = col.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
-                    If Col1.Count = 0 Then
+                    Dim colEscolhidos As Security.Cryptography.X509Certificates.X509Certificate2Collection = colAssinatura.Find(Security.Cryptography.X509Certificates.X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                    If colEscolhidos.Count = 0 Then
                         MsgErro = "O Certificado informado: " & vbNewLine & "**//" & vbNewLine & NomeCertificado_A3 & vbNewLine & "**//" & vbNewLine & "É Inválido"
                         Certificado.Reset()
                         Inutilizar = False
                         Exit Function
                     Else
-                        Certificado = Col1.Item(0)
+                        Certificado = colEscolhidos.Item(0)
                         store.Close()
                     End If
                 End If
@@ -424,37 +424,34 @@ Public Class WS_NfeInutilizacao3G
             ' nfeInutilizacaoNF2, and the other two use nfeInutilizacaoNF.
             Select Case UF
                 Case 29
-                    Dim TmpString6 As Object = MyXml.nfeInutilizacaoNF(MyDoc)
-                    Erro = TmpString6.InnerXml
+                    Retorno = MyXml.nfeInutilizacaoNF(MyDoc).InnerXml
                 Case 12, 13, 15, 16, 17, 21, 22, 24, 25, 26, 28, 31, 32, 33, 35, 42, 43, 50, 51, 52, 53, 11
-                    Dim TmpString7 As Object = MyXml.nfeInutilizacaoNF2(MyDoc)
-                    Erro = TmpString7.InnerXml
+                    Retorno = MyXml.nfeInutilizacaoNF2(MyDoc).InnerXml
                 Case Else
-                    Dim TmpString8 As Object = MyXml.nfeInutilizacaoNF(MyDoc)
-                    Erro = TmpString8.InnerXml
+                    Retorno = MyXml.nfeInutilizacaoNF(MyDoc).InnerXml
             End Select
 
             ' The service returns the children of retInutNFe, each carrying the namespace.
             ' Stripping it and wrapping them in one retInutNFe element with the namespace gives a
             ' single well-formed document for MsgRetorno and the parsing below.
-            Erro = Erro.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
+            Retorno = Retorno.Replace(" xmlns=""http://www.portalfiscal.inf.br/nfe""", "")
 
-            Erro = "<retInutNFe versao=""3.10"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & Erro
+            Retorno = "<retInutNFe versao=""3.10"" xmlns=""http://www.portalfiscal.inf.br/nfe"">" & Retorno
 
-            Erro &= "</retInutNFe>"
+            Retorno &= "</retInutNFe>"
 
-            MsgRetorno = Erro
+            MsgRetorno = Retorno
 
-            Dim MyDocErro As New XmlDocument
-            MyDocErro.LoadXml(Erro)
+            Dim MyDocRetorno As New XmlDocument
+            MyDocRetorno.LoadXml(Retorno)
 
             Dim oNodeList As XmlNodeList
             ' If tpAmb or cStat is missing, Item(0) is Nothing and the access throws. The Catch
             ' then returns False, though MsgRetorno already holds the response.
-            oNodeList = MyDocErro.GetElementsByTagName("tpAmb")
+            oNodeList = MyDocRetorno.GetElementsByTagName("tpAmb")
             strAmbiente = oNodeList.Item(0).InnerText
 
-            oNodeList = MyDocErro.GetElementsByTagName("cStat")
+            oNodeList = MyDocRetorno.GetElementsByTagName("cStat")
             Cstat = oNodeList.Item(0).InnerText
 
             Inutilizar = True
