@@ -40,7 +40,6 @@ Private mvardhRegEvento As String
 Private mvarxMotivo As String
 Private mvarLote_xMotivo As String
 
-    Private mvar As String
 
 Private mvarCstat As String
 Private mvarLote_Cstat As String
@@ -619,7 +618,7 @@ End Property
 
             ' Ambiente 1 selects production endpoints and 2 selects test endpoints. CE and MG
             ' are given an empty URL, so they end in the unsupported-state error below.
-            If Ambiente = 1 Then
+            If Ambiente = MyEnum.TP_Ambiente.Producao Then
                 If UF = MyEnum.C_UF.AM Then NFE_Servico.Url = "https://nfce.sefaz.am.gov.br/nfce-services/services/RecepcaoEvento"
                 If UF = MyEnum.C_UF.CE Then NFE_Servico.Url = ""
                 If UF = MyEnum.C_UF.GO Then NFE_Servico.Url = "https://nfe.sefaz.go.gov.br/nfe/services/v2/RecepcaoEvento?wsdl"
@@ -658,7 +657,7 @@ End Property
 
             End If
 
-            If Ambiente = 2 Then
+            If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
                 If UF = MyEnum.C_UF.AM Then NFE_Servico.Url = "https://homnfce.sefaz.am.gov.br/nfce-services/services/RecepcaoEvento"
                 If UF = MyEnum.C_UF.CE Then NFE_Servico.Url = ""
                 If UF = MyEnum.C_UF.GO Then NFE_Servico.Url = "https://homolog.sefaz.go.gov.br/nfe/services/v2/RecepcaoEvento?wsdl"

@@ -30,7 +30,6 @@ Public Class Ws_NFCeCancelamento4G
     Dim mvardhRegEvento As String
     Dim mvarxMotivo As String
     Dim mvarLote_xMotivo As String
-    Dim mvar As String
     Dim mvarCstat As String
     Dim mvarLote_Cstat As String
     Dim mvarXmlGerado As String

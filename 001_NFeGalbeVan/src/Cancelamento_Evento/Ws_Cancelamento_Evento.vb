@@ -34,7 +34,6 @@ Public Class Ws_Cancelamento_Evento
     Private mvardhRegEvento As String
     Private mvarxMotivo As String
     Private mvarLote_xMotivo As String
-    Private mvar As String
     Private mvarCstat As String
     Private mvarLote_Cstat As String
     Private mvarXmlGerado As String
@@ -230,7 +229,7 @@ Public Class Ws_Cancelamento_Evento
             ' Ambiente 2 selects the homologation endpoints and 1 the production ones. Any other
             ' value assigns no Url here. Each If runs independently, so if more than one matched,
             ' the last one would win.
-            If Ambiente = 2 Then
+            If Ambiente = MyEnum.TP_Ambiente.Homologacao Then
                 If UF = MyEnum.C_UF.AM Then _
                     WebNFE.Url = "https://homnfe.sefaz.am.gov.br/services2/services/RecepcaoEvento"
                 If UF = MyEnum.C_UF.BA Then _
@@ -292,7 +291,7 @@ Public Class Ws_Cancelamento_Evento
                     End If
                 End If
             End If
-            If Ambiente = 1 Then
+            If Ambiente = MyEnum.TP_Ambiente.Producao Then
                 If UF = MyEnum.C_UF.AM Then _
                     WebNFE.Url = "https://nfe.sefaz.am.gov.br/services2/services/RecepcaoEvento"
                 If UF = MyEnum.C_UF.BA Then _
