@@ -45,71 +45,71 @@ Public Class EnderecoWsNFe
         Dim NfeSVC_ As String = "https://www.sefazvirtual.fazenda.gov.br/"
 
         ' Stays empty unless a branch below matches both the UF and the environment.
-        Dim EnderecoUf1 As String = ""
+        Dim Url_Base As String = ""
 
         Select Case UF
 
             Case MyEnum.C_UF.AM
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://homnfe.sefaz.am.gov.br/services2/services/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefaz.am.gov.br/services2/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://homnfe.sefaz.am.gov.br/services2/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefaz.am.gov.br/services2/services/"
 
             Case MyEnum.C_UF.BA
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://hnfe.sefaz.ba.gov.br/webservices/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefaz.ba.gov.br/webservices/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://hnfe.sefaz.ba.gov.br/webservices/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefaz.ba.gov.br/webservices/"
 
             Case MyEnum.C_UF.CE
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://nfeh.sefaz.ce.gov.br/nfe4/services/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefaz.ce.gov.br/nfe4/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://nfeh.sefaz.ce.gov.br/nfe4/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefaz.ce.gov.br/nfe4/services/"
 
             Case MyEnum.C_UF.GO
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://homolog.sefaz.go.gov.br/nfe/services/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefaz.go.gov.br/nfe/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://homolog.sefaz.go.gov.br/nfe/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefaz.go.gov.br/nfe/services/"
 
             Case MyEnum.C_UF.MG
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://hnfe.fazenda.mg.gov.br/nfe2/services/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.fazenda.mg.gov.br/nfe2/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://hnfe.fazenda.mg.gov.br/nfe2/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.fazenda.mg.gov.br/nfe2/services/"
 
             Case MyEnum.C_UF.MS
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://hom.nfe.sefaz.ms.gov.br/ws/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.fazenda.ms.gov.br/ws/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://hom.nfe.sefaz.ms.gov.br/ws/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.fazenda.ms.gov.br/ws/"
 
             Case MyEnum.C_UF.MT
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://homologacao.sefaz.mt.gov.br/nfews/v2/services/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefaz.mt.gov.br/nfews/v2/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://homologacao.sefaz.mt.gov.br/nfews/v2/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefaz.mt.gov.br/nfews/v2/services/"
 
             Case MyEnum.C_UF.PE
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://nfehomolog.sefaz.pe.gov.br/nfe-service/services/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefaz.pe.gov.br/nfe-service/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://nfehomolog.sefaz.pe.gov.br/nfe-service/services/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefaz.pe.gov.br/nfe-service/services/"
 
             Case MyEnum.C_UF.PR
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://homologacao.nfe.sefa.pr.gov.br/nfe/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefa.pr.gov.br/nfe/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://homologacao.nfe.sefa.pr.gov.br/nfe/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefa.pr.gov.br/nfe/"
 
             ' RS uses its own host rather than the shared SVRS host declared above.
             Case MyEnum.C_UF.RS
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://nfe-homologacao.sefazrs.rs.gov.br/ws/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.sefazrs.rs.gov.br/ws/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://nfe-homologacao.sefazrs.rs.gov.br/ws/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.sefazrs.rs.gov.br/ws/"
 
             Case MyEnum.C_UF.SP
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://homologacao.nfe.fazenda.sp.gov.br/ws/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://nfe.fazenda.sp.gov.br/ws/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://homologacao.nfe.fazenda.sp.gov.br/ws/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://nfe.fazenda.sp.gov.br/ws/"
 
             ' PA and MA_SVAN use the national virtual host and take the same paths as BA.
             Case MyEnum.C_UF.PA, MyEnum.C_UF.MA_SVAN
 
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = NfeSVC_HOM
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = NfeSVC_
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = NfeSVC_HOM
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = NfeSVC_
 
             ' ES is listed by its plain name, and ES_SVRS has the same value, so it lands here
             ' too. AP is not listed, but it shares 16 with AP_SVRS and so also resolves to SVRS.
@@ -120,12 +120,12 @@ Public Class EnderecoWsNFe
                 MyEnum.C_UF.SC_SVRS, MyEnum.C_UF.DF_SVRS
 
                 'Todos Sefaz via svrs
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = NfHomSvrs
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = NfSvrs
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = NfHomSvrs
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = NfSvrs
 
             Case Else
 
-                EnderecoUf1 = ""
+                Url_Base = ""
 
         End Select
 
@@ -135,15 +135,15 @@ Public Class EnderecoWsNFe
         ' function repeats this test for its path, so the base and the path must change together.
         If Contigencia Then
             If Sefaz_Contigencia(UF) = "AN" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = "https://hom.svc.fazenda.gov.br/"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = "https://www.svc.fazenda.gov.br/"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = "https://hom.svc.fazenda.gov.br/"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = "https://www.svc.fazenda.gov.br/"
             ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf1 = NfHomSvrs
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf1 = NfSvrs
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Base = NfHomSvrs
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Base = NfSvrs
             End If
         End If
 
-        Return EnderecoUf1
+        Return Url_Base
 
     End Function
 
@@ -155,9 +155,9 @@ Public Class EnderecoWsNFe
     Private Shared Function GetUrlInutilizacaoNFe(UF As MyEnum.C_UF, Ambiente As MyEnum.TP_Ambiente, Contigencia As Boolean) As String
 
 
-        Dim EnderecoUf2 As String = ""
+        Dim Url_Servico As String = ""
 
-        Dim WebService1 As String = GetUrlBase4G(UF, Ambiente, Contigencia)
+        Dim Url_Base As String = GetUrlBase4G(UF, Ambiente, Contigencia)
 
         ' Path spelling and casing are kept exactly as each server uses them. URL paths can be
         ' case-sensitive, so don't normalise "NfeInutilizacao4" (AM, MT) to "NFeInutilizacao4".
@@ -165,53 +165,53 @@ Public Class EnderecoWsNFe
 
             Case MyEnum.C_UF.AM
 
-                EnderecoUf2 = "NfeInutilizacao4"
+                Url_Servico = "NfeInutilizacao4"
 
             Case MyEnum.C_UF.BA
 
-                EnderecoUf2 = "NFeInutilizacao4/NFeInutilizacao4.asmx"
+                Url_Servico = "NFeInutilizacao4/NFeInutilizacao4.asmx"
 
             Case MyEnum.C_UF.CE
 
                 ' The ?wsdl query is part of the stored address for CE, GO and MT, and the caller
                 ' receives it as is.
-                EnderecoUf2 = "NFeInutilizacao4?wsdl"
+                Url_Servico = "NFeInutilizacao4?wsdl"
 
             Case MyEnum.C_UF.GO
 
-                EnderecoUf2 = "NFeInutilizacao4?wsdl"
+                Url_Servico = "NFeInutilizacao4?wsdl"
 
             Case MyEnum.C_UF.MG
 
-                EnderecoUf2 = "NFeInutilizacao4"
+                Url_Servico = "NFeInutilizacao4"
 
             Case MyEnum.C_UF.MS
 
-                EnderecoUf2 = "NFeInutilizacao4"
+                Url_Servico = "NFeInutilizacao4"
 
             Case MyEnum.C_UF.MT
 
-                EnderecoUf2 = "NfeInutilizacao4?wsdl"
+                Url_Servico = "NfeInutilizacao4?wsdl"
 
             Case MyEnum.C_UF.PE
 
-                EnderecoUf2 = "NFeInutilizacao4"
+                Url_Servico = "NFeInutilizacao4"
 
             Case MyEnum.C_UF.PR
 
-                EnderecoUf2 = "NFeInutilizacao4"
+                Url_Servico = "NFeInutilizacao4"
 
             Case MyEnum.C_UF.RS
 
-                EnderecoUf2 = "nfeinutilizacao/nfeinutilizacao4.asmx"
+                Url_Servico = "nfeinutilizacao/nfeinutilizacao4.asmx"
 
             Case MyEnum.C_UF.SP
 
-                EnderecoUf2 = "nfeinutilizacao4.asmx"
+                Url_Servico = "nfeinutilizacao4.asmx"
 
             Case MyEnum.C_UF.PA, MyEnum.C_UF.MA_SVAN
 
-                EnderecoUf2 = "NFeInutilizacao4/NFeInutilizacao4.asmx"
+                Url_Servico = "NFeInutilizacao4/NFeInutilizacao4.asmx"
 
             Case MyEnum.C_UF.RO_SVRS, MyEnum.C_UF.AC_SVRS, MyEnum.C_UF.RR_SVRS,
                 MyEnum.C_UF.AP_SVRS, MyEnum.C_UF.TO_SVRS, MyEnum.C_UF.PI_SRVS,
@@ -221,7 +221,7 @@ Public Class EnderecoWsNFe
 
                 'Todos Sefaz via svrs
 
-                EnderecoUf2 = "nfeinutilizacao/nfeinutilizacao4.asmx"
+                Url_Servico = "nfeinutilizacao/nfeinutilizacao4.asmx"
 
             ' An unlisted UF returns "" before the contingency step, so contingency never supplies
             ' an address for a UF that is not in this list.
@@ -236,15 +236,15 @@ Public Class EnderecoWsNFe
         ' the base. If Ambiente is neither value, the normal path stays.
         If Contigencia Then
             If Sefaz_Contigencia(UF) = "AN" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NFeInutilizacao4/NFeInutilizacao4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NFeInutilizacao4/NFeInutilizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NFeInutilizacao4/NFeInutilizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NFeInutilizacao4/NFeInutilizacao4.asmx"
             ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "nfeinutilizacao/nfeinutilizacao4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "nfeinutilizacao/nfeinutilizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "nfeinutilizacao/nfeinutilizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "nfeinutilizacao/nfeinutilizacao4.asmx"
             End If
         End If
 
-        Return WebService1 & EnderecoUf2
+        Return Url_Base & Url_Servico
 
     End Function
 
@@ -253,61 +253,61 @@ Public Class EnderecoWsNFe
     ''' </summary>
     Private Shared Function GetUrlEnviaLote(UF As MyEnum.C_UF, Ambiente As MyEnum.TP_Ambiente, Contigencia As Boolean) As String
 
-        Dim WebService1 As String = GetUrlBase4G(UF, Ambiente, Contigencia)
+        Dim Url_Base As String = GetUrlBase4G(UF, Ambiente, Contigencia)
 
-        Dim EnderecoUf2 As String = ""
+        Dim Url_Servico As String = ""
 
         Select Case UF
 
             Case MyEnum.C_UF.AM
 
-                EnderecoUf2 = "NfeAutorizacao4"
+                Url_Servico = "NfeAutorizacao4"
 
             Case MyEnum.C_UF.BA
 
-                EnderecoUf2 = "NFeAutorizacao4/NFeAutorizacao4.asmx"
+                Url_Servico = "NFeAutorizacao4/NFeAutorizacao4.asmx"
 
             Case MyEnum.C_UF.CE
 
-                EnderecoUf2 = "NFeAutorizacao4?wsdl"
+                Url_Servico = "NFeAutorizacao4?wsdl"
 
             Case MyEnum.C_UF.GO
 
-                EnderecoUf2 = "NFeAutorizacao4?wsdl"
+                Url_Servico = "NFeAutorizacao4?wsdl"
 
             Case MyEnum.C_UF.MG
 
-                EnderecoUf2 = "NFeAutorizacao4"
+                Url_Servico = "NFeAutorizacao4"
 
             Case MyEnum.C_UF.MS
 
-                EnderecoUf2 = "NFeAutorizacao4"
+                Url_Servico = "NFeAutorizacao4"
 
             Case MyEnum.C_UF.MT
 
-                EnderecoUf2 = "NfeAutorizacao4?wsdl"
+                Url_Servico = "NfeAutorizacao4?wsdl"
 
             Case MyEnum.C_UF.PE
 
-                EnderecoUf2 = "NFeAutorizacao4"
+                Url_Servico = "NFeAutorizacao4"
 
             Case MyEnum.C_UF.PR
 
-                EnderecoUf2 = "NFeAutorizacao4"
+                Url_Servico = "NFeAutorizacao4"
 
             ' RS and the SVRS group share this path, and the "RS" contingency reuses it, so change
             ' all three together.
             Case MyEnum.C_UF.RS
 
-                EnderecoUf2 = "NfeAutorizacao/NFeAutorizacao4.asmx"
+                Url_Servico = "NfeAutorizacao/NFeAutorizacao4.asmx"
 
             Case MyEnum.C_UF.SP
 
-                EnderecoUf2 = "nfeautorizacao4.asmx"
+                Url_Servico = "nfeautorizacao4.asmx"
 
             Case MyEnum.C_UF.PA, MyEnum.C_UF.MA_SVAN
 
-                EnderecoUf2 = "NFeAutorizacao4/NFeAutorizacao4.asmx"
+                Url_Servico = "NFeAutorizacao4/NFeAutorizacao4.asmx"
 
             Case MyEnum.C_UF.RO_SVRS, MyEnum.C_UF.AC_SVRS, MyEnum.C_UF.RR_SVRS,
                 MyEnum.C_UF.AP_SVRS, MyEnum.C_UF.TO_SVRS, MyEnum.C_UF.PI_SRVS,
@@ -317,7 +317,7 @@ Public Class EnderecoWsNFe
 
                 'Todos Sefaz via svrs
 
-                EnderecoUf2 = "NfeAutorizacao/NFeAutorizacao4.asmx"
+                Url_Servico = "NfeAutorizacao/NFeAutorizacao4.asmx"
 
             Case Else
 
@@ -330,17 +330,15 @@ Public Class EnderecoWsNFe
 
         If Contigencia Then
             If Sefaz_Contigencia(UF) = "AN" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NFeAutorizacao4/NFeAutorizacao4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NFeAutorizacao4/NFeAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NFeAutorizacao4/NFeAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NFeAutorizacao4/NFeAutorizacao4.asmx"
             ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NfeAutorizacao/NFeAutorizacao4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NfeAutorizacao/NFeAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NfeAutorizacao/NFeAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NfeAutorizacao/NFeAutorizacao4.asmx"
             End If
         End If
 
-        WebService1 = WebService1 & EnderecoUf2
-
-        Return WebService1
+        Return Url_Base & Url_Servico
 
     End Function
 
@@ -349,61 +347,61 @@ Public Class EnderecoWsNFe
     ''' </summary>
     Private Shared Function GetUrlConsultaLote(UF As MyEnum.C_UF, Ambiente As MyEnum.TP_Ambiente, Contigencia As Boolean) As String
 
-        Dim WebService1 As String = GetUrlBase4G(UF, Ambiente, Contigencia)
+        Dim Url_Base As String = GetUrlBase4G(UF, Ambiente, Contigencia)
 
-        Dim EnderecoUf2 As String = ""
+        Dim Url_Servico As String = ""
 
         Select Case UF
 
             Case MyEnum.C_UF.AM
 
-                EnderecoUf2 = "NfeRetAutorizacao4"
+                Url_Servico = "NfeRetAutorizacao4"
 
             Case MyEnum.C_UF.BA
 
-                EnderecoUf2 = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
+                Url_Servico = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
 
             Case MyEnum.C_UF.CE
 
                 ' CE uses an uppercase ?WSDL here and in the status service but lowercase
                 ' elsewhere, and each is kept as stored.
-                EnderecoUf2 = "NFeRetAutorizacao4?WSDL"
+                Url_Servico = "NFeRetAutorizacao4?WSDL"
 
             Case MyEnum.C_UF.GO
 
-                EnderecoUf2 = "NFeRetAutorizacao4?wsdl"
+                Url_Servico = "NFeRetAutorizacao4?wsdl"
 
             Case MyEnum.C_UF.MG
 
-                EnderecoUf2 = "NFeRetAutorizacao4"
+                Url_Servico = "NFeRetAutorizacao4"
 
             Case MyEnum.C_UF.MS
 
-                EnderecoUf2 = "NFeRetAutorizacao4"
+                Url_Servico = "NFeRetAutorizacao4"
 
             Case MyEnum.C_UF.MT
 
-                EnderecoUf2 = "NfeRetAutorizacao4?wsdl"
+                Url_Servico = "NfeRetAutorizacao4?wsdl"
 
             Case MyEnum.C_UF.PE
 
-                EnderecoUf2 = "NFeRetAutorizacao4"
+                Url_Servico = "NFeRetAutorizacao4"
 
             Case MyEnum.C_UF.PR
 
-                EnderecoUf2 = "NFeRetAutorizacao4"
+                Url_Servico = "NFeRetAutorizacao4"
 
             Case MyEnum.C_UF.RS
 
-                EnderecoUf2 = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
+                Url_Servico = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
 
             Case MyEnum.C_UF.SP
 
-                EnderecoUf2 = "nferetautorizacao4.asmx"
+                Url_Servico = "nferetautorizacao4.asmx"
 
             Case MyEnum.C_UF.PA, MyEnum.C_UF.MA_SVAN
 
-                EnderecoUf2 = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
+                Url_Servico = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
 
             Case MyEnum.C_UF.RO_SVRS, MyEnum.C_UF.AC_SVRS, MyEnum.C_UF.RR_SVRS,
                 MyEnum.C_UF.AP_SVRS, MyEnum.C_UF.TO_SVRS, MyEnum.C_UF.PI_SRVS,
@@ -413,7 +411,7 @@ Public Class EnderecoWsNFe
 
                 'Todos Sefaz via svrs
 
-                EnderecoUf2 = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
+                Url_Servico = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
 
             Case Else
 
@@ -424,17 +422,15 @@ Public Class EnderecoWsNFe
 
         If Contigencia Then
             If Sefaz_Contigencia(UF) = "AN" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NFeRetAutorizacao4/NFeRetAutorizacao4.asmx"
             ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NfeRetAutorizacao/NFeRetAutorizacao4.asmx"
             End If
         End If
 
-        WebService1 = WebService1 & EnderecoUf2
-
-        Return WebService1
+        Return Url_Base & Url_Servico
 
     End Function
 
@@ -444,60 +440,60 @@ Public Class EnderecoWsNFe
     ''' </summary>
     Private Shared Function GetUrlConsultaNFe(UF As MyEnum.C_UF, Ambiente As MyEnum.TP_Ambiente, Contigencia As Boolean) As String
 
-        Dim WebService1 As String = GetUrlBase4G(UF, Ambiente, Contigencia)
+        Dim Url_Base As String = GetUrlBase4G(UF, Ambiente, Contigencia)
 
-        Dim EnderecoUf2 As String = ""
+        Dim Url_Servico As String = ""
 
         Select Case UF
 
             Case MyEnum.C_UF.AM
 
-                EnderecoUf2 = "NfeConsulta4"
+                Url_Servico = "NfeConsulta4"
 
             Case MyEnum.C_UF.BA
 
-                EnderecoUf2 = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
+                Url_Servico = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
 
             Case MyEnum.C_UF.CE
 
                 ' CE has no ?wsdl query for this service, unlike its other services.
-                EnderecoUf2 = "NFeConsultaProtocolo4"
+                Url_Servico = "NFeConsultaProtocolo4"
 
             Case MyEnum.C_UF.GO
 
-                EnderecoUf2 = "NFeConsultaProtocolo4"
+                Url_Servico = "NFeConsultaProtocolo4"
 
             Case MyEnum.C_UF.MG
 
-                EnderecoUf2 = "NFeConsultaProtocolo4"
+                Url_Servico = "NFeConsultaProtocolo4"
 
             Case MyEnum.C_UF.MS
 
-                EnderecoUf2 = "NFeConsultaProtocolo4"
+                Url_Servico = "NFeConsultaProtocolo4"
 
             Case MyEnum.C_UF.MT
 
-                EnderecoUf2 = "NfeConsulta4?wsdl"
+                Url_Servico = "NfeConsulta4?wsdl"
 
             Case MyEnum.C_UF.PE
 
-                EnderecoUf2 = "NFeConsultaProtocolo4"
+                Url_Servico = "NFeConsultaProtocolo4"
 
             Case MyEnum.C_UF.PR
 
-                EnderecoUf2 = "NFeConsultaProtocolo4"
+                Url_Servico = "NFeConsultaProtocolo4"
 
             Case MyEnum.C_UF.RS
 
-                EnderecoUf2 = "NfeConsulta/NfeConsulta4.asmx"
+                Url_Servico = "NfeConsulta/NfeConsulta4.asmx"
 
             Case MyEnum.C_UF.SP
 
-                EnderecoUf2 = "nfeconsultaprotocolo4.asmx"
+                Url_Servico = "nfeconsultaprotocolo4.asmx"
 
             Case MyEnum.C_UF.PA, MyEnum.C_UF.MA_SVAN
 
-                EnderecoUf2 = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
+                Url_Servico = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
 
             Case MyEnum.C_UF.RO_SVRS, MyEnum.C_UF.AC_SVRS, MyEnum.C_UF.RR_SVRS,
                 MyEnum.C_UF.AP_SVRS, MyEnum.C_UF.TO_SVRS, MyEnum.C_UF.PI_SRVS,
@@ -507,7 +503,7 @@ Public Class EnderecoWsNFe
 
                 'Todos Sefaz via svrs
 
-                EnderecoUf2 = "NfeConsulta/NfeConsulta4.asmx"
+                Url_Servico = "NfeConsulta/NfeConsulta4.asmx"
 
             Case Else
 
@@ -518,15 +514,15 @@ Public Class EnderecoWsNFe
 
         If Contigencia Then
             If Sefaz_Contigencia(UF) = "AN" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NFeConsultaProtocolo4/NFeConsultaProtocolo4.asmx"
             ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NfeConsulta/NfeConsulta4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NfeConsulta/NfeConsulta4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NfeConsulta/NfeConsulta4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NfeConsulta/NfeConsulta4.asmx"
             End If
         End If
 
-        Return WebService1 & EnderecoUf2
+        Return Url_Base & Url_Servico
 
     End Function
 
@@ -535,59 +531,59 @@ Public Class EnderecoWsNFe
     ''' </summary>
     Private Shared Function GetUrlStatusServico(UF As MyEnum.C_UF, Ambiente As MyEnum.TP_Ambiente, Contigencia As Boolean) As String
 
-        Dim WebService1 As String = GetUrlBase4G(UF, Ambiente, Contigencia)
+        Dim Url_Base As String = GetUrlBase4G(UF, Ambiente, Contigencia)
 
-        Dim EnderecoUf2 As String = ""
+        Dim Url_Servico As String = ""
 
         Select Case UF
 
             Case MyEnum.C_UF.AM
 
-                EnderecoUf2 = "NfeStatusServico4"
+                Url_Servico = "NfeStatusServico4"
 
             Case MyEnum.C_UF.BA
 
-                EnderecoUf2 = "NFeStatusServico4/NFeStatusServico4.asmx"
+                Url_Servico = "NFeStatusServico4/NFeStatusServico4.asmx"
 
             Case MyEnum.C_UF.CE
 
-                EnderecoUf2 = "NFeStatusServico4?WSDL"
+                Url_Servico = "NFeStatusServico4?WSDL"
 
             Case MyEnum.C_UF.GO
 
-                EnderecoUf2 = "NFeStatusServico4?wsdl"
+                Url_Servico = "NFeStatusServico4?wsdl"
 
             Case MyEnum.C_UF.MG
 
-                EnderecoUf2 = "NFeStatusServico4"
+                Url_Servico = "NFeStatusServico4"
 
             Case MyEnum.C_UF.MS
 
-                EnderecoUf2 = "NFeStatusServico4"
+                Url_Servico = "NFeStatusServico4"
 
             Case MyEnum.C_UF.MT
 
-                EnderecoUf2 = "NfeStatusServico4?wsdl"
+                Url_Servico = "NfeStatusServico4?wsdl"
 
             Case MyEnum.C_UF.PE
 
-                EnderecoUf2 = "NFeStatusServico4"
+                Url_Servico = "NFeStatusServico4"
 
             Case MyEnum.C_UF.PR
 
-                EnderecoUf2 = "NFeStatusServico4"
+                Url_Servico = "NFeStatusServico4"
 
             Case MyEnum.C_UF.RS
 
-                EnderecoUf2 = "NfeStatusServico/NfeStatusServico4.asmx"
+                Url_Servico = "NfeStatusServico/NfeStatusServico4.asmx"
 
             Case MyEnum.C_UF.SP
 
-                EnderecoUf2 = "nfestatusservico4.asmx"
+                Url_Servico = "nfestatusservico4.asmx"
 
             Case MyEnum.C_UF.PA, MyEnum.C_UF.MA_SVAN
 
-                EnderecoUf2 = "NFeStatusServico4/NFeStatusServico4.asmx"
+                Url_Servico = "NFeStatusServico4/NFeStatusServico4.asmx"
 
             Case MyEnum.C_UF.RO_SVRS, MyEnum.C_UF.AC_SVRS, MyEnum.C_UF.RR_SVRS,
                 MyEnum.C_UF.AP_SVRS, MyEnum.C_UF.TO_SVRS, MyEnum.C_UF.PI_SRVS,
@@ -597,7 +593,7 @@ Public Class EnderecoWsNFe
 
                 'Todos Sefaz via svrs
 
-                EnderecoUf2 = "NfeStatusServico/NfeStatusServico4.asmx"
+                Url_Servico = "NfeStatusServico/NfeStatusServico4.asmx"
 
             Case Else
 
@@ -608,17 +604,15 @@ Public Class EnderecoWsNFe
 
         If Contigencia Then
             If Sefaz_Contigencia(UF) = "AN" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NFeStatusServico4/NFeStatusServico4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NFeStatusServico4/NFeStatusServico4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NFeStatusServico4/NFeStatusServico4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NFeStatusServico4/NFeStatusServico4.asmx"
             ElseIf Sefaz_Contigencia(UF) = "RS" Then
-                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then EnderecoUf2 = "NfeStatusServico/NfeStatusServico4.asmx"
-                If Ambiente = MyEnum.TP_Ambiente.Producao Then EnderecoUf2 = "NfeStatusServico/NfeStatusServico4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Homologacao Then Url_Servico = "NfeStatusServico/NfeStatusServico4.asmx"
+                If Ambiente = MyEnum.TP_Ambiente.Producao Then Url_Servico = "NfeStatusServico/NfeStatusServico4.asmx"
             End If
         End If
 
-        WebService1 = WebService1 & EnderecoUf2
-
-        Return WebService1
+        Return Url_Base & Url_Servico
 
     End Function
 
