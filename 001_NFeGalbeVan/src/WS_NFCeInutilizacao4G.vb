@@ -130,9 +130,9 @@ Public Class WS_NFCeInutilizacao4G
             Dim xmlReader As New XmlTextReader(arquivo)
             ' DTDs and external references in the signed file are not resolved.
             xmlReader.XmlResolver = Nothing
-            Dim xDoc2 As New XmlDocument()
+            Dim xDocAssinado As New XmlDocument()
 
-            xDoc2.Load(xmlReader)
+            xDocAssinado.Load(xmlReader)
             xmlReader.Close()
 
             Dim objCertificado As New X509Certificate2
@@ -153,12 +153,12 @@ Public Class WS_NFCeInutilizacao4G
                     x509Store.Open(OpenFlags.OpenExistingOnly)
 
                     ' Opção 1. Carrega certificado válido publicado pelo Windows
-                    Dim collection As X509Certificate2Collection = CType(x509Store.Certificates, X509Certificate2Collection)
+                    Dim collection As X509Certificate2Collection = x509Store.Certificates
                     collection = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, False)
-                    Dim collection2 As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                    Dim signingCertificates As X509Certificate2Collection = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
 
                     If NomeCertificado_A3 = "" Then
-                        Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection2,
+                        Dim scollection As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(signingCertificates,
                                                                                                                 "Certificado(s) Digital(is) disponível(is)",
                                                                                                                 "Selecione o Certificado Digital para uso no " & "Vallerel" & Chr(13) & Chr(10) &
                                                                                                                 "                                                                                " & "Exemplo Sistemas (00) 5555-0100", X509SelectionFlag.SingleSelection)
@@ -170,7 +170,7 @@ Public Class WS_NFCeInutilizacao4G
                             objCertificado = scollection.Item(0)
                         End If
                     Else
-                        Dim scollection As X509Certificate2Collection = collection2.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
+                        Dim scollection As X509Certificate2Collection = signingCertificates.Find(X509FindType.FindBySubjectDistinguishedName, NomeCertificado_A3, False)
                         If scollection.Count = 0 Then
                             MsgErro = "O Certificado informado: " & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & NomeCertificado_A3 & Chr(13) & Chr(10) & "**//" & Chr(13) & Chr(10) & "" & "É Inválido"
                             objCertificado.Reset()
@@ -187,7 +187,7 @@ Public Class WS_NFCeInutilizacao4G
 
             ' The signed content is reloaded into xDoc, which is the document passed to the
             ' service.
-            xDoc.LoadXml(xDoc2.InnerXml)
+            xDoc.LoadXml(xDocAssinado.InnerXml)
 
             objNFe.ClientCertificates.Add(objCertificado)
 
@@ -201,17 +201,17 @@ Public Class WS_NFCeInutilizacao4G
 
             Retorno = Retorno & "</retInutNFe>"
             MsgRetorno = Retorno
-            Dim xDoc3 As New XmlDocument
-            xDoc3.XmlResolver = Nothing
-            xDoc3.LoadXml(Retorno)
+            Dim xDocRetorno As New XmlDocument
+            xDocRetorno.XmlResolver = Nothing
+            xDocRetorno.LoadXml(Retorno)
 
             Dim NodeList As Xml.XmlNodeList
 
             ' The first tpAmb and cStat in document order are read. A missing element ends in the
             ' Catch with False.
-            NodeList = xDoc3.GetElementsByTagName("tpAmb")
+            NodeList = xDocRetorno.GetElementsByTagName("tpAmb")
             strAmbiente = NodeList(0).InnerText
-            NodeList = xDoc3.GetElementsByTagName("cStat")
+            NodeList = xDocRetorno.GetElementsByTagName("cStat")
             Cstat = NodeList(0).InnerText
 
             Return True
