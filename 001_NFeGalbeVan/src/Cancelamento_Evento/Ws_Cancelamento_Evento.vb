@@ -478,7 +478,7 @@ Public Class Ws_Cancelamento_Evento
     Public Function Exportar_XML_Cancelamento(ByVal ArquivoXML As String, ByVal PastaSchema As String, ByVal CaminhoArquivoLog As String) As Boolean Implements ICancelamento_Evento.Exportar_XML_Cancelamento
         Try
             Dim StrXML As String
-            Dim StrXML2 As String
+            Dim StrProcEvento As String
 
             Dim rdXml As New XmlTextReader(ArquivoXML)
             Dim XmlParcial As New XmlDocument()
@@ -488,37 +488,37 @@ Public Class Ws_Cancelamento_Evento
             ' Only the signed evento is kept from the envEvento file that Enviar_XML_Cancelamento
             ' wrote, without its declaration, idLote or envEvento wrapper.
             StrXML = XmlParcial.GetElementsByTagName("evento")(0).OuterXml
-            StrXML2 = "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>"
-            StrXML2 = StrXML2 & "<procEventoNFe xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">"
-            StrXML2 = StrXML2 & StrXML
-            StrXML2 = StrXML2 & "<retEvento versao=" & Chr(34) & "1.00" & Chr(34) & " xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & ">"
-            StrXML2 = StrXML2 & "<infEvento>"
-            StrXML2 = StrXML2 & "<tpAmb>" & tpAmb & "</tpAmb>"
-            StrXML2 = StrXML2 & "<verAplic>" & verAplic & "</verAplic>"
+            StrProcEvento = "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>"
+            StrProcEvento = StrProcEvento & "<procEventoNFe xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & " versao=" & Chr(34) & "1.00" & Chr(34) & ">"
+            StrProcEvento = StrProcEvento & StrXML
+            StrProcEvento = StrProcEvento & "<retEvento versao=" & Chr(34) & "1.00" & Chr(34) & " xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & ">"
+            StrProcEvento = StrProcEvento & "<infEvento>"
+            StrProcEvento = StrProcEvento & "<tpAmb>" & tpAmb & "</tpAmb>"
+            StrProcEvento = StrProcEvento & "<verAplic>" & verAplic & "</verAplic>"
             ' This writes the request's cOrgao, not Lote_cOrgao from the reply.
-            StrXML2 = StrXML2 & "<cOrgao>" & cOrgao & "</cOrgao>"
-            StrXML2 = StrXML2 & "<cStat>" & Cstat & "</cStat>"
-            StrXML2 = StrXML2 & "<xMotivo>" & xMotivo & "</xMotivo>"
-            StrXML2 = StrXML2 & "<chNFe>" & chNFe & "</chNFe>"
-            StrXML2 = StrXML2 & "<tpEvento>" & tpEvento & "</tpEvento>"
+            StrProcEvento = StrProcEvento & "<cOrgao>" & cOrgao & "</cOrgao>"
+            StrProcEvento = StrProcEvento & "<cStat>" & Cstat & "</cStat>"
+            StrProcEvento = StrProcEvento & "<xMotivo>" & xMotivo & "</xMotivo>"
+            StrProcEvento = StrProcEvento & "<chNFe>" & chNFe & "</chNFe>"
+            StrProcEvento = StrProcEvento & "<tpEvento>" & tpEvento & "</tpEvento>"
             ' xEvento is set only after a 135 reply, so the element is omitted otherwise.
             If xEvento <> "" Then
-                StrXML2 = StrXML2 & "<xEvento>" & xEvento & "</xEvento>"
+                StrProcEvento = StrProcEvento & "<xEvento>" & xEvento & "</xEvento>"
             End If
-            StrXML2 = StrXML2 & "<nSeqEvento>" & CInt(nSeqEvento) & "</nSeqEvento>"
-            StrXML2 = StrXML2 & "<dhRegEvento>" & dhRegEvento & "</dhRegEvento>"
+            StrProcEvento = StrProcEvento & "<nSeqEvento>" & CInt(nSeqEvento) & "</nSeqEvento>"
+            StrProcEvento = StrProcEvento & "<dhRegEvento>" & dhRegEvento & "</dhRegEvento>"
             ' After a status other than 135 this is written as an empty nProt element.
-            StrXML2 = StrXML2 & "<nProt>" & nProt & "</nProt>"
-            StrXML2 = StrXML2 & "</infEvento>"
-            StrXML2 = StrXML2 & "</retEvento>"
-            StrXML2 = StrXML2 & "</procEventoNFe>"
+            StrProcEvento = StrProcEvento & "<nProt>" & nProt & "</nProt>"
+            StrProcEvento = StrProcEvento & "</infEvento>"
+            StrProcEvento = StrProcEvento & "</retEvento>"
+            StrProcEvento = StrProcEvento & "</procEventoNFe>"
 
             If File.Exists(ArquivoXML) Then
                 File.Delete(ArquivoXML)
             End If
             Dim arquivo As StreamWriter
             arquivo = New StreamWriter(ArquivoXML, False)
-            arquivo.WriteLine(StrXML2)
+            arquivo.WriteLine(StrProcEvento)
             arquivo.Close()
 
             Return True
