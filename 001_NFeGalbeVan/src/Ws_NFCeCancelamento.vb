@@ -54,9 +54,7 @@ Public Property Extra() As String Implements iNFCeCancelamento.Extra
 
         Get
 
-Dim Retorno As String
-Retorno = mvarExtra
-        Extra = Retorno
+        Extra = mvarExtra
              
 End Get
 Set(ByVal Value As String)
@@ -67,12 +65,10 @@ End Set
 Public Property idLote() As String Implements iNFCeCancelamento.idLote
 Get
 
-            Dim Retorno As String
             ' The batch id is padded to 14 digits, e.g. "42" becomes "00000000000042".
             ' Non-numeric text makes CLng throw.
-            Retorno = Format(CLng(mvaridLote), "00000000000000")
+            idLote = Format(CLng(mvaridLote), "00000000000000")
 
-            idLote = Retorno
 
         End Get
 Set(ByVal Value As String)
@@ -84,9 +80,7 @@ End Property
 Public Property cOrgao() As String Implements iNFCeCancelamento.cOrgao
 Get
 
-Dim Retorno As String
-Retorno = mvarcOrgao
-            cOrgao = Retorno
+            cOrgao = mvarcOrgao
 
         End Get
 Set(ByVal Value As String)
@@ -98,9 +92,7 @@ End Property
 Public Property tpAmb() As String Implements iNFCeCancelamento.tpAmb
 Get
 
-Dim Retorno As String
-Retorno = mvartpAmb
-            tpAmb = Retorno
+            tpAmb = mvartpAmb
 
         End Get
 Set(ByVal Value As String)
@@ -112,9 +104,7 @@ End Property
 Public Property CNPJ() As String Implements iNFCeCancelamento.CNPJ
 Get
 
-Dim Retorno As String
-Retorno = mvarCNPJ
-            CNPJ = Retorno
+            CNPJ = mvarCNPJ
 
         End Get
 Set(ByVal Value As String)
@@ -126,9 +116,7 @@ End Property
 Public Property chNFe() As String Implements iNFCeCancelamento.chNFe
 Get
 
-Dim Retorno As String
-Retorno = mvarchNFe
-            chNFe = Retorno
+            chNFe = mvarchNFe
 
         End Get
 Set(ByVal Value As String)
@@ -140,9 +128,7 @@ End Property
 Public Property dhEvento() As String Implements iNFCeCancelamento.dhEvento
 Get
 
-Dim Retorno As String
-Retorno = mvardhEvento
-            dhEvento = Retorno
+            dhEvento = mvardhEvento
 
         End Get
 Set(ByVal Value As String)
@@ -154,9 +140,7 @@ End Property
 Public Property tpEvento() As String Implements iNFCeCancelamento.tpEvento
 Get
 
-Dim Retorno As String
-Retorno = mvartpEvento
-            tpEvento = Retorno
+            tpEvento = mvartpEvento
 
         End Get
 Set(ByVal Value As String)
@@ -168,11 +152,9 @@ End Property
 Public Property nSeqEvento() As String Implements iNFCeCancelamento.nSeqEvento
 Get
 
-            Dim Retorno As String
             ' Two-digit form used inside the Id attribute, e.g. "1" becomes "01". Non-numeric
             ' text makes CLng throw.
-            Retorno = Format(CLng(mvarnSeqEvento), "00")
-            nSeqEvento = Retorno
+            nSeqEvento = Format(CLng(mvarnSeqEvento), "00")
 
         End Get
 Set(ByVal Value As String)
@@ -184,9 +166,7 @@ End Property
 Public Property verEvento() As String Implements iNFCeCancelamento.verEvento
 Get
 
-Dim Retorno As String
-Retorno = mvarverEvento
-            verEvento = Retorno
+            verEvento = mvarverEvento
 
         End Get
 Set(ByVal Value As String)
@@ -199,10 +179,8 @@ End Property
 Public Property xJust() As String Implements iNFCeCancelamento.xJust
 Get
 
-Dim Retorno As String
 
-Retorno = mvarxJust
-            xJust = Retorno
+            xJust = mvarxJust
 
         End Get
 Set(ByVal Value As String)
@@ -214,9 +192,7 @@ End Property
 
 Public Property MsgErro() As String Implements iNFCeCancelamento.MsgErro
 Get
-Dim Retorno As String
-Retorno = mvarMsgErro
-            MsgErro = Retorno
+            MsgErro = mvarMsgErro
         End Get
 Set(ByVal Value As String)
 
@@ -227,9 +203,7 @@ End Property
 
 Public Property MsgRetorno() As String Implements iNFCeCancelamento.MsgRetorno
 Get
-Dim Retorno As String
-Retorno = mvarMsgRetorno
-            MsgRetorno = Retorno
+            MsgRetorno = mvarMsgRetorno
         End Get
 Set(ByVal Value As String)
 
@@ -241,9 +215,7 @@ End Property
 Public Property verAplic() As String Implements iNFCeCancelamento.verAplic
 Get
 
-Dim Retorno As String
-Retorno = mvarverAplic
-            verAplic = Retorno
+            verAplic = mvarverAplic
 
         End Get
 Set(ByVal Value As String)
@@ -255,9 +227,7 @@ End Property
 Public Property dhRegEvento() As String Implements iNFCeCancelamento.dhRegEvento
 Get
 
-Dim Retorno As String
-Retorno = mvardhRegEvento
-            dhRegEvento = Retorno
+            dhRegEvento = mvardhRegEvento
 
         End Get
 Set(ByVal Value As String)
@@ -269,9 +239,7 @@ End Property
 Public Property xMotivo() As String Implements iNFCeCancelamento.xMotivo
 Get
 
-Dim Retorno As String
-Retorno = mvarxMotivo
-            xMotivo = Retorno
+            xMotivo = mvarxMotivo
 
         End Get
 Set(ByVal Value As String)
@@ -284,9 +252,7 @@ End Property
 Public Property Cstat() As String Implements iNFCeCancelamento.Cstat
 Get
 
-Dim Retorno As String
-Retorno = mvarCstat
-            Cstat = Retorno
+            Cstat = mvarCstat
 
         End Get
 Set(ByVal Value As String)
@@ -299,9 +265,7 @@ End Property
 Public Property XmlGerado() As String Implements iNFCeCancelamento.XmlGerado
 Get
 
-Dim Retorno As String
-Retorno = mvarXmlGerado
-            XmlGerado = Retorno
+            XmlGerado = mvarXmlGerado
 
         End Get
 Set(ByVal Value As String)
@@ -313,9 +277,7 @@ End Property
 Public Property Lote_cOrgao() As String Implements iNFCeCancelamento.Lote_cOrgao
 Get
 
-Dim Retorno As String
-Retorno = mvarLote_cOrgao
-            Lote_cOrgao = Retorno
+            Lote_cOrgao = mvarLote_cOrgao
 
         End Get
 Set(ByVal Value As String)
@@ -327,9 +289,7 @@ End Property
 Public Property Lote_Cstat() As String Implements iNFCeCancelamento.Lote_Cstat
 Get
 
-Dim Retorno As String
-Retorno = mvarLote_Cstat
-            Lote_Cstat = Retorno
+            Lote_Cstat = mvarLote_Cstat
 
         End Get
 Set(ByVal Value As String)
@@ -341,9 +301,7 @@ End Property
 Public Property Lote_xMotivo() As String Implements iNFCeCancelamento.Lote_xMotivo
 Get
 
-Dim Retorno As String
-Retorno = mvarLote_xMotivo
-            Lote_xMotivo = Retorno
+            Lote_xMotivo = mvarLote_xMotivo
 
         End Get
 Set(ByVal Value As String)
@@ -355,9 +313,7 @@ End Property
 Public Property nAut() As String Implements iNFCeCancelamento.nAut
 Get
 
-Dim Retorno As String
-Retorno = mvarnAut
-            nAut = Retorno
+            nAut = mvarnAut
 
         End Get
 Set(ByVal Value As String)
@@ -369,9 +325,7 @@ End Property
 Public Property nProt() As String Implements iNFCeCancelamento.nProt
 Get
 
-Dim Retorno As String
-Retorno = mvarnProt
-            nProt = Retorno
+            nProt = mvarnProt
 
         End Get
 Set(ByVal Value As String)
@@ -383,9 +337,7 @@ End Property
 Public Property xEvento() As String Implements iNFCeCancelamento.xEvento
 Get
 
-Dim Retorno As String
-Retorno = mvarxEvento
-            xEvento = Retorno
+            xEvento = mvarxEvento
 
         End Get
 Set(ByVal Value As String)
