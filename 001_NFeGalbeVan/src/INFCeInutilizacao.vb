@@ -1,7 +1,6 @@
 Public Interface INFCeInutilizacao
     ''' <summary>
-    ''' The file is named INFeInutilizacao, but the type declared is INFCeInutilizacao. UF is an
-    ''' Integer, not MyEnum.C_UF.
+    ''' UF is an Integer, not MyEnum.C_UF.
     ''' </summary>
     Function Inutilizar(PastaDestino As String, _
                         UF As Integer, _
