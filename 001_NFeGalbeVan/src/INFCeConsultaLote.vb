@@ -1,6 +1,5 @@
 ''' <summary>
-''' The type is INFCeConsultaLote although the file is named IConsultaNFeLote. It takes Nrecibo
-''' where the key queries take Chave.
+''' It takes Nrecibo where the key queries take Chave.
 ''' </summary>
 Public Interface INFCeConsultaLote
     Function Consulta(ByVal UF As MyEnum.C_UF,
