@@ -69,7 +69,6 @@ Public Class WS_NfeInutilizacao2G
 
         ' The Id takes the padded fields, so it must be built before the unpadding below.
         Dim IdInut As String = UF & Ano & Cnpj & Modelo & Serie & NumeroInicial & NumeroFinal
-        Dim MyDoc As New XmlDocument
         Dim Retorno As String = ""
         Dim MyXml As New NfeInutilizacao2.NfeInutilizacao2
         Dim Xml As String = ""
@@ -184,9 +183,8 @@ Public Class WS_NfeInutilizacao2G
             MyXml.nfeCabecMsgValue = MyCabecMsg
 
             ' The request body is the signed XML, not the unsigned string built above.
-            MyDoc.LoadXml(MyXmlDocument.InnerXml)
             MyXml.ClientCertificates.Add(Certificado)
-            Retorno = MyXml.nfeInutilizacaoNF2(MyDoc).InnerXml
+            Retorno = MyXml.nfeInutilizacaoNF2(MyXmlDocument).InnerXml
 
             ' The children of retInutNFe each carry the namespace; they are wrapped again in one
             ' retInutNFe element for MsgRetorno and the parsing below.
